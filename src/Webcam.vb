@@ -64,7 +64,7 @@ Public Class Webcam
                 doc.FileCreateDate = Now
                 doc.FileChangeDate = Now
                 doc.Key = m_RKVId
-                doc.KeyType = Documents.DocumentHelper.DocumentKeyType.DOCUMENTKEY
+                doc.KeyType = Documents.DocumentHelper.DocumentKeyType.RKVId
                 doc.Category = 4000
                 doc.Word = 1
                 Documents.DocumentHelper.AddDocument(doc, m_ds, TORTERIO.PlugInLib.PlugInManager.Instance, TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)

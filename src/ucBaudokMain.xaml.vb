@@ -165,12 +165,11 @@ Public Class ucBaudokMain
                 tabDebug.Visibility = Visibility.Visible
             End If
 
-            ' The already open plan is hooked here. GenerateMaengelView runs afterwards, so
-            ' m_MaengelViewModel is still Nothing and the Mängel mouse handler is not added on
-            ' this call.
+            ' The already open plan is hooked here, after GenerateMaengelView, so it gets the
+            ' Mängel mouse handler too.
+            GenerateMaengelView()
             XMLDocChanged(XMLDoc.CurrentXMLDoc)
 
-            GenerateMaengelView()
             SetBerechtigung()
         End If
     End Sub
