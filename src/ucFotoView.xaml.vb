@@ -122,9 +122,9 @@ Public Class ucFotoView
         If m_Fotos Is Nothing Then
             m_Fotos = LadeFotos(base)
         End If
-        ' A missing date leaves that side of the filter open.
-        Dim vonDatum = If(lbMinDate.SelectedDate, Date.MinValue).Date
-        Dim bisDatum = If(lbMaxDate.SelectedDate, Date.MaxValue).Date
+        ' A missing or unreadable date leaves that side of the filter open.
+        Dim vonDatum = If(Datum(lbMinDate), Date.MinValue)
+        Dim bisDatum = If(Datum(lbMaxDate), Date.MaxValue)
         Dim fotos = m_Fotos.Where(Function(f) f.FotoDate.Date >= vonDatum AndAlso f.FotoDate.Date <= bisDatum).ToList()
         lbFotos.ItemsSource = fotos
         lbFotos.SelectedItem = If(fotos.FirstOrDefault(Function(f) selectedDate.HasValue AndAlso f.FotoDate.Date = selectedDate.Value.Date), fotos.FirstOrDefault())
@@ -176,7 +176,18 @@ Public Class ucFotoView
         Return fotos.OrderByDescending(Function(f) f.FotoDate).ToList()
     End Function
 
-    Private Sub lbDate_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
+    ''' <summary>
+    ''' The filter dates are written as ucBaudokMain sets them, "dd.MM.yyyy".
+    ''' </summary>
+    Private Shared Function Datum(feld As TextBox) As Date?
+        Dim wert As Date
+        If Date.TryParseExact(feld.Text, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, wert) Then
+            Return wert
+        End If
+        Return Nothing
+    End Function
+
+    Private Sub lbDate_TextChanged(sender As Object, e As TextChangedEventArgs)
         If m_Kamera IsNot Nothing Then
             LoadImages(m_Kamera, CurrentDate)
         End If
@@ -210,8 +221,8 @@ Public Class ucFotoView
     Private Sub ZeigeFoto(foto As BauFoto360)
         If foto IsNot Nothing Then
             ' A photo outside the date filter widens the filter to its day.
-            If lbMinDate.SelectedDate > foto.FotoDate.Date Then lbMinDate.SelectedDate = foto.FotoDate.Date
-            If lbMaxDate.SelectedDate < foto.FotoDate.Date Then lbMaxDate.SelectedDate = foto.FotoDate.Date
+            If Datum(lbMinDate) > foto.FotoDate.Date Then lbMinDate.Text = foto.FotoDate.ToString("dd.MM.yyyy")
+            If Datum(lbMaxDate) < foto.FotoDate.Date Then lbMaxDate.Text = foto.FotoDate.ToString("dd.MM.yyyy")
             lbFotos.SelectedItem = foto
         End If
     End Sub
