@@ -493,10 +493,9 @@ Public Class MaengelViewModel
     Private Sub FilterMaengel()
 
         ' Builds a row-filter expression into MaengelFilter. Every clause except the status
-        ' one starts with " AND ". The Trim further down takes a character set, not a word: it
-        ' strips every leading and trailing space, A, N and D, which removes the " AND " left
-        ' at the front when no status clause came first. For example, status 3 with project P7
-        ' gives "STATUS = 3 AND Projektnr = 'P7'".
+        ' one starts with " AND "; the one left at the front when no status clause came first
+        ' is cut off further down. For example, status 3 with project P7 gives
+        ' "STATUS = 3 AND Projektnr = 'P7'".
         Dim filter As String = ""
 
         'Status auswerten
@@ -532,7 +531,7 @@ Public Class MaengelViewModel
         End If
 
         'Filter auswerten
-        filter = filter.Trim(" AND ".ToCharArray())
+        If filter.StartsWith(" AND ") Then filter = filter.Substring(5)
 
         ' Filter zuweisen
         MaengelFilter = filter
@@ -1192,8 +1191,8 @@ Public Class MaengelViewModel
     ''' Selects a defect picked elsewhere, together with one of its positions. SelectPosUid is
     ''' set first, so it is already in place when the SelectedMangel setter passes the new row
     ''' on to DrawingRefViewModel. If the defect is already selected, only the position is
-    ''' switched. If the defect is not found in the view, the text, status, property and project
-    ''' filters are widened, the object filter following the property, and the search is
+    ''' switched. If the defect is not found in the view, the text, status, property, project and
+    ''' type filters are widened, the object filter following the property, and the search is
     ''' repeated.
     ''' </summary>
     Public Function SelectMangel(mangelUid As Guid, posUid As Guid) As Boolean
@@ -1225,6 +1224,7 @@ Public Class MaengelViewModel
                 SelectedStatusFilterID = BLL.FMBauDoku.MangelStatus.Undefined
                 SelectedFilterLiegenschaft = FilterLiegenschaft(0)
                 SelectedFilterProjekt = FilterProjekts(0)
+                SelectedFilterArt = FilterArts(0)
 
                 objects = Maengel.Cast(Of Object).Where(Function(tMangel As Object) CType(tMangel("MANGEL_UID"), Guid) = mangelUid).Select(Of Object)(Function(tMangel As Object) tMangel)
                 If objects IsNot Nothing AndAlso objects.Count > 0 Then
@@ -1436,8 +1436,8 @@ Public Class MaengelViewModel
                                 ' The icon handler reloads from the XML document so the new
                                 ' defect appears on the plan.
                                 Dim handler As TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconHandlerBase = TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.GetHandler("BAUDOKU_MANGEL")
-                                If handler IsNot Nothing AndAlso TypeOf (handler) Is DOX.Framework.Core.DoxScriptIconHandler Then
-                                    CType(handler, DOX.Framework.Core.DoxScriptIconHandler).OnXmlDocChanged(XMLDocument.XMLDoc.CurrentXMLDoc, FMBauDoku.DataSource, Nothing)
+                                If handler IsNot Nothing AndAlso TypeOf (handler) Is MangelScriptIconHandler Then
+                                    CType(handler, MangelScriptIconHandler).OnXmlDocChanged(XMLDocument.XMLDoc.CurrentXMLDoc, FMBauDoku.DataSource, Nothing, New Doku360Info)
                                 End If
 
                             End If
@@ -1849,8 +1849,8 @@ Public Class MaengelViewModel
                                     Dim byteArray As Byte() = BLL.FMWebPlan.GetPlanImageFromPoint(BLL.FMBauDoku.DataSource, planId, Nothing, deltaPoint, reportConfig.Settings.PlanSnipCadWidth, reportConfig.Settings.PlanSnipCadHeight, reportConfig.Settings.PlanSnipImgWidth, reportConfig.Settings.PlanSnipImgHeight, reportConfig.Settings.DrawIconMarker, curLayer, curViewInfo)
                                     Dim result = BLL.FMWebPlan.GetPlanOverview(BLL.FMBauDoku.DataSource, planId, Nothing, reportConfig.Settings.PlanOverviewDepth, deltaPoint, reportConfig.Settings.PlanOverviewCadWidth, reportConfig.Settings.PlanOverviewCadHeight, reportConfig.Settings.PlanOverviewImgWidth, reportConfig.Settings.PlanOverviewImgHeight, curLayer, curViewInfo, overviewImage, False)
 
-                                    Dim filenameImageSnip As String = IO.Path.Combine(docfolder, "PlanAusschnitt.jpg")
-                                    Dim filenameImageOverview As String = IO.Path.Combine(docfolder, "PlanUebersicht.jpg")
+                                    Dim filenameImageSnip As String = IO.Path.Combine(docfolder, row("MANGEL_UID").ToString & "_PlanAusschnitt.jpg")
+                                    Dim filenameImageOverview As String = IO.Path.Combine(docfolder, row("MANGEL_UID").ToString & "_PlanUebersicht.jpg")
                                     System.IO.File.WriteAllBytes(filenameImageSnip, byteArray)
                                     System.IO.File.WriteAllBytes(filenameImageOverview, result.Item1)
                                     tMangel.Dokumente.Add(filenameImageSnip)

@@ -164,8 +164,7 @@ Public Class MangelPositioningBoxViewModel
   End Sub
 
   ''' <summary>
-  ''' A defect has at most one row used per plan, and only the first result is taken. Only ZRel
-  ''' and IsZRelEnabled are notified here; X and Y are not.
+  ''' A defect has at most one row used per plan, and only the first result is taken.
   ''' </summary>
   Private Sub QueryCurrentElementPosition()
     m_CurrentPosRow = Nothing
@@ -178,6 +177,8 @@ Public Class MangelPositioningBoxViewModel
         End If
       End If
     End If
+    OnPropertyChanged("X")
+    OnPropertyChanged("Y")
     OnPropertyChanged("ZRel")
     OnPropertyChanged("IsZRelEnabled")
   End Sub
