@@ -27,18 +27,27 @@ Public Class Maengel
 			If m_ViewModel IsNot Nothing Then
 				RemoveHandler m_ViewModel.BringCurrentMangelToView, AddressOf BringCurrentMangelToView
 				RemoveHandler CType(DataContext, MaengelViewModel).RequestSaveDataGridView, AddressOf OnRequestSaveDataGridView
+				RemoveHandler m_ViewModel.PropertyChanged, AddressOf OnViewModelPropertyChanged
 			End If
 			m_ViewModel = value
 			DataContext = m_ViewModel
 			If m_ViewModel IsNot Nothing Then
 				AddHandler m_ViewModel.BringCurrentMangelToView, AddressOf BringCurrentMangelToView
 				AddHandler CType(DataContext, MaengelViewModel).RequestSaveDataGridView, AddressOf OnRequestSaveDataGridView
+				AddHandler m_ViewModel.PropertyChanged, AddressOf OnViewModelPropertyChanged
 			End If
 		End Set
 	End Property
 
 	Private Sub OnRequestSaveDataGridView(sender As Object, e As EventArgs)
 		SaveDataGridView()
+	End Sub
+
+	''' <summary>
+	''' The grid shows the view model's DataView itself, so MaengelFilter becomes its row filter.
+	''' </summary>
+	Private Sub OnViewModelPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+		If e.PropertyName = "MaengelFilter" AndAlso m_ViewModel.Maengel IsNot Nothing Then m_ViewModel.Maengel.RowFilter = m_ViewModel.MaengelFilter
 	End Sub
 #End Region
 
