@@ -35,13 +35,13 @@ Public Class ByteConverter
         Dim b(4) As Byte
         fs.Position = offset
         fs.Read(b, 0, 4)
-        Return BitConverter.ToInt32(b, 0)
+        Return BitConverter.ToUInt32(b, 0)
     End Function
     Public Shared Function ReadUInt64(fs As Stream, offset As Integer) As UInt64
         Dim b(8) As Byte
         fs.Position = offset
         fs.Read(b, 0, 8)
-        Return BitConverter.ToInt64(b, 0)
+        Return BitConverter.ToUInt64(b, 0)
     End Function
     Public Shared Function ReadInt32(fs As Stream, offset As Integer) As Integer
         Dim b(3) As Byte

@@ -117,21 +117,18 @@ Public Class CloudPoint
 
                     lasOutStream.Write(readBuffer, 0, readBytes)
 
-                    ' Writes one progress line per block: block index, PointCloudMath.DistCount
-                    ' and clock time.
-                    System.IO.File.AppendAllText("d:\Temp\Stats.txt", stepCount & vbTab & PointCloudMath.DistCount & vbTab & Now.ToString("hh:mm:ss") & vbCrLf)
                     stepCount += 1
                 Loop While lasInStream.Position < lasInStream.Length - 1
             End Using
         End Using
         Dim myMinmax = minGlobal.ToString & ";" & maxGlobal.ToString
-        IO.File.WriteAllText(lasOutput.TrimEnd(IO.Path.GetExtension(lasOutput).ToCharArray) & ".minmax", myMinmax)
+        IO.File.WriteAllText(IO.Path.ChangeExtension(lasOutput, ".minmax"), myMinmax)
 
         Dim errorLog As String = ""
         For Each item In m_ErrorList
             errorLog &= item & vbCrLf & vbCrLf
         Next
-        Dim logfile As String = lasOutput.TrimEnd(IO.Path.GetExtension(lasOutput).ToCharArray) & ".log"
+        Dim logfile As String = IO.Path.ChangeExtension(lasOutput, ".log")
         If errorLog <> "" Then IO.File.WriteAllText(logfile, errorLog)
 
         If m_ErrorList IsNot Nothing AndAlso m_ErrorList.Count > 0 Then
@@ -179,11 +176,11 @@ Public Class CloudPoint
                     lasInStream.Read(readBuffer, 0, readBytes)
 
                     ' The index runs up to the whole-file count, but only indexes inside the
-                    ' current buffer are copied. Each block therefore contributes every step-th
+                    ' bytes read are copied. Each block therefore contributes every step-th
                     ' record counted from its own start.
                     For pointIncIndex = 0 To pointCountOutputfile Step desiredStepCount
 
-                        If pointIncIndex * recordLength < readBuffer.Length Then
+                        If pointIncIndex * recordLength < readBytes Then
                             Dim newPointData(recordLength - 1) As Byte
                             Array.Copy(readBuffer, CInt(pointIncIndex * recordLength), newPointData, 0, recordLength)
                             lasOutStream.Write(newPointData, 0, newPointData.Length)
@@ -196,7 +193,7 @@ Public Class CloudPoint
                 ' In the LAS header, offset 107 holds the point record count. It is rewritten here
                 ' so the header matches the number of records written.
                 lasOutStream.Position = 107
-                Dim br() As Byte = BitConverter.GetBytes(newCount)
+                Dim br() As Byte = BitConverter.GetBytes(CUInt(newCount))
                 lasOutStream.Write(br, 0, br.Length)
             End Using
         End Using
@@ -204,7 +201,7 @@ Public Class CloudPoint
         For Each item In m_ErrorList
             errorLog &= item & vbCrLf & vbCrLf
         Next
-        Dim logfile As String = lasOutput.TrimEnd(IO.Path.GetExtension(lasOutput).ToCharArray) & ".log"
+        Dim logfile As String = IO.Path.ChangeExtension(lasOutput, ".log")
         If errorLog <> "" Then IO.File.WriteAllText(logfile, errorLog)
 
         If m_ErrorList IsNot Nothing AndAlso m_ErrorList.Count > 0 Then
@@ -245,7 +242,7 @@ Public Class CloudPoint
                 lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData
                 lasOutStream.Position = lasfile.LasInfo.Header.OffsetToPointData
 
-                For stepIndex = 0 To pointCountOutputfile Step desiredStepCount
+                For stepIndex = 0 To pointCountOutputfile - 1 Step desiredStepCount
 
 
                     ' Absolute seek per kept record, so no stream state carries over between
@@ -258,7 +255,7 @@ Public Class CloudPoint
                     newCount += 1
                 Next
                 lasOutStream.Position = 107
-                Dim br() As Byte = BitConverter.GetBytes(newCount)
+                Dim br() As Byte = BitConverter.GetBytes(CUInt(newCount))
                 lasOutStream.Write(br, 0, br.Length)
             End Using
         End Using
@@ -266,7 +263,7 @@ Public Class CloudPoint
         For Each item In m_ErrorList
             errorLog &= item & vbCrLf & vbCrLf
         Next
-        Dim logfile As String = lasOutput.TrimEnd(IO.Path.GetExtension(lasOutput).ToCharArray) & ".log"
+        Dim logfile As String = IO.Path.ChangeExtension(lasOutput, ".log")
         If errorLog <> "" Then IO.File.WriteAllText(logfile, errorLog)
 
         If m_ErrorList IsNot Nothing AndAlso m_ErrorList.Count > 0 Then
@@ -299,16 +296,16 @@ Public Class CloudPoint
 
         Dim colorBytes(5) As Byte
         For currentPoint = 0 To pointCount - 1
-            ' Color is read at byte 20 of each record. This matches the last six bytes written by
-            ' CompareLasToPly only for 26-byte records.
-            Dim pointByte As Long = pointOffset + pointRecordLength * currentPoint + 20 'posOfColor
+            ' Color is read from the last six bytes of each record, where CompareLasToPly writes it.
+            Dim pointByte As Long = pointOffset + pointRecordLength * currentPoint + pointRecordLength - 6 'posOfColor
             Dim alpha As UInt16 = ByteConverter.ReadUShort(ms, pointByte)
             Dim beta As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 2)
             Dim gamma As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 4)
 
-            ' Decodes using the same factor of 1000 that CompareLasToPly passes when encoding.
-            Dim dist = PointCloudMath.GetDistanceFromColor(alpha, beta, gamma, 1000)
-            Dim myColor = PointCloudMath.GetColorFromDistance(dist / 1000, minDist, maxDist, colors)
+            ' Undoes CorrectColorForLas, then decodes using the same factor of 1000 that
+            ' CompareLasToPly passes when encoding.
+            Dim dist = PointCloudMath.GetDistanceFromColor(alpha >> 8, beta >> 8, gamma >> 8, 1000)
+            Dim myColor = PointCloudMath.GetColorFromDistance(dist, minDist, maxDist, colors)
             Dim lasColor = PointCloudMath.CorrectColorForLas(myColor.R, myColor.G, myColor.B)
 
 

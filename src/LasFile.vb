@@ -270,6 +270,7 @@ Public Class LasFile
 
         Using ms As New MemoryStream(bytes)
             points = ReadPointRecords(ms, header)
+            points.ForEach(Sub(p) p.ColorBytePos += offset)
         End Using
 
         Return points
@@ -291,7 +292,7 @@ Public Class LasFile
         Using ms As New MemoryStream
             Dim offset As Integer = 0
             For Each point In points
-                WritePointRecord(ms, offset, point)
+                WritePointRecord(ms, offset, point, pointSize)
                 offset += pointSize
             Next
 
@@ -427,7 +428,8 @@ Public Class LasFile
             pos += 8
         End If
 
-        ' WriteLasPointColor writes the new colour at this position.
+        ' Relative to the stream read; ReadPoints adds its file offset, and WriteLasPointColor
+        ' writes the new colour at that file position.
         p.ColorBytePos = pos
 
         'Red
@@ -449,10 +451,11 @@ Public Class LasFile
     End Function
 
     ''' <summary>
-    ''' Writes the 26-byte format 2 layout without GPS time. Bytes 14 to 17 (flags, classification,
-    ''' scan angle, user data) are written as zero.
+    ''' Writes the format 2 layout; a longer (format 3) record gets the GPS time at byte 20 and the
+    ''' colour in its last six bytes. Bytes 14 to 17 (flags, classification, scan angle, user data)
+    ''' are written as zero.
     ''' </summary>
-    Private Shared Sub WritePointRecord(fs As Stream, offset As Integer, point As LasPointRecord)
+    Private Shared Sub WritePointRecord(fs As Stream, offset As Integer, point As LasPointRecord, pointSize As Integer)
         'X
         Dim bytes() As Byte = BitConverter.GetBytes(point.X)
         fs.Position = offset
@@ -484,19 +487,25 @@ Public Class LasFile
         fs.Position = offset + 18
         fs.Write(bytes, 0, bytes.Length)
 
+        'GPS Time
+        If pointSize > 26 Then
+            fs.Position = offset + 20
+            fs.Write(BitConverter.GetBytes(point.GPSTime), 0, 8)
+        End If
+
         'Red
         bytes = BitConverter.GetBytes(point.Red)
-        fs.Position = offset + 20
+        fs.Position = offset + pointSize - 6
         fs.Write(bytes, 0, bytes.Length)
 
         'Green
         bytes = BitConverter.GetBytes(point.Green)
-        fs.Position = offset + 22
+        fs.Position = offset + pointSize - 4
         fs.Write(bytes, 0, bytes.Length)
 
         'Blue
         bytes = BitConverter.GetBytes(point.Blue)
-        fs.Position = offset + 24
+        fs.Position = offset + pointSize - 2
         fs.Write(bytes, 0, bytes.Length)
 
     End Sub

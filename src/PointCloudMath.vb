@@ -599,9 +599,9 @@ Public Class PointCloudMath
     End Function
 
     Public Shared Function GetColorFromDistance(dist As Double, minDist As Double, maxDist As Double, colors As List(Of Drawing.Color)) As System.Drawing.Color
-        ' Index = floor((Count - 1) * dist / (maxDist - minDist)), capped at Count - 1. With 121
-        ' colours, range 0..10 and dist 2.5 this gives 30. dist 0 gives index 0.
-        Dim arraypos As Double = Math.Floor(((colors.Count - 1) / ((maxDist - minDist) / dist)))
+        ' Index = floor((Count - 1) * (dist - minDist) / (maxDist - minDist)), capped at Count - 1. With
+        ' 121 colours, range 0..10 and dist 2.5 this gives 30. dist = minDist gives index 0.
+        Dim arraypos As Double = Math.Floor(((colors.Count - 1) / ((maxDist - minDist) / (dist - minDist))))
         Return colors(Math.Min(arraypos, colors.Count - 1))
     End Function
 
