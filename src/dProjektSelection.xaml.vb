@@ -1,4 +1,4 @@
-Imports GarlaRen.TORTERIO.BLL
+Imports TORTERIO.BLL
 
 Public Class dProjektSelection
 
