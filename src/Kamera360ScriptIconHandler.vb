@@ -2,17 +2,17 @@ Imports System.Guid
 Imports DOX.Framework.Core
 Imports DOX.Framework.Core.Events
 Imports DOX.Framework.Core.FixedGUIDs
-Imports ISH.BLL
-Imports ISH.ISH2DEngine
-Imports ISH.ISH2DEngine.Math
-Imports ISH.ISH2DEngine.ISHDocuments
-Imports ISH.ISH2DEngine.ISHGraphObjects
-Imports ISH.ISH2DEngine.ISHLayers
-Imports ISH.ISHGeometrics
-Imports ISH.PlugInLib
-Imports ISH.XMLStructure
-Imports ISH.XMLStructure.XMLDocument
-Imports ISH.XMLStructure.XMLDocument.XMLDoc
+Imports TORTERIO.BLL
+Imports TORTERIO.TORTERIO2DEngine
+Imports TORTERIO.TORTERIO2DEngine.Math
+Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOLayers
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.XMLStructure.XMLDocument
+Imports TORTERIO.XMLStructure.XMLDocument.XMLDoc
 Imports Markup.Core
 Imports Baudokumentation.Core
 ''' <summary>
@@ -22,13 +22,13 @@ Imports Baudokumentation.Core
 Public Class Kamera360ScriptIconHandler
     Inherits ISHGScriptIconHandlerBase
 
-    Private m_ds As ISHDataSource
+    Private m_ds As TORTERIODataSource
     Private m_SymbolCache As Dictionary(Of String, PaletteItem) = New Dictionary(Of String, PaletteItem)
     Public Property AllowWrite As Boolean
 
     Public Const HandlerName As String = "Kamera360ScriptIconHandler"
 
-    Public Sub New(ds As ISHDataSource)
+    Public Sub New(ds As TORTERIODataSource)
         MyBase.New(HandlerName, HandlerName)
         m_ds = ds
         ' Registered under HandlerName, so icons whose script name matches are routed here.
@@ -45,7 +45,7 @@ Public Class Kamera360ScriptIconHandler
 #End Region
 
 
-    Public Sub OnXmlDocChanged(xmlDoc As XMLDocument.XMLDoc, ds As ISHDataSource)
+    Public Sub OnXmlDocChanged(xmlDoc As XMLDocument.XMLDoc, ds As TORTERIODataSource)
         'deactivate command prior to any operation to avoid unwanted command execution
         If xmlDoc?.GraphDoc?.CMDActive Then xmlDoc.GraphDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
         xmlDoc.GraphDoc.DropNotifySubscribers = True
@@ -62,7 +62,7 @@ Public Class Kamera360ScriptIconHandler
 
             ' ScriptIcons entfernen, falls vorhanden
             Dim tToRemove = (From tBase As ISHGBase In XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
-                             Where tBase.GraphObjectType = GraphObjectType.ScriptIcon AndAlso CType(tBase, ISHGScriptIcon).ScriptHandler.Name = Me.Name).ToArray()
+                             Where tBase.GraphObjectType = GraphObjectType.TORTERIOScriptIcon AndAlso CType(tBase, ISHGScriptIcon).ScriptHandler.Name = Me.Name).ToArray()
             For i As Integer = 0 To tToRemove.Length - 1
                 XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Remove(tToRemove(i).Name)
             Next
@@ -114,7 +114,7 @@ Public Class Kamera360ScriptIconHandler
         ' clashing.
         If xmlDoc.GraphDoc.GraphObjects.ContainsKey(tHandle) Then xmlDoc.GraphDoc.GraphObjects.Remove(tHandle)
         ' A missing Z_REL places the icon at height 0.
-        Dim tScriptIcon = xmlDoc.GraphDoc.AddScriptIcon(tHandle, New ISHPoint(tPos("X"), tPos("Y"), If(IsDBNull(tPos("Z_REL")), 0, tPos("Z_REL"))))
+        Dim tScriptIcon = xmlDoc.GraphDoc.AddScriptIcon(tHandle, New TORTERIOPoint(tPos("X"), tPos("Y"), If(IsDBNull(tPos("Z_REL")), 0, tPos("Z_REL"))))
         ' The script name ties the icon to this handler. The reload removal and the drawing both
         ' depend on it.
         tScriptIcon.ScriptName = Name
@@ -135,7 +135,7 @@ Public Class Kamera360ScriptIconHandler
         tScriptIcon.LayerName = tLayer.Name
 
         'Feldwerte als Thema zum GraphNode hinzufügen
-        Dim tNode = New ISHGraphNode()
+        Dim tNode = New TORTERIOGraphNode()
         tScriptIcon.AttachedObjects = tNode
         tNode.GElement = tScriptIcon
         tNode.ThemeStr = "KAMERA"
@@ -190,7 +190,7 @@ Public Class Kamera360ScriptIconHandler
             theme.AddField(tFieldRow)
         End If
     End Sub
-    Private Sub SetNodeThemeFieldValues(node As ISHGraphNode, row As DataRow)
+    Private Sub SetNodeThemeFieldValues(node As TORTERIOGraphNode, row As DataRow)
         'IMPORTANT
         Dim IsAlreadySuspended As Boolean = False
         ' Suspend only if the caller has not already done so. Inside the load loop the document is
@@ -227,7 +227,7 @@ Public Class Kamera360ScriptIconHandler
                     If TypeOf tIcon.Tag Is TagDataGenericScript Then
                         '  Änderungen bei Bemerkung und Position übernehmen
                         Dim tEntry = DataElements.SelectElement(m_ds, tParam.GUID, String.Empty)
-                        Dim neUserId = LROOESecurityProvider.CurrentUser.ID
+                        Dim neUserId = DRARALIOSecurityProvider.CurrentUser.ID
                         Dim AppSpaceDaten = DataSettings.SpecialFunctions.GetSymbRepresentation(m_ds, BAUDOK_AppSpaceUid, neUserId)
                         Dim tRow As DataRow = Nothing
                         ' Only the first returned row is used. With no rows, the icon keeps its
@@ -283,7 +283,7 @@ Public Class Kamera360ScriptIconHandler
                 ' The pin is turned by the drawing's rotation around its anchor. The icon's own
                 ' Rotation is not applied to the pin.
                 If CurrentXMLDoc.GraphDoc.Rotation <> 0 Then
-                    tTrans2.RotateAt(CSng(ISH.ISH2DEngine.Math.Math.RadToDegree(CurrentXMLDoc.GraphDoc.Rotation)), tBase)
+                    tTrans2.RotateAt(CSng(TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(CurrentXMLDoc.GraphDoc.Rotation)), tBase)
                     g.Transform = tTrans2
                 End If
                 ' m_LocationPinNullPos is the pixel in the bitmap that sits on the position,
@@ -345,7 +345,7 @@ Public Class Kamera360ScriptIconHandler
 
                 ' Boundaries merken für sauberes Selektieren
                 Dim tBoundaries = tData.PaletteItemInstance.GetBounds()
-                Dim tBoundsLoc = icon.Document.TransformPoint(ISHPoint.FromPointF(tBoundaries.Location))
+                Dim tBoundsLoc = icon.Document.TransformPoint(TORTERIOPoint.FromPointF(tBoundaries.Location))
                 Dim tWidth = icon.Document.TransformDist2d(tBoundaries.Width)
                 Dim tHeight = icon.Document.TransformDist2d(tBoundaries.Height)
                 tData.Bounds = New RectangleF(tBoundsLoc.X, tBoundsLoc.Y, tWidth, tHeight)
@@ -362,7 +362,7 @@ Public Class Kamera360ScriptIconHandler
     ''' The hit box is centred on the icon in model units. With empty bounds it shrinks to the icon
     ''' point.
     ''' </summary>
-    Public Overrides Function AreaIntersects(area() As ISHPoint, icon As ISHGScriptIcon) As Boolean
+    Public Overrides Function AreaIntersects(area() As TORTERIOPoint, icon As ISHGScriptIcon) As Boolean
         Dim tBoundaries = icon.GetBounds()
         Dim nRect = New ISHRectangle(icon.X, icon.Y, 0, 0)
         If tBoundaries <> RectangleF.Empty Then
@@ -372,7 +372,7 @@ Public Class Kamera360ScriptIconHandler
             nRect.Top = nRect.Bottom + tBoundaries.Height
         End If
 
-        Dim inters = ISH.ISH2DEngine.Math.Math.IntersectionAreaWithArea(area, nRect.ToPointArray)
+        Dim inters = TORTERIO.TORTERIO2DEngine.Math.Math.IntersectionAreaWithArea(area, nRect.ToPointArray)
         Return inters IsNot Nothing AndAlso inters.Count > 0
     End Function
     Public Overrides Sub DeselectMe(icon As ISHGScriptIcon)
@@ -413,22 +413,22 @@ Public Class Kamera360ScriptIconHandler
     ''' The icon and its block instance are moved together so that drawing and hit testing stay in
     ''' step.
     ''' </summary>
-    Public Overrides Sub MoveGripPoint(GripPoint As ISHGGripPoint, Point As ISHGeometrics.ISHPoint, icon As ISHGScriptIcon)
+    Public Overrides Sub MoveGripPoint(GripPoint As ISHGGripPoint, Point As TORTERIOGeometrics.TORTERIOPoint, icon As ISHGScriptIcon)
         'Alle Punkte anfassbar
         icon.X = Point.X
         icon.Y = Point.Y
         If icon.Tag IsNot Nothing Then
             Dim tData = CType(icon.Tag, TagDataGenericScript)
             If tData.PaletteItemInstance IsNot Nothing AndAlso TypeOf tData.PaletteItemInstance Is ISHGBase Then
-                Dim tPoint As ISHPoint = tData.PaletteItemInstance
+                Dim tPoint As TORTERIOPoint = tData.PaletteItemInstance
                 tPoint.X = Point.X
                 tPoint.Y = Point.Y
             End If
         End If
     End Sub
-    Public Overrides Sub MoveGripPointEnd(gripPoint As ISHGGripPoint, point As ISHPoint, icon As ISHGScriptIcon)
+    Public Overrides Sub MoveGripPointEnd(gripPoint As ISHGGripPoint, point As TORTERIOPoint, icon As ISHGScriptIcon)
     End Sub
-    Public Overrides Function PointInObject(Point As ISHPoint, icon As ISHGScriptIcon) As Boolean
+    Public Overrides Function PointInObject(Point As TORTERIOPoint, icon As ISHGScriptIcon) As Boolean
         If icon.Tag IsNot Nothing Then
             Dim tData = CType(icon.Tag, TagDataGenericScript)
             ' Without a block instance the stored bounds rectangle is the whole test, with edges
@@ -453,11 +453,11 @@ Public Class Kamera360ScriptIconHandler
 
         Return False
     End Function
-    Public Overrides Function PointOnObject(Point As ISHPoint, icon As ISHGScriptIcon) As Integer
+    Public Overrides Function PointOnObject(Point As TORTERIOPoint, icon As ISHGScriptIcon) As Integer
         ' -1 means no grip point was hit.
         Return -1 ' kein GripPoint
     End Function
-    Public Overrides Sub PopulateSnapPoint(Point As ISHPoint, icon As ISHGScriptIcon)
+    Public Overrides Sub PopulateSnapPoint(Point As TORTERIOPoint, icon As ISHGScriptIcon)
         ' nicht implementiert
     End Sub
     Public Overrides Sub SelectMe(icon As ISHGScriptIcon, Optional MultiSelect As Boolean = False)
@@ -471,12 +471,12 @@ Public Class Kamera360ScriptIconHandler
                 If icon.FixedScreen Then
                     ' Fixed-screen icons get their grip at the screen point instead of the model
                     ' point.
-                    icon.Document.GripPoints.Add(New ISHGGripPoint(New ISHPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0),
+                    icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0),
                                                                     icon.Document, -1, icon, Not icon.ShowGripPoints),
                                                                     icon.Name & "ICO_" & 0)
                     CType(icon.Document.GripPoints.Item(icon.Name & "ICO_" & 0), ISHGGripPoint).FixedScreen = icon.FixedScreen
                 Else
-                    icon.Document.GripPoints.Add(New ISHGGripPoint(New ISHPoint(icon.X, icon.Y, 0), icon.Document, -1, icon,
+                    icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.X, icon.Y, 0), icon.Document, -1, icon,
                                                                     Not icon.ShowGripPoints), icon.Name & "ICO_" & 0)
                 End If
             End If
@@ -504,7 +504,7 @@ Public Class Kamera360ScriptIconHandler
                 ' The stored rotation is the block's own rotation plus the drawing rotation in
                 ' degrees, so it does not depend on how the view is turned. For example 30 plus a
                 ' drawing rotation of π/2 gives 120. An aborted rotation is not written.
-                FMBelegungLayer.UpdateAPPositionRot(m_ds, tData.PosUid, tData.PaletteItemInstance.Rotation + ISH.ISH2DEngine.Math.Math.RadToDegree(icon.Document.Rotation))
+                FMBelegungLayer.UpdateAPPositionRot(m_ds, tData.PosUid, tData.PaletteItemInstance.Rotation + TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(icon.Document.Rotation))
             End If
         End If
     End Sub

@@ -2,26 +2,26 @@ Imports System.Globalization
 Imports System.IO
 Imports Baudokumentation.Core
 Imports DOX.Framework.Core
-Imports ISH.BLL
-Imports ISH.BLL.Baudoku
-Imports ISH.BLL.Extensions
-Imports ISH.BLL.FMBauDoku
-Imports ISH.BLL.FMBauDoku.Extensions
-Imports ISH.ISH2DEngine
-Imports ISH.ISH2DEngine.ISHDocuments
-Imports ISH.ISH2DEngine.ISHGraphObjects
-Imports ISH.ISH2DEngine.ISHLayers
-Imports ISH.ISHGeometrics
-Imports ISH.PlugInLib
-Imports ISH.XMLStructure
-Imports ISH.XMLStructure.XMLDocument
+Imports TORTERIO.BLL
+Imports TORTERIO.BLL.Baudoku
+Imports TORTERIO.BLL.Extensions
+Imports TORTERIO.BLL.FMBauDoku
+Imports TORTERIO.BLL.FMBauDoku.Extensions
+Imports TORTERIO.TORTERIO2DEngine
+Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOLayers
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.XMLStructure.XMLDocument
 Imports Markup.Core
 
 Public Class MangelScriptIconHandler
   Inherits ISHGScriptIconHandlerBase
 
   '''<remarks>Datasource für den XML-Write-Name DataSourceName</remarks>
-  Private m_ds As ISHDataSource
+  Private m_ds As TORTERIODataSource
 
   Private m_ShowDeleted As Boolean = False
   Private m_ShowClosed As Boolean = False
@@ -79,7 +79,7 @@ Public Class MangelScriptIconHandler
     End Set
   End Property
 
-  Public Sub New(ds As ISHDataSource)
+  Public Sub New(ds As TORTERIODataSource)
     MyBase.New(HandlerName, "Mangelsymboldarsteller")
     m_ds = ds
     ISHGScriptIconManager.RegisterHandler(Me)
@@ -92,14 +92,14 @@ Public Class MangelScriptIconHandler
     m_LocationPins.Add(FMBauDoku.MangelStatus.Neu, My.Resources.Mangel)
   End Sub
 
-  Public Sub OnXmlDocChanged(xmlDoc As XMLDocument.XMLDoc, ds As ISHDataSource, appSpace As ApplicationSpace, dokuInfo As Doku360Info)
+  Public Sub OnXmlDocChanged(xmlDoc As XMLDocument.XMLDoc, ds As TORTERIODataSource, appSpace As ApplicationSpace, dokuInfo As Doku360Info)
     Try
       ' Three extensions are stripped before ".dwf" is added, so "Plan.dwf.abc.xml" becomes
       ' "Plan.dwf.abc", then "Plan.dwf", then "Plan", and finally "Plan.dwf".
       Dim dwf = Path.GetFileNameWithoutExtension(Path.GetFileNameWithoutExtension(Path.GetFileNameWithoutExtension(xmlDoc.XMLPath))) & ".dwf"
       Dim dwg = Path.GetFileNameWithoutExtension(xmlDoc.DWGPath) & ".dwg"
 
-      Dim PosTable = ISH.BLL.FMBauDoku.MangelPosition.SelectPositionsByDwfName(ds, dwf, Me.Name, FMBauDoku.MangelPosRefType.Plan, True)
+      Dim PosTable = TORTERIO.BLL.FMBauDoku.MangelPosition.SelectPositionsByDwfName(ds, dwf, Me.Name, FMBauDoku.MangelPosRefType.Plan, True)
       Dim paletts As New Dictionary(Of String, Markup.Core.PaletteItem)
       'remove all gscripts in GraphObjects, which were added by the scripthandler before
       'also remove the gscripts which are contained in the GeomGroupInstances
@@ -108,7 +108,7 @@ Public Class MangelScriptIconHandler
           XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.
           Cast(Of Object).
           Select(Function(tBase As Object) CType(tBase, ISHGBase)).
-          Where(Function(tBase As ISHGBase) tBase.GraphObjectType = GraphObjectType.GScriptIcon AndAlso
+          Where(Function(tBase As ISHGBase) tBase.GraphObjectType = GraphObjectType.TORTERIOScriptIcon AndAlso
             CType(tBase, ISHGScriptIcon).ScriptHandler.Name = Name).ToArray
 
       ' The matches were copied with ToArray first, so removing from GraphObjects here does not
@@ -119,7 +119,7 @@ Public Class MangelScriptIconHandler
       Next
 
       If Show360InPlan Then
-        Dim pos360Planpunkt = ISH.BLL.FMBauDoku.MangelPosition.SelectPositionsByDwfName(ds, dwf, Me.Name, FMBauDoku.MangelPosRefType.Planpunkt_360, True)
+        Dim pos360Planpunkt = TORTERIO.BLL.FMBauDoku.MangelPosition.SelectPositionsByDwfName(ds, dwf, Me.Name, FMBauDoku.MangelPosRefType.Planpunkt_360, True)
 
         ' If the table or its Rows is Nothing, the comparison yields Nothing, which If treats as
         ' False.
@@ -166,7 +166,7 @@ Public Class MangelScriptIconHandler
             xmlDoc.GraphDoc.GraphObjects.Remove(nodeKey)
           End If
 
-          Dim newGSicon As ISHGScriptIcon = xmlDoc.GraphDoc.AddScriptIcon(nodeKey, New ISHPoint(dwgX, dwgY, dwgZ))
+          Dim newGSicon As ISHGScriptIcon = xmlDoc.GraphDoc.AddScriptIcon(nodeKey, New TORTERIOPoint(dwgX, dwgY, dwgZ))
           newGSicon.ScriptName = Name
 
           ' Passing Nothing for the RectangleF gives RectangleF.Empty, so the bounds stay empty
@@ -194,7 +194,7 @@ Public Class MangelScriptIconHandler
 
           newGSicon.LayerName = Name
 
-          Dim newNode = New ISHGraphNode
+          Dim newNode = New TORTERIOGraphNode
           ' The icon and the node reference each other.
           newGSicon.AttachedObjects = newNode
           newNode.GElement = newGSicon
@@ -217,7 +217,7 @@ Public Class MangelScriptIconHandler
       End If
 
     Catch ex As Exception
-      ISH.LogHandler.ShowError(GetType(MangelScriptIconHandler), "Fehler beim Laden der Positionsdaten.", ex)
+      TORTERIO.LogHandler.ShowError(GetType(MangelScriptIconHandler), "Fehler beim Laden der Positionsdaten.", ex)
     Finally
       xmlDoc.GraphDoc.ResumeAE()
       xmlDoc.ResumeAE()
@@ -249,7 +249,7 @@ Public Class MangelScriptIconHandler
   End Sub
 
 
-  Private Sub SetNodeThemeFieldValues(node As ISHGraphNode, row As DataRow)
+  Private Sub SetNodeThemeFieldValues(node As TORTERIOGraphNode, row As DataRow)
     Dim suspended As Boolean = False
     ' It suspends only if nobody else has, and it resumes only what it suspended itself. A call
     ' from inside OnXmlDocChanged's suspended block therefore does not resume early.
@@ -259,7 +259,7 @@ Public Class MangelScriptIconHandler
       suspended = True
     End If
 
-    Dim tfv As ISHTypeDescriptor = node.ThemeFieldValues
+    Dim tfv As TORTERIOTypeDescriptor = node.ThemeFieldValues
     tfv("MANGEL_TEXT") = row("MANGEL_TEXT").ToString
     tfv("MANGEL_UID") = row("MANGEL_UID").ToString
 
@@ -276,15 +276,15 @@ Public Class MangelScriptIconHandler
         Dim curDoc = XMLDoc.CurrentXMLDoc
         If curDoc IsNot Nothing Then
           ' Icons are keyed by MANGEL_UID, matching nodeKey in OnXmlDocChanged.
-          If curDoc.GraphDoc.GraphObjects.ContainsKey(mangel("MANGEL_UID")) Then
-            Dim scriptIcon = CType(XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Item(mangel("MANGEL_UID")), ISHGScriptIcon)
+          If curDoc.GraphDoc.GraphObjects.ContainsKey(mangel("MANGEL_UID").ToString) Then
+            Dim scriptIcon = CType(XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Item(mangel("MANGEL_UID").ToString), ISHGScriptIcon)
 
             If TypeOf scriptIcon.Tag Is TagDataMangelScript Then
-              Dim positions = ISH.BLL.FMBauDoku.MangelPosition.SelectPosition(m_ds, curDoc.XMLPath, mangel("MANGEL_UID"), FMBauDoku.MangelPosRefType.Plan, False)
+              Dim positions = TORTERIO.BLL.FMBauDoku.MangelPosition.SelectPosition(m_ds, curDoc.XMLPath, mangel("MANGEL_UID"), FMBauDoku.MangelPosRefType.Plan, False)
               ' If SelectPosition returns no rows, Rows(0) throws and the catch below logs the
               ' error.
               CType(scriptIcon.Tag, TagDataMangelScript).Row = positions.Rows(0)
-              SetNodeThemeFieldValues(CType(scriptIcon.AttachedObjects, ISHGraphNode), positions.Rows(0))
+              SetNodeThemeFieldValues(CType(scriptIcon.AttachedObjects, TORTERIOGraphNode), positions.Rows(0))
               scriptIcon.X = CDbl(positions.Rows(0)("X"))
               scriptIcon.Y = CDbl(positions.Rows(0)("Y"))
 
@@ -298,7 +298,7 @@ Public Class MangelScriptIconHandler
         End If
       End If
     Catch ex As Exception
-      ISH.LogHandler.LogError(GetType(MangelScriptIconHandler), "Error in handling CommandExecuted.", ex)
+      TORTERIO.LogHandler.LogError(GetType(MangelScriptIconHandler), "Error in handling CommandExecuted.", ex)
     End Try
   End Sub
 
@@ -375,7 +375,7 @@ Public Class MangelScriptIconHandler
 
           If XMLDoc.CurrentXMLDoc.GraphDoc.Rotation <> 0 Then
             ' The document rotation is in radians, while Matrix.RotateAt expects degrees.
-            currentTransform.RotateAt(CSng(ISH.ISH2DEngine.Math.Math.RadToDegree(XMLDoc.CurrentXMLDoc.GraphDoc.Rotation)), basePoint)
+            currentTransform.RotateAt(CSng(TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(XMLDoc.CurrentXMLDoc.GraphDoc.Rotation)), basePoint)
             g.Transform = currentTransform
           End If
 
@@ -419,14 +419,14 @@ Public Class MangelScriptIconHandler
           ' Later draws reuse it, including its rotation and scale.
           If TagData.PaletteItemInstance Is Nothing Then
             Dim itemTemplate As ISHGGroupInstance = CType(TagData.PaletteItem.Item, ISHGGroupInstance)
-            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, CType(icon, ISHPoint))
+            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, CType(icon, TORTERIOPoint))
             groupInstance = TagData.PaletteItemInstance
             groupInstance.ScaleX = itemTemplate.ScaleX
             groupInstance.ScaleY = itemTemplate.ScaleY
 
 
             ' The group rotation is set in degrees and negated against the document rotation.
-            groupInstance.Rotation = -ISH.ISH2DEngine.Math.Math.RadToDegree(icon.Document.Rotation)
+            groupInstance.Rotation = -TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(icon.Document.Rotation)
 
             groupInstance.Document = icon.Document
           Else
@@ -440,7 +440,7 @@ Public Class MangelScriptIconHandler
           groupInstance.Draw(g)
 
           Dim tmpRec As RectangleF = groupInstance.GetBounds
-          Dim topLeft As PointF = icon.Document.TransformPoint(ISHPoint.FromPointF(tmpRec.Location))
+          Dim topLeft As PointF = icon.Document.TransformPoint(TORTERIOPoint.FromPointF(tmpRec.Location))
 
           Dim width As Double = icon.Document.TransformDist2d(tmpRec.Width)
           Dim height As Double = icon.Document.TransformDist2d(tmpRec.Height)
@@ -451,7 +451,7 @@ Public Class MangelScriptIconHandler
 
 
     Catch ex As Exception
-      ISH.LogHandler.LogError(GetType(MangelScriptIconHandler), "Error in drawing tree symbol.", ex)
+      TORTERIO.LogHandler.LogError(GetType(MangelScriptIconHandler), "Error in drawing tree symbol.", ex)
     End Try
   End Sub
 
@@ -461,7 +461,7 @@ Public Class MangelScriptIconHandler
     g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
   End Sub
 
-  Public Overrides Function AreaIntersects(area As ISHPoint(), icon As ISHGScriptIcon) As Boolean
+  Public Overrides Function AreaIntersects(area As TORTERIOPoint(), icon As ISHGScriptIcon) As Boolean
     Dim bounds As RectangleF = icon.GetBounds
     ' The rectangle is centred on the icon point with the size of the bounds. Empty bounds leave
     ' a zero-size rectangle at the point.
@@ -474,7 +474,7 @@ Public Class MangelScriptIconHandler
       myBounds.Top = myBounds.Bottom + bounds.Height
     End If
 
-    Dim inters As List(Of ISHPoint) = ISH.ISH2DEngine.Math.Math.IntersectionAreaWithArea(area, myBounds.ToPointArray)
+    Dim inters As List(Of TORTERIOPoint) = TORTERIO.TORTERIO2DEngine.Math.Math.IntersectionAreaWithArea(area, myBounds.ToPointArray)
     If inters IsNot Nothing AndAlso inters.Count > 0 Then
       Return True
     End If
@@ -515,11 +515,11 @@ Public Class MangelScriptIconHandler
     Return Nothing
   End Function
 
-  Public Overrides Sub MoveGripPoint(GripPoint As ISHGGripPoint, Point As ISHPoint, icon As ISHGScriptIcon)
+  Public Overrides Sub MoveGripPoint(GripPoint As ISHGGripPoint, Point As TORTERIOPoint, icon As ISHGScriptIcon)
 
   End Sub
 
-  Public Overrides Function PointInObject(Point As ISHPoint, icon As ISHGScriptIcon) As Boolean
+  Public Overrides Function PointInObject(Point As TORTERIOPoint, icon As ISHGScriptIcon) As Boolean
     Dim TagData As TagDataMangelScript = icon.Tag
 
     If TagData IsNot Nothing Then
@@ -546,12 +546,12 @@ Public Class MangelScriptIconHandler
     Return False
   End Function
 
-  Public Overrides Function PointOnObject(Point As ISHPoint, icon As ISHGScriptIcon) As Integer
+  Public Overrides Function PointOnObject(Point As TORTERIOPoint, icon As ISHGScriptIcon) As Integer
     'Nur wichtig für Draglinien!
     Return -1
   End Function
 
-  Public Overrides Sub PopulateSnapPoint(Point As ISHPoint, icon As ISHGScriptIcon)
+  Public Overrides Sub PopulateSnapPoint(Point As TORTERIOPoint, icon As ISHGScriptIcon)
 
   End Sub
 
@@ -568,11 +568,11 @@ Public Class MangelScriptIconHandler
 
       If icon.ShowGripPoints Then
         If CType(icon, ISHGBase).FixedScreen Then
-          icon.Document.GripPoints.Add(New ISHGGripPoint(New ISHPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), CType(icon, ISHGBase).Document,
+          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), CType(icon, ISHGBase).Document,
                                                          -1, icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
           CType(icon.Document.GripPoints.Item(CType(icon, ISHGBase).Name + "ICO_" + CStr(0)), ISHGGripPoint).FixedScreen = CType(icon, ISHGBase).FixedScreen
         Else
-          icon.Document.GripPoints.Add(New ISHGGripPoint(New ISHPoint(icon.X, icon.Y, 0),
+          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.X, icon.Y, 0),
                                                          CType(icon, ISHGBase).Document, -1,
                                                          icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
         End If
@@ -598,7 +598,7 @@ Public Class MangelScriptIconHandler
 
   End Sub
 
-  Public Overrides Sub MoveGripPointEnd(GripPoint As ISHGGripPoint, Point As ISHPoint, icon As ISHGScriptIcon)
+  Public Overrides Sub MoveGripPointEnd(GripPoint As ISHGGripPoint, Point As TORTERIOPoint, icon As ISHGScriptIcon)
 
   End Sub
 

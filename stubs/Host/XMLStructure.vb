@@ -1,0 +1,97 @@
+' Stands in for the host's plan structure: the data source (the host database as an in-memory DataSet
+' whose tables the BLL reads and writes), the open plan documents and their themes.
+Namespace TORTERIO.XMLStructure
+    ''' <summary>The host database: a DataSet holding the tables below; a test or the start example fills them.</summary>
+    Public Class TORTERIODataSource
+        Private Shared ReadOnly Schema As String() = {
+            "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT",
+            "BAUDOK_MANGEL_POS POS_UID:Guid MANGEL_UID:Guid REF_TYPE:Int32 DWF_NAME X:Double Y:Double Z:Double=0 Z_REL:Double",
+            "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True",
+            "BAUDOK_LOOKUP UID TEXT",
+            "FIRMA FIRMA_ID NAME",
+            "DOX_ELEMENT GUID",
+            "DOX_POSITION POS_UID:Guid ELEMENT_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID",
+            "DOX_SYMB_REPRESENTATION APPSPACE_UID:Guid USER_ID:Int32 REPRESENTATION:Int32"}
+
+        Public ReadOnly Property DataSet As New DataSet("TORTERIO")
+
+        ''' <summary>Makes the tables; a column is written NAME[:Type][=default], String when no type is given.</summary>
+        Public Sub New()
+            For Each tableDef In Schema
+                Dim parts = tableDef.Split(" "c)
+                Dim t = DataSet.Tables.Add(parts(0))
+                For Each colDef In parts.Skip(1)
+                    Dim nameType = colDef.Split("="c)(0).Split(":"c)
+                    Dim col = t.Columns.Add(nameType(0), Type.GetType("System." & If(nameType.Length > 1, nameType(1), "String")))
+                    If colDef.Contains("=") Then col.DefaultValue = Convert.ChangeType(colDef.Split("="c)(1), col.DataType)
+                Next
+            Next
+        End Sub
+
+        ''' <summary>The rows of a table whose columns equal the given values (pairs of column and value; strings ignore case).</summary>
+        Friend Function Rows(table As String, ParamArray columnValues As Object()) As DataRow()
+            Return DataSet.Tables(table).Rows.Cast(Of DataRow).Where(
+                Function(r) Enumerable.Range(0, columnValues.Length \ 2).All(
+                    Function(i) If(TypeOf columnValues(2 * i + 1) Is String,
+                                   String.Equals(r(columnValues(2 * i)).ToString, columnValues(2 * i + 1), StringComparison.OrdinalIgnoreCase),
+                                   r(columnValues(2 * i)).Equals(columnValues(2 * i + 1))))).ToArray
+        End Function
+
+        ''' <summary>A new table with the given table's columns, holding copies of the rows.</summary>
+        Friend Function ToTable(table As String, rows As IEnumerable(Of DataRow)) As DataTable
+            Dim result = DataSet.Tables(table).Clone
+            For Each r In rows
+                result.ImportRow(r)
+            Next
+            Return result
+        End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.XMLStructure.XMLDocument
+    ''' <summary>An open plan: its files, graph document and themes. The host sets the current and main plan.</summary>
+    Public Class XMLDoc
+        Inherits TORTERIO2DEngine.AESuspendable
+        Public Shared Property CurrentXMLDoc As XMLDoc
+        Public Shared Property MainXMLDoc As XMLDoc
+
+        Public Property XMLPath As String
+        Public Property DWGPath As String
+        Public Property IsViewportAviable As Boolean
+        Public ReadOnly Property GraphDoc As New TORTERIO2DEngine.TORTERIODocuments.ISHGDocument
+        Public ReadOnly Property Themes As New TORTERIOCollections.TORTERIOHashArrayList
+    End Class
+End Namespace
+
+Namespace TORTERIO.XMLStructure
+    ''' <summary>A theme: named data fields shown for graph objects.</summary>
+    Public Class ISHTheme
+        Public Enum ThemeFieldCols
+            Name
+            DisplayName
+            TypeInt
+        End Enum
+
+        Public Enum ThemeFieldDataTyp
+            VarChar
+        End Enum
+
+        Public ReadOnly Property ThemeName As String
+        Public ReadOnly Property FieldTable As New DataTable("Fields")
+
+        Public Sub New(name As String)
+            ThemeName = name
+            FieldTable.Columns.Add("Name")
+            FieldTable.Columns.Add("DisplayName")
+            FieldTable.Columns.Add("TypeInt", GetType(Integer))
+        End Sub
+
+        Public Function GetField(name As String) As DataRow
+            Return FieldTable.Rows.Cast(Of DataRow).FirstOrDefault(Function(r) r(ThemeFieldCols.Name).ToString = name)
+        End Function
+
+        Public Sub AddField(row As DataRow)
+            FieldTable.Rows.Add(row)
+        End Sub
+    End Class
+End Namespace
