@@ -869,7 +869,7 @@ Public MustInherit Class BauBase
         Dim rkvId As String = FMBauDoku.GetNextRkvId(XMLDoc.CurrentXMLDoc, base, m_Is360)
         m_AddedSymbol.RKVId = rkvId
 
-        Dim tdfv = CType(m_AddedSymbol.AttachedObjects, TORTERIOGraphNode).ThemeFieldValColl
+        Dim tdfv = CType(m_AddedSymbol.AttachedObjects, TORTERIOGraphNode).ThemeFieldValues
         tdfv("INFO") = rkvId
         tdfv("BEZEICHNUNG") = "Foto"
         ' The label is the last three characters of the RKV ID. For example, an ID ending in 017

@@ -1,10 +1,10 @@
-Imports ISH.BLL
+Imports TORTERIO.BLL
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Unity
-Imports ISH.Wpf.Common
-Imports ISH.PlugInLib
-Imports ISH.XMLStructure
-Imports ISH.LogHandler
+Imports TORTERIO.Wpf.Common
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.LogHandler
 Imports DOX.Framework.Core
 Imports DOX.[Module].Common
 Imports Microsoft.Win32
@@ -38,9 +38,9 @@ Public Class DrawingRefMangelViewModel
 	Private m_SelectedDrawingRef As DataRowView
 	Private m_SelectedDrawingRefs As IList
 	Private m_SelectedElement As DataRowView
-	Private m_ds As ISHDataSource
+	Private m_ds As TORTERIODataSource
 	Private m_SelectPosUid As Guid
-	Private m_SecPolicy As LROOESecurityPolicy
+	Private m_SecPolicy As DRARALIOSecurityPolicy
 	Public Property QuickOpenItems As List(Of DataRowView)
 	Public Property OpenDrawingRefCommand As DelegateCommand(Of Object)
 	Public Property DeleteDrawingRefCommand As DelegateCommand(Of Object)
@@ -110,11 +110,11 @@ Public Class DrawingRefMangelViewModel
 		End Set
 	End Property
 
-    Public Sub New(ds As ISHDataSource, pm As PlugInManager)
+    Public Sub New(ds As TORTERIODataSource, pm As PlugInManager)
         m_ds = ds
         m_PluginManager = pm
         ' The policy is fetched once here. AllowWrite is read on every CanExecute check.
-        m_SecPolicy = LROOESecurityProvider.GetInheritedSecPolicy("Baudokumentation")
+        m_SecPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("Baudokumentation")
         OpenDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnOpenDrawingReg, AddressOf OnCanOpenDrawingReg)
         DeleteDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnDeleteDrawingRef, AddressOf OnCanDeleteDrawingRef)
     End Sub
@@ -266,7 +266,7 @@ Public Class DrawingRefMangelViewModel
             If tDrawRef IsNot Nothing Then
                 ' DoEvents is called around the open call so pending Windows messages are pumped
                 ' before the drawing's graph objects are used.
-                ISH.SessionService.Set("Baudokumentation", "RKVView_ViewerDoc_Foreground", 1)
+                TORTERIO.SessionService.Set("Baudokumentation", "RKVView_ViewerDoc_Foreground", 1)
                 System.Windows.Forms.Application.DoEvents()
                 m_PluginManager.OpenDrawingWaitForNew(CStr(tDrawRef("DWF_NAME")))
                 System.Windows.Forms.Application.DoEvents()
@@ -285,14 +285,14 @@ Public Class DrawingRefMangelViewModel
                 Dim tParam As DataRowView = Nothing
                 ' Without a loaded graph document, nothing is selected, the three ids stay
                 ' Nothing, and no zoom happens.
-                If ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc IsNot Nothing Then
-                    ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
+                If TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc IsNot Nothing Then
+                    TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
                     ' Every selection made by the loop below sits between Begin and
                     ' EndSelectTransaction.
-                    ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.BeginSelectTransaction()
+                    TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.BeginSelectTransaction()
                     If m_SelectedDrawingRefs IsNot Nothing AndAlso m_SelectedDrawingRefs.Count > 0 Then
                         Dim tCount As Integer = 0
-                        For Each go As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase In CType(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects, ArrayList)
+                        For Each go As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In CType(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects, ArrayList)
                             For Each drawRef As DataRowView In m_SelectedDrawingRefs
                                 If drawRef("RKV_ID").ToString() <> String.Empty Then
                                     If go.RKVId = drawRef("RKV_ID").ToString() Then
@@ -367,7 +367,7 @@ Public Class DrawingRefMangelViewModel
                             End If
                         Next
                     End If
-                    ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.EndSelectTransaction()
+                    TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.EndSelectTransaction()
                 End If
                 ' The zoom prefers RKV_ID, then HID, then HANDLE. The target id comes from
                 ' tDrawRef, not from the reference that matched.

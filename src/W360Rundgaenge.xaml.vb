@@ -1,5 +1,5 @@
 Imports System.Windows
-Imports ISH.Wpf.Controls
+Imports TORTERIO.Wpf.Controls
 
 ''' <summary>
 ''' Window that lists 360° tours from the database and from the local export folder, merged into one
@@ -17,7 +17,7 @@ Public Class W360Rundgaenge
 	''' Enthält die Informtionen zu den Kameras der 360°-Dokumentation
 	''' </summary>
 	Private m_dtCams As DataView
-	Private m_ds As ISH.XMLStructure.ISHDataSource
+	Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
 	''' <summary>
 	''' Shared across all instances of this window. A second window opened while a template download
 	''' is running does not ask about the update again.
@@ -32,21 +32,21 @@ Public Class W360Rundgaenge
 	''' <summary>
 	''' Enthält die Informationen zur 360°-Dokumentation
 	''' </summary>
-	Private m_Doku360Info As ISH.BLL.Doku360Info
-	Private m_TaskCreateRG As ISH.BLL.TaskHelper(Of Object)
+	Private m_Doku360Info As TORTERIO.BLL.Doku360Info
+	Private m_TaskCreateRG As TORTERIO.BLL.TaskHelper(Of Object)
 
 	''' <summary>
 	''' Enthält die Informtionen des Tasks, der die Vorlage für die 360°-Dokumentation herunterlädt
 	''' </summary>
-	Private m_TaskDownloadUpdate As ISH.BLL.TaskHelper(Of Object)
+	Private m_TaskDownloadUpdate As TORTERIO.BLL.TaskHelper(Of Object)
 
-	Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal doku360Info As ISH.BLL.Doku360Info)
+	Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal doku360Info As TORTERIO.BLL.Doku360Info)
 
 		' This call is required by the designer.
 		InitializeComponent()
 
 		' Add any initialization after the InitializeComponent() call.
-		If ISH.PropertyService.Get("RKVView.Costumer").ToLower = "jalrinix" Then
+		If TORTERIO.PropertyService.Get("RKVView.Costumer").ToLower = "jalrinix" Then
 			' The intern and extern export entries, which copy to fixed network shares, are only
 			' shown when the customer property matches the compared value in lower case.
 			Me.btExportInt.Visibility = Windows.Visibility.Visible
@@ -65,9 +65,9 @@ Public Class W360Rundgaenge
 		' Merges database tours with folders under the export directory. Each subfolder is treated
 		' as one tour, and a folder that matches no database row gets its own row.
 		Try
-			Dim dt = ISH.BLL.FMBauDoku.Get360Dokus(m_ds, chkShowDeleted.IsChecked.Value)
+			Dim dt = TORTERIO.BLL.FMBauDoku.Get360Dokus(m_ds, chkShowDeleted.IsChecked.Value)
 			If (dt IsNot Nothing) Then
-				Dim tp = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
+				Dim tp = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
 				' Columns are only added when the database table does not already have them.
 				' ADO.NET fills existing rows with the DefaultValue, so every database row starts
 				' with IsInDB True and IsOnDisk, IsOutOfDate and IsInCloud False.
@@ -101,7 +101,7 @@ Public Class W360Rundgaenge
 							Dim rowUid As System.Guid = Guid.Empty
 							Dim cloudUrlPath As String = IO.Path.Combine(p, "CloudURL.txt")
 							Dim jsonPath As String = IO.Path.Combine(tpPkg, "Doku360Info.json")
-							Dim tDoku360 As ISH.BLL.Doku360Info = Nothing
+							Dim tDoku360 As TORTERIO.BLL.Doku360Info = Nothing
 							Dim tCloudUrl As String = String.Empty
 							' Link text shown in the Cloud column when a local CloudURL.txt
 							' supplies the URL.
@@ -118,7 +118,7 @@ Public Class W360Rundgaenge
 								Try
 									tDoku360 = Baudokumentation.Core.Dokumentation360.ReaDoku360InfoJson(jsonPath)
 								Catch ex As Exception
-									ISH.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der Informationen zur Dokumentation." & vbCrLf & """" & jsonPath & """", ex)
+									TORTERIO.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der Informationen zur Dokumentation." & vbCrLf & """" & jsonPath & """", ex)
 									tDoku360 = Nothing
 								End Try
 							End If
@@ -146,7 +146,7 @@ Public Class W360Rundgaenge
 										' The export on disk is out of date when its stored change
 										' date is older than the database change date. Both are
 										' compared as X14 values.
-										If (ISH.BLL.FMCommon.ToX14Date(tDoku360.CHDAT) < ISH.BLL.FMCommon.ToX14Date(CDate(tRow("CHDAT")))) Then
+										If (TORTERIO.BLL.FMCommon.ToX14Date(tDoku360.CHDAT) < TORTERIO.BLL.FMCommon.ToX14Date(CDate(tRow("CHDAT")))) Then
 											tRow("IsOutOfDate") = 1
 										End If
 									Next
@@ -201,7 +201,7 @@ Public Class W360Rundgaenge
 				dgCams.ItemsSource = Nothing
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der 360° Foto Dokumentationen.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der 360° Foto Dokumentationen.", ex)
 		End Try
 	End Sub
 
@@ -240,14 +240,14 @@ Public Class W360Rundgaenge
 		Try
 			New360Dokumentation()
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
 	Private Sub New360Dokumentation()
 		Try
 			If (m_Doku360Info Is Nothing) Then
-				m_Doku360Info = New ISH.BLL.Doku360Info
+				m_Doku360Info = New TORTERIO.BLL.Doku360Info
 			End If
 			' A copy is edited so the defaults in m_Doku360Info stay unchanged when the dialog is
 			' cancelled or the export changes the object.
@@ -255,30 +255,30 @@ Public Class W360Rundgaenge
 			doku360Info.ShowInfoPointsInPlan = True
 			Edit360Dokumentation(doku360Info)
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
 	Private Sub Edit360Dokumentation(ByVal dokuUid As Guid, Optional onlyUpdate As Boolean = False)
 		Try
-			Dim doku360Info = ISH.BLL.FMBauDoku.GetDoku360Info(m_ds, dokuUid)
+			Dim doku360Info = TORTERIO.BLL.FMBauDoku.GetDoku360Info(m_ds, dokuUid)
 			Edit360Dokumentation(doku360Info, onlyUpdate)
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
-	Private Sub Edit360Dokumentation(ByVal dokuInfo As ISH.BLL.Doku360Info, Optional onlyUpdate As Boolean = False)
+	Private Sub Edit360Dokumentation(ByVal dokuInfo As TORTERIO.BLL.Doku360Info, Optional onlyUpdate As Boolean = False)
 		Try
 			If (dokuInfo IsNot Nothing) Then
 
-				Dim tp = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
+				Dim tp = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
 				Dim doExport As Boolean = False
 
 				' Opens the tour's drawing first. Export later reads its paths from the current
 				' XML document, so the tour must be rebuilt against its own drawing.
 				If (dokuInfo.DWFPath <> String.Empty AndAlso dokuInfo.DWFName <> String.Empty) Then
-					ISH.PlugInLib.PlugInManager.Instance.OpenDrawingWaitForNew(IO.Path.Combine(dokuInfo.DWFPath, dokuInfo.DWFName))
+					TORTERIO.PlugInLib.PlugInManager.Instance.OpenDrawingWaitForNew(IO.Path.Combine(dokuInfo.DWFPath, dokuInfo.DWFName))
 				End If
 
 				' Rebuild mode skips the dialog. It reloads the cameras through GetDokuCams and
@@ -327,29 +327,29 @@ Public Class W360Rundgaenge
 				MsgBox("Die 360°-Dokumentation konnte nicht gefunden werden!", MsgBoxStyle.Exclamation, "360° Dokumentation...")
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
-	Private Sub Export(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal doku360Info As ISH.BLL.Doku360Info)
+	Private Sub Export(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal doku360Info As TORTERIO.BLL.Doku360Info)
 		' Workaround, to use in lambda functions
-		Dim tpProgress As ISH.WProgress = Nothing
+		Dim tpProgress As TORTERIO.WProgress = Nothing
 		Try
 			If (doku360Info IsNot Nothing) Then
 				' Cams being Nothing makes the comparison Nothing, which counts as false, so the
 				' no-cameras message is shown.
 				If (doku360Info.Cams?.Count > 0) Then
-					Dim tpTemplate As String = ISH.PlugInLib.PlugInManager.BaudokuTemplatePath
-					Dim tp = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
+					Dim tpTemplate As String = TORTERIO.PlugInLib.PlugInManager.BaudokuTemplatePath
+					Dim tp = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
 					Dim tpExport As String = IO.Path.Combine(tp, doku360Info.Name)
 
-					tpProgress = ISH.WProgress.ShowProgress("Die 360°-Dokumentation wird erstellt.")
+					tpProgress = TORTERIO.WProgress.ShowProgress("Die 360°-Dokumentation wird erstellt.")
 
 					' Only the first returned ID is used, and only when it is not empty.
-					Dim liegIds = ISH.BLL.Common.ObjectKeyProvider.GetLiegIds_FromROOMs_Arr()
+					Dim liegIds = TORTERIO.BLL.Common.ObjectKeyProvider.GetLiegIds_FromROOMs_Arr()
 
 					If (String.IsNullOrWhiteSpace(doku360Info.Name)) Then
-						doku360Info.Name = "Doku_" & ISH.BLL.FMCommon.ToX14Date(Date.Now)
+						doku360Info.Name = "Doku_" & TORTERIO.BLL.FMCommon.ToX14Date(Date.Now)
 					End If
 					If (liegIds IsNot Nothing AndAlso liegIds.Length > 0) Then
 						If (liegIds(0) <> String.Empty) Then
@@ -365,7 +365,7 @@ Public Class W360Rundgaenge
 								IO.Directory.Delete(tpExport, True)
 							Catch ex As Exception
 								Dim iEx = New Exception("Der Ordner """ & tpExport & """ konnte nicht gelöscht werden.", ex)
-								ISH.LogHandler.ShowError(GetType(BaudokMain), "Der Ordner """ & tpExport & """ konnte nicht gelöscht werden.", iEx)
+								TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Der Ordner """ & tpExport & """ konnte nicht gelöscht werden.", iEx)
 								Throw iEx
 							End Try
 						Else
@@ -376,20 +376,20 @@ Public Class W360Rundgaenge
 
 					' The drawing and DWG paths always come from the currently open document, not
 					' from the stored tour.
-					Dim XDoc = ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc
+					Dim XDoc = TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc
 					doku360Info.DWFPath = IO.Path.GetDirectoryName(XDoc.XMLPath)
-					doku360Info.DWFName = ISH.BLL.FMBauDoku.MangelPosition.DwfFileNameFromPath(XDoc.XMLPath)
+					doku360Info.DWFName = TORTERIO.BLL.FMBauDoku.MangelPosition.DwfFileNameFromPath(XDoc.XMLPath)
 					doku360Info.DWGPath = IO.Path.GetDirectoryName(XDoc.DWGPath)
-					doku360Info.DWGName = ISH.BLL.FMBauDoku.MangelPosition.DwgFileNameFromPath(XDoc.DWGPath)
+					doku360Info.DWGName = TORTERIO.BLL.FMBauDoku.MangelPosition.DwgFileNameFromPath(XDoc.DWGPath)
 
 					' The database record is written before the files are exported. The returned
 					' UID is set on the info so the exported json carries it.
-					Dim dokUid = ISH.BLL.FMBauDoku.InsertUpdate360Dokumentation(m_ds, doku360Info)
+					Dim dokUid = TORTERIO.BLL.FMBauDoku.InsertUpdate360Dokumentation(m_ds, doku360Info)
 					doku360Info.UID = dokUid
 
 					' Files are written on a background task. The continuation reloads the list,
 					' closes the progress window and offers to start the tour.
-					m_TaskCreateRG = ISH.BLL.TaskHelper(Of Object).Create(
+					m_TaskCreateRG = TORTERIO.BLL.TaskHelper(Of Object).Create(
 					Function(token As Threading.CancellationToken)
 						Dim export360 As New Baudokumentation.Core.Export360(tpTemplate, tpExport, doku360Info)
 						export360.ExportDoku(ds)
@@ -418,7 +418,7 @@ Public Class W360Rundgaenge
 				MsgBox("Die 360°-Dokumentation konnte nicht gefunden werden!", MsgBoxStyle.Exclamation, "360° Dokumentation...")
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 			If (tpProgress IsNot Nothing) Then
 				tpProgress.Close()
 			End If
@@ -429,7 +429,7 @@ Public Class W360Rundgaenge
 		Try
 			CopyExportToFolder(False, False)
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -437,25 +437,25 @@ Public Class W360Rundgaenge
 		Try
 			CopyExportToFolder(False, False, "\\fileserver.example\dfs\app\rkvweb\intern")
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 	Private Sub btnFileExportExtern_Click(sender As Object, e As RoutedEventArgs)
 		Try
 			CopyExportToFolder(False, False, "\\fileserver.example\dfs\app\rkvweb\extern")
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 	Private Sub btnFileExportWeb_Click(sender As Object, e As RoutedEventArgs)
 		Try
 			CopyExportToFolder(True, True)
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Exportieren der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 	Private Shared m_LastExport As String
-	Private m_TaskFileExport As ISH.BLL.TaskHelper(Of Object)
+	Private m_TaskFileExport As TORTERIO.BLL.TaskHelper(Of Object)
 	''' <summary>
 	''' onlyCopyPackageNW copies just the package.nw subfolder, which is what the web export needs.
 	''' renameToUID adds a further subfolder named UID_Name.
@@ -487,9 +487,9 @@ Public Class W360Rundgaenge
 			End If
 
 
-			Dim tpProgress = ISH.WProgress.ShowProgress("Die 360°-Dokumentation wird exportiert.")
+			Dim tpProgress = TORTERIO.WProgress.ShowProgress("Die 360°-Dokumentation wird exportiert.")
 
-			m_TaskFileExport = ISH.BLL.TaskHelper(Of Object).Create(
+			m_TaskFileExport = TORTERIO.BLL.TaskHelper(Of Object).Create(
 				Function(token As Threading.CancellationToken)
 					' Overwrite is True, so an earlier export at the same destination is
 					' overwritten file by file.
@@ -511,7 +511,7 @@ Public Class W360Rundgaenge
 
 	End Sub
 
-	Private m_TaskCloudExport As ISH.BLL.TaskHelper(Of Object)
+	Private m_TaskCloudExport As TORTERIO.BLL.TaskHelper(Of Object)
 	Private Sub btnCloudExport_Click(sender As Object, e As RoutedEventArgs)
 		Try
 			If (dgCams.SelectedItem IsNot Nothing AndAlso TypeOf (dgCams.SelectedItem) Is DataRowView) Then
@@ -522,14 +522,14 @@ Public Class W360Rundgaenge
 				Dim dokuCloudUrl As String = String.Empty
 				If (Not String.IsNullOrWhiteSpace(dokuPath)) Then
 					If Not CloudServices.CloudServices.CurrentUser Is Nothing Then
-						Dim tpProgress = ISH.WProgress.ShowProgress("Die 360°-Dokumentation wird in die Cloud exportiert.")
+						Dim tpProgress = TORTERIO.WProgress.ShowProgress("Die 360°-Dokumentation wird in die Cloud exportiert.")
 						' uploadResult stays -1 unless the upload returns an ID. error_ codes are
 						' 1 for a failed login, 2 for a missing zip and -10 for an oversized zip
 						' whose message is already shown. 0 covers anything else, including caught
 						' exceptions, and leads to the generic upload error.
 						Dim uploadResult = -1
 						Dim error_ = 0
-						m_TaskCloudExport = ISH.BLL.TaskHelper(Of Object).Create(
+						m_TaskCloudExport = TORTERIO.BLL.TaskHelper(Of Object).Create(
 							Function(token As Threading.CancellationToken)
 								Try
 									Dim url = CloudServices.CloudServices.CurrentUser.URL
@@ -563,7 +563,7 @@ Public Class W360Rundgaenge
 													' logged.
 													IO.File.Delete(tpPackageNwZip)
 												Catch ex As Exception
-													ISH.LogHandler.LogError(GetType(BaudokMain), "Fehler beim Löschen der hochgeladenen 360° Dokumentations ZIP Datei", ex)
+													TORTERIO.LogHandler.LogError(GetType(BaudokMain), "Fehler beim Löschen der hochgeladenen 360° Dokumentations ZIP Datei", ex)
 												End Try
 
 												If (uploadResult > 0) Then
@@ -579,7 +579,7 @@ Public Class W360Rundgaenge
 													' The public link is the base, then "360FotoDoku/",
 													' then the keyword returned for the uploaded
 													' document, then "/start.htm".
-													dokuCloudUrl = ISH.PropertyService.Get(Of String)("RKVView.Baudokumentation.360DokuChangeUrl", changeDir) & "360FotoDoku/" & doc.Schlagwoerter2 & "/start.htm"
+													dokuCloudUrl = TORTERIO.PropertyService.Get(Of String)("RKVView.Baudokumentation.360DokuChangeUrl", changeDir) & "360FotoDoku/" & doc.Schlagwoerter2 & "/start.htm"
 													IO.File.WriteAllText(IO.Path.Combine(dokuPath, "CloudURL.txt"), dokuCloudUrl)
 												End If
 											Else
@@ -595,7 +595,7 @@ Public Class W360Rundgaenge
 								Catch ex As Exception
 									' Exceptions are only logged here. The continuation then
 									' reports the generic upload error, because error_ is still 0.
-									ISH.LogHandler.LogError(GetType(BaudokMain), "Fehler beim Hochladen der 360°-Dokumentation.", ex)
+									TORTERIO.LogHandler.LogError(GetType(BaudokMain), "Fehler beim Hochladen der 360°-Dokumentation.", ex)
 								End Try
 								Return Nothing
 							End Function,
@@ -605,22 +605,22 @@ Public Class W360Rundgaenge
 									' The URL is stored in the database only after a successful
 									' upload. CloudURL.txt has already been written next to the
 									' export.
-									ISH.BLL.FMBauDoku.Set360DokumentationtCloudUrl(m_ds, dokuUid, dokuCloudUrl)
+									TORTERIO.BLL.FMBauDoku.Set360DokumentationtCloudUrl(m_ds, dokuUid, dokuCloudUrl)
 									Load360Dokus()
 									MsgBox("Die 360°-Dokumentation wurde erfolgreich in die Cloud exportiert!", MsgBoxStyle.Information, "360° Dokumentation...")
 								Else
 									If (error_ = 1) Then
-										ISH.LogHandler.ShowError(GetType(BaudokMain), "Es konnte keine Verbindung zu den CloudServices hergestellt werden, überprüfen Sie Ihre Einstellungen!", Nothing)
+										TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Es konnte keine Verbindung zu den CloudServices hergestellt werden, überprüfen Sie Ihre Einstellungen!", Nothing)
 									ElseIf (error_ = 2) Then
-										ISH.LogHandler.ShowError(GetType(BaudokMain), "Die 360°-Dokumentation konnte nicht gefunden werden!", Nothing)
+										TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Die 360°-Dokumentation konnte nicht gefunden werden!", Nothing)
 									ElseIf (error_ <> -10) Then
-										ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Hochladen des Dokuments", Nothing)
+										TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Hochladen des Dokuments", Nothing)
 									End If
 								End If
 								Return Nothing
 							End Function)
 					Else
-						ISH.LogHandler.ShowError(GetType(BaudokMain), "Es konnte keine Verbindung zu den CloudServices hergestellt werden, überprüfen Sie Ihre Einstellungen!", Nothing)
+						TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Es konnte keine Verbindung zu den CloudServices hergestellt werden, überprüfen Sie Ihre Einstellungen!", Nothing)
 					End If
 				Else
 					MsgBox("Es wurde keine 360°-Dokumentation ausgewählt", MsgBoxStyle.Exclamation, "360° Dokumentation...")
@@ -628,7 +628,7 @@ Public Class W360Rundgaenge
 			End If
 
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Hochladen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Hochladen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -647,7 +647,7 @@ Public Class W360Rundgaenge
 			End If
 
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Öffnen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Öffnen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -657,7 +657,7 @@ Public Class W360Rundgaenge
 			If (cloudUrl <> String.Empty) Then
 				' The QR image is disposed when this block ends, so it is first copied into a PNG
 				' stream.
-				Using img = ISH.QRCode.QRCode.GetQRCode(cloudUrl, -1, ISH.QRCode.QRCode.BorderSize.Medium)
+				Using img = TORTERIO.QRCode.QRCode.GetQRCode(cloudUrl, -1, TORTERIO.QRCode.QRCode.BorderSize.Medium)
 					If (img IsNot Nothing) Then
 						Using ms = New IO.MemoryStream
 							img.Save(ms, Drawing.Imaging.ImageFormat.Png)
@@ -680,7 +680,7 @@ Public Class W360Rundgaenge
 			' The overlay is shown even for an empty URL, then without an image.
 			gQRCode.Visibility = Windows.Visibility.Visible
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Anzeigen des QR-Codes.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Anzeigen des QR-Codes.", ex)
 		End Try
 	End Sub
 
@@ -705,7 +705,7 @@ Public Class W360Rundgaenge
 					If (MsgBox("Möchten Sie die 360°-Dokumentation aus der Datenbank löschen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo, "360° Dokumentation...") = MsgBoxResult.Yes) Then
 						' The database record is only marked as deleted. It shows up again when
 						' "Gelöschte anzeigen" is checked.
-						ISH.BLL.FMBauDoku.SetDeleted360Dokumentation(m_ds, drv("UID"))
+						TORTERIO.BLL.FMBauDoku.SetDeleted360Dokumentation(m_ds, drv("UID"))
 						doLoad = True
 					End If
 				End If
@@ -715,7 +715,7 @@ Public Class W360Rundgaenge
 			End If
 
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Löschen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Löschen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -730,7 +730,7 @@ Public Class W360Rundgaenge
 				ImportMaengel(m_LastImportExternPath)
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -739,7 +739,7 @@ Public Class W360Rundgaenge
 			Dim pfDok360 As String = GetSelected360DokumentationPath()
 			ImportMaengel(pfDok360)
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -756,7 +756,7 @@ Public Class W360Rundgaenge
 					If (IO.File.Exists(tpMaengelJson) AndAlso IO.File.Exists(tpMaengelPosJson)) Then
 						Dim tMaengelImport = Baudokumentation.Core.Dokumentation360.ReadMaengelJson(tpMaengelJson)
 						Dim tMaengelPosImport = Baudokumentation.Core.Dokumentation360.ReadMaengelPosJson(tpMaengelPosJson)
-						Dim tMaengelViews As New Dictionary(Of String, ISH.BLL.ViewInfo)
+						Dim tMaengelViews As New Dictionary(Of String, TORTERIO.BLL.ViewInfo)
 						If (IO.Directory.Exists(tpPlan)) Then
 							Dim diTp = New System.IO.DirectoryInfo(tpPlan)
 							For Each di In diTp.GetDirectories
@@ -771,7 +771,7 @@ Public Class W360Rundgaenge
 								End If
 							Next
 						End If
-						ISH.BLL.FMBauDoku.ImportMaengelFromDoku(m_ds, tMaengelImport, tMaengelPosImport, LROOESecurityProvider.CurrentUser.ID, tMaengelViews, False, False)
+						TORTERIO.BLL.FMBauDoku.ImportMaengelFromDoku(m_ds, tMaengelImport, tMaengelPosImport, DRARALIOSecurityProvider.CurrentUser.ID, tMaengelViews, False, False)
 						MsgBox("360 Dokumentation erfolgreich importiert.", MsgBoxStyle.Information, "360 Dokumentation...")
 					Else
 						MsgBox("Es konnten kein Mängel in der 360 Dokumentation gefunden werden!", MsgBoxStyle.Exclamation, "360 Dokumentation...")
@@ -784,7 +784,7 @@ Public Class W360Rundgaenge
 				MsgBox("Die 360 Dokumentation konnte nicht gefunden werden!", MsgBoxStyle.Exclamation, "360 Dokumentation...")
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Importieten der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -797,7 +797,7 @@ Public Class W360Rundgaenge
 			Load360Dokus()
 			Await CheckForTemplateUpdate()
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der 360° Foto Dokumentationen.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(W360RundgangSelection), "Fehler beim Auslesen der 360° Foto Dokumentationen.", ex)
 		End Try
 	End Sub
 
@@ -808,8 +808,8 @@ Public Class W360Rundgaenge
 	Public Async Function CheckForTemplateUpdate() As Task
 		Try
 			' The template check only runs when the Update360Template setting is enabled.
-			If ISH.PropertyService.Get(Of Boolean)(ISH.PlugInLib.Infrastructure.Configs.RKVView_Baudokumentation_Update360Template, False) Then
-				Dim tpExportDir As String = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang")
+			If TORTERIO.PropertyService.Get(Of Boolean)(TORTERIO.PlugInLib.Infrastructure.Configs.RKVView_Baudokumentation_Update360Template, False) Then
+				Dim tpExportDir As String = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang")
 				Dim tpUpdatedate As String = IO.Path.Combine(tpExportDir, "updatedate.txt")
 
 				'check if update is needed
@@ -828,7 +828,7 @@ Public Class W360Rundgaenge
 						If (IO.Directory.Exists(tpExportDir) AndAlso IO.File.Exists(tpUpdatedate)) Then
 							Dim sUpdate = My.Computer.FileSystem.ReadAllText(tpUpdatedate)
 							If (Not String.IsNullOrWhiteSpace(sUpdate)) Then
-								Dim dUpdate As Date = ISH.BLL.FMCommon.FromX14Date(sUpdate)
+								Dim dUpdate As Date = TORTERIO.BLL.FMCommon.FromX14Date(sUpdate)
 								If (oCurrentModified.Value.DateTime > dUpdate) Then
 									bCheckUpdate = True
 								End If
@@ -842,24 +842,24 @@ Public Class W360Rundgaenge
 						' AndAlso short-circuits, so the question is only asked when an update is
 						' needed and no download is running.
 						If (bCheckUpdate AndAlso Not IsDownloadingTemplate AndAlso MsgBox("Es wurde eine neue Version der Vorlage für die 360°-Dokumentation gefunden!" & vbCrLf & vbCrLf & "Möchten Sie die neue Version herunterladen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo, "360° Dokumentation...") = MsgBoxResult.Yes) Then
-							Dim oTemplate As ISH.WProgress = ISH.WProgress.ShowProgress("Die Vorlage der 360°-Dokumentation wird aktualisiert.")
+							Dim oTemplate As TORTERIO.WProgress = TORTERIO.WProgress.ShowProgress("Die Vorlage der 360°-Dokumentation wird aktualisiert.")
 							Await DownloadTemplate(oCurrentModified.Value.DateTime, oTemplate)
 						End If
 					End If
 				End If
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Überprufen auf Updates der Vorlage für die 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Überprufen auf Updates der Vorlage für die 360°-Dokumentation.", ex)
 		End Try
 	End Function
 
 	''' <summary>
 	''' Downloads the new template and override the existing template
 	''' </summary>
-	Public Async Function DownloadTemplate(updateDate As Date, tSpinner As ISH.WProgress) As Task
+	Public Async Function DownloadTemplate(updateDate As Date, tSpinner As TORTERIO.WProgress) As Task
 		Try
 			IsDownloadingTemplate = True
-			Dim tpExport = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang")
+			Dim tpExport = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang")
 			' The zip is stored beside the template folder, as 360_Rundgang.zip.
 			Dim tpZip = tpExport & ".zip"
 			' A leftover zip from an earlier attempt is deleted so it is never extracted in place
@@ -878,7 +878,7 @@ Public Class W360Rundgaenge
 
 			If (IO.File.Exists(tpZip)) Then
 				Dim isExtracted As Boolean = False
-				m_TaskDownloadUpdate = ISH.BLL.TaskHelper(Of Object).Create(
+				m_TaskDownloadUpdate = TORTERIO.BLL.TaskHelper(Of Object).Create(
 					Function(token As Threading.CancellationToken)
 						Try
 							' The old template is removed before extracting, because
@@ -889,10 +889,10 @@ Public Class W360Rundgaenge
 							End If
 							IO.Compression.ZipFile.ExtractToDirectory(tpZip, tpExport)
 							My.Computer.FileSystem.DeleteFile(tpZip)
-							IO.File.WriteAllText(IO.Path.Combine(tpExport, "updatedate.txt"), ISH.BLL.FMCommon.ToX14Date(updateDate))
+							IO.File.WriteAllText(IO.Path.Combine(tpExport, "updatedate.txt"), TORTERIO.BLL.FMCommon.ToX14Date(updateDate))
 							isExtracted = True
 						Catch ex As Exception
-							ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Entpacken der Vorlage für die 360°-Dokumentation.", ex)
+							TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Entpacken der Vorlage für die 360°-Dokumentation.", ex)
 						End Try
 						Return Nothing
 					End Function,
@@ -913,7 +913,7 @@ Public Class W360Rundgaenge
 			If (tSpinner IsNot Nothing) Then
 				tSpinner.Close()
 			End If
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Herunterladen der Vorlage für die 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Herunterladen der Vorlage für die 360°-Dokumentation.", ex)
 		End Try
 	End Function
 
@@ -964,7 +964,7 @@ Public Class W360Rundgaenge
 				Edit360Dokumentation(dokuUid, True)
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Erstellen der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -986,7 +986,7 @@ Public Class W360Rundgaenge
 				Edit360Dokumentation(dokuUid)
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Bearbeiten der 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Bearbeiten der 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -1013,7 +1013,7 @@ Public Class W360Rundgaenge
 				End If
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Öffnen des Links zur 360°-Dokumentation.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Öffnen des Links zur 360°-Dokumentation.", ex)
 		End Try
 	End Sub
 
@@ -1036,7 +1036,7 @@ Public Class W360Rundgaenge
 				ShowQRCode(param.ToString)
 			End If
 		Catch ex As Exception
-			ISH.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Anzeigen des QR-Codes.", ex)
+			TORTERIO.LogHandler.ShowError(GetType(BaudokMain), "Fehler beim Anzeigen des QR-Codes.", ex)
 		End Try
 	End Sub
 

@@ -4,8 +4,8 @@ Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
 Imports Baudokumentation.Mangelverwaltung.Model
 Imports CloudServices
-Imports ISH
-Imports ISH.ISH2DEngine.Win32
+Imports TORTERIO
+Imports TORTERIO.TORTERIO2DEngine.Win32
 Imports GarlaRen.PictureMarker
 
 Partial Public Class ucPicturePosMarker

@@ -3,9 +3,9 @@ Imports System.Globalization
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
-Imports ISH
-Imports ISH.XMLStructure
-Imports GarlaRen.LROOESecurityProvider
+Imports TORTERIO
+Imports TORTERIO.XMLStructure
+Imports GarlaRen.DRARALIOSecurityProvider
 
 Partial Public Class ucProjektSelector
     Inherits System.Windows.Controls.UserControl
@@ -15,7 +15,7 @@ Partial Public Class ucProjektSelector
     Public Event PropertyChanged(ByVal obj As Object, ByVal e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
     Private m_ProjektSelectorForm As dProjektSelection
-    Private m_SecPolicy As LROOESecurityPolicy
+    Private m_SecPolicy As DRARALIOSecurityPolicy
 
     Public Property Binding As Binding
         Get

@@ -6,17 +6,17 @@ Imports System.IO
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
-Imports ISH.ISHGeometrics
+Imports TORTERIO.TORTERIOGeometrics
 Imports System.Xml.Linq
-Imports ISH.ISH2DEngine.ISHGraphObjects
-Imports ISH.ISH2DEngine.ISHDocuments
+Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media.Media3D
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports System.Threading
 Imports System.Threading.Thread
-Imports ISH.PlugInLib
-Imports ISH.ISH2DEngine
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.TORTERIO2DEngine
 
 Namespace PointCloudViewer
     ''' <summary>
@@ -64,7 +64,7 @@ Namespace PointCloudViewer
         Private p_ViewX As Double
         Private p_ViewY As Double
         Private p_ViewZ As Double
-        Private p_MeasurePoints() As ISHPoint
+        Private p_MeasurePoints() As TORTERIOPoint
 
         Private p_CurrentAnnotationPoints As New Dictionary(Of String, ISHGBase)
         Private p_VerorteteDoxElements As New Dictionary(Of String, ISHGBase)
@@ -78,12 +78,12 @@ Namespace PointCloudViewer
 
         Private p_PointCloudInfo As Dictionary(Of String, String) = Nothing
 
-        Private p_Schnittpunkte As List(Of ISHPoint)
+        Private p_Schnittpunkte As List(Of TORTERIOPoint)
         Private p_Schnittbox As Rect3D
 
         Private p_ThreadSchnitt As Thread = Nothing
 
-        Private p_CurrentPlacementPoint As ISHPoint = Nothing
+        Private p_CurrentPlacementPoint As TORTERIOPoint = Nothing
 
         Private p_SetZToSchnitt As Object = False
 
@@ -120,12 +120,12 @@ Namespace PointCloudViewer
                 Return p_ViewZ
             End Get
         End Property
-        Public ReadOnly Property MeasurePoints() As ISHPoint()
+        Public ReadOnly Property MeasurePoints() As TORTERIOPoint()
             Get
                 Return p_MeasurePoints
             End Get
         End Property
-        Public ReadOnly Property SchnittPunkte() As List(Of ISH.ISHGeometrics.ISHPoint)
+        Public ReadOnly Property SchnittPunkte() As List(Of TORTERIO.TORTERIOGeometrics.TORTERIOPoint)
             Get
                 Return p_Schnittpunkte
             End Get
@@ -135,11 +135,11 @@ Namespace PointCloudViewer
                 Return p_Schnittbox
             End Get
         End Property
-        Public Property CurrentPlacingPoint() As ISHPoint
+        Public Property CurrentPlacingPoint() As TORTERIOPoint
             Get
                 Return p_CurrentPlacementPoint
             End Get
-            Set(value As ISHPoint)
+            Set(value As TORTERIOPoint)
                 p_CurrentPlacementPoint = value
                 RaisePropertyChanged("CurrentPlacingPoint")
             End Set
@@ -242,8 +242,8 @@ Namespace PointCloudViewer
                 Browser.Name = "Browser"
 
                 p_ResourceHandler = New CEFResourceHandler()
-                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() ISH.BLL.Baudoku.Base.PointcloudPath, 2)
-                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() ISH.BLL.Baudoku.Base.GeometryPath, 0)
+                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, 2)
+                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, 0)
 
                 AddHandler p_ResourceHandler.PropertyChanged, AddressOf OnResouceHandlerPropertyChanger
 
@@ -287,7 +287,7 @@ Namespace PointCloudViewer
         ''' <param name="listBoxPointCloud"></param>
         ''' <param name="listBoxGeometry"></param>
         Public Sub RefreshViewer(listBoxPointCloud As ListBox, listBoxGeometry As ListBox)
-            Dim newDirPointCloud = System.IO.Path.Combine(ISH.BLL.Baudoku.Base.PointcloudPath, "pointclouds")
+            Dim newDirPointCloud = System.IO.Path.Combine(TORTERIO.BLL.Baudoku.Base.PointcloudPath, "pointclouds")
             Dim selectedPointClouds As New List(Of String)
             Dim tPointCloudViewSource As New DataTable
             tPointCloudViewSource.Columns.Add("Selected", GetType(Boolean))
@@ -342,13 +342,13 @@ Namespace PointCloudViewer
             'Load Geometries From Dir 
             tPointCloudViewSource = tPointCloudViewSource.Clone()
             tPointCloudViewSource.Columns.Add("Color", GetType(Color))
-            If Directory.Exists(ISH.BLL.Baudoku.Base.GeometryPath) Then
+            If Directory.Exists(TORTERIO.BLL.Baudoku.Base.GeometryPath) Then
                 If p_PointCloudInfo IsNot Nothing Then
                     If p_PointCloudInfo.ContainsKey(ConstDefaultGeometries) Then
                         selectedGeometries.AddRange(p_PointCloudInfo(ConstDefaultGeometries).Split(";"))
                     End If
                 End If
-                For Each geometryFile In Directory.GetFiles(ISH.BLL.Baudoku.Base.GeometryPath)
+                For Each geometryFile In Directory.GetFiles(TORTERIO.BLL.Baudoku.Base.GeometryPath)
                     If System.IO.Path.GetExtension(geometryFile).ToLower() = ".mtl" OrElse System.IO.Path.GetExtension(geometryFile).ToLower() = ".ply" Then
                         Dim lineSel As DataRow = tPointCloudViewSource.NewRow
                         lineSel("Selected") = selectedGeometries.Contains(System.IO.Path.GetFileName(geometryFile))
@@ -445,8 +445,8 @@ Namespace PointCloudViewer
                     Dim y = GetDoubleFromPointCloudInfo(DefaultCameraY)
                     Dim z = GetDoubleFromPointCloudInfo(DefaultCameraZ)
                     ' The info file stores camera angles in degrees; the viewer gets radians.
-                    Dim ha = ISH.ISH2DEngine.Math.Math.DegreeToRad(GetDoubleFromPointCloudInfo(DefaultCameraHorAngle))
-                    Dim va = ISH.ISH2DEngine.Math.Math.DegreeToRad(GetDoubleFromPointCloudInfo(DefaultCameraVerAngle))
+                    Dim ha = TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(GetDoubleFromPointCloudInfo(DefaultCameraHorAngle))
+                    Dim va = TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(GetDoubleFromPointCloudInfo(DefaultCameraVerAngle))
                     SetViewPosition(x, y, z)
                     SetViewAngles(ha, va)
                 End If
@@ -477,46 +477,46 @@ Namespace PointCloudViewer
         ''' floor HOEHE_FBOK, with 1.5 more for a 360 camera block. For example, 0.2 + 150 + 0.05 +
         ''' 1.5 gives 151.75. Missing or non-numeric fields count as 0.
         ''' </summary>
-        Public Function GetZOffset(point As ISHPoint, Optional cam As ISHGBase = Nothing) As Double
+        Public Function GetZOffset(point As TORTERIOPoint, Optional cam As ISHGBase = Nothing) As Double
             Dim offset = 0.0
 
-            Dim tXmlDoc As ISHGDocument = ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc
-            Dim tWandpoly = Baudokumentation.Core.Base.GetPolyFromGewerk(point, tXmlDoc, ISH.BLL.Common.ObjectKeyProvider.GewerkIds.Wand)
-            Dim tBodenPoly = Baudokumentation.Core.Base.GetPolyFromGewerk(point, tXmlDoc, ISH.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)
+            Dim tXmlDoc As ISHGDocument = TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc
+            Dim tWandpoly = Baudokumentation.Core.Base.GetPolyFromGewerk(point, tXmlDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Wand)
+            Dim tBodenPoly = Baudokumentation.Core.Base.GetPolyFromGewerk(point, tXmlDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)
 
             If tWandpoly IsNot Nothing Then
-                Dim lNode = CType(CType(tWandpoly, ISHGBase).AttachedObjects, ISHGraphNode)
+                Dim lNode = CType(CType(tWandpoly, ISHGBase).AttachedObjects, TORTERIOGraphNode)
                 If lNode IsNot Nothing AndAlso lNode.ThemeFieldValues IsNot Nothing Then
                     ' The upper-case key is tried first and the lower-case key only if that fails,
                     ' so one value is added per field, never both.
-                    If lNode.ThemeFieldValColl.ContainsKey("HOEHE_FBOK".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("HOEHE_FBOK".ToUpper()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("HOEHE_FBOK".ToUpper()))
-                    ElseIf lNode.ThemeFieldValColl.ContainsKey("HOEHE_FBOK".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("HOEHE_FBOK".ToLower()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("HOEHE_FBOK".ToLower()))
+                    If lNode.ThemeFieldValues.ContainsKey("HOEHE_FBOK".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValues("HOEHE_FBOK".ToUpper()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("HOEHE_FBOK".ToUpper()))
+                    ElseIf lNode.ThemeFieldValues.ContainsKey("HOEHE_FBOK".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValues("HOEHE_FBOK".ToLower()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("HOEHE_FBOK".ToLower()))
                     End If
-                    If lNode.ThemeFieldValColl.ContainsKey("METER_UEBER_ADRIA".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("METER_UEBER_ADRIA".ToUpper()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("METER_UEBER_ADRIA".ToUpper()))
-                    ElseIf lNode.ThemeFieldValColl.ContainsKey("METER_UEBER_ADRIA".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("METER_UEBER_ADRIA".ToLower()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("METER_UEBER_ADRIA".ToLower()))
+                    If lNode.ThemeFieldValues.ContainsKey("METER_UEBER_ADRIA".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValues("METER_UEBER_ADRIA".ToUpper()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("METER_UEBER_ADRIA".ToUpper()))
+                    ElseIf lNode.ThemeFieldValues.ContainsKey("METER_UEBER_ADRIA".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValues("METER_UEBER_ADRIA".ToLower()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("METER_UEBER_ADRIA".ToLower()))
                     End If
                 End If
             End If
 
             If tBodenPoly IsNot Nothing Then
-                Dim lNode = CType(CType(tBodenPoly, ISHGBase).AttachedObjects, ISHGraphNode)
+                Dim lNode = CType(CType(tBodenPoly, ISHGBase).AttachedObjects, TORTERIOGraphNode)
                 If lNode IsNot Nothing AndAlso lNode.ThemeFieldValues IsNot Nothing Then
 
-                    If lNode.ThemeFieldValColl.ContainsKey("HOEHE_FBOK".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("HOEHE_FBOK".ToUpper()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("HOEHE_FBOK".ToUpper()))
-                    ElseIf lNode.ThemeFieldValColl.ContainsKey("HOEHE_FBOK".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValColl("HOEHE_FBOK".ToLower()), New Double) Then
-                        offset += CDbl(lNode.ThemeFieldValColl("HOEHE_FBOK".ToLower()))
+                    If lNode.ThemeFieldValues.ContainsKey("HOEHE_FBOK".ToUpper()) AndAlso Double.TryParse(lNode.ThemeFieldValues("HOEHE_FBOK".ToUpper()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("HOEHE_FBOK".ToUpper()))
+                    ElseIf lNode.ThemeFieldValues.ContainsKey("HOEHE_FBOK".ToLower()) AndAlso Double.TryParse(lNode.ThemeFieldValues("HOEHE_FBOK".ToLower()), New Double) Then
+                        offset += CDbl(lNode.ThemeFieldValues("HOEHE_FBOK".ToLower()))
                     End If
 
                 End If
             End If
 
             If cam IsNot Nothing Then
-                If ISH.BLL.Baudoku.Base.Check360KameraBlockName(cam.BlockName) Then
+                If TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(cam.BlockName) Then
                     offset += 1.5
                 End If
             End If
@@ -530,7 +530,7 @@ Namespace PointCloudViewer
         ''' <param name="cam"></param>
         ''' <param name="zOffset"></param>
         ''' <returns></returns>
-        Public Function TransformToPointcloud(point As ISHPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Integer? = Nothing) As ISH.ISHGeometrics.ISHPoint
+        Public Function TransformToPointcloud(point As TORTERIOPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Integer? = Nothing) As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
             ' Maps a plan point into scan coordinates: rotate around (OffsetRotationX,
             ' OffsetRotationY) by minus OffsetRotationDegrees, then subtract OffsetX plus
             ' OffsetXToPc (likewise Y). Z is shifted by OffsetZ plus OffsetZToPc and then raised
@@ -543,12 +543,12 @@ Namespace PointCloudViewer
             Dim tOffsetX = GetDoubleFromPointCloudInfo(OffsetX) + GetDoubleFromPointCloudInfo(OffsetXToPc)
             Dim tOffsetY = GetDoubleFromPointCloudInfo(OffsetY) + GetDoubleFromPointCloudInfo(OffsetYToPc)
             Dim tOffsetZ = GetDoubleFromPointCloudInfo(OffsetZ) + GetDoubleFromPointCloudInfo(OffsetZToPc)
-            Dim tRotRad = ISH.ISH2DEngine.Math.Math.DegreeToRad(tRotDeg)
+            Dim tRotRad = TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(tRotDeg)
 
-            Dim tRotPoint As New ISHPoint(tRotX, tRotY)
+            Dim tRotPoint As New TORTERIOPoint(tRotX, tRotY)
             ' Only X and Y are taken here; Z is set separately below.
-            Dim tNewPoint = New ISHPoint(point.X, point.Y)
-            tNewPoint = ISH.ISH2DEngine.Math.Math.RotateVector(tRotPoint, tNewPoint, -tRotRad)
+            Dim tNewPoint = New TORTERIOPoint(point.X, point.Y)
+            tNewPoint = TORTERIO.TORTERIO2DEngine.Math.Math.RotateVector(tRotPoint, tNewPoint, -tRotRad)
             tNewPoint.X -= tOffsetX
             tNewPoint.Y -= tOffsetY
             tNewPoint.Z = point.Z - tOffsetZ
@@ -568,20 +568,20 @@ Namespace PointCloudViewer
         ''' Inverse order of TransformToPointcloud: add the offsets first, then rotate by plus the
         ''' angle. Swapping the two steps changes the result whenever the angle is not zero.
         ''' </summary>
-        Public Function TransformFromPointcloud(point As ISHPoint) As ISH.ISHGeometrics.ISHPoint
+        Public Function TransformFromPointcloud(point As TORTERIOPoint) As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
             Dim tRotX = GetDoubleFromPointCloudInfo(OffsetRotationX)
             Dim tRotY = GetDoubleFromPointCloudInfo(OffsetRotationY)
             Dim tRotDeg = GetDoubleFromPointCloudInfo(OffsetRotationDegrees)
             Dim tOffsetX = GetDoubleFromPointCloudInfo(OffsetX) + GetDoubleFromPointCloudInfo(OffsetXFromPc)
             Dim tOffsetY = GetDoubleFromPointCloudInfo(OffsetY) + GetDoubleFromPointCloudInfo(OffsetYFromPc)
             Dim tOffsetZ = GetDoubleFromPointCloudInfo(OffsetZ) + GetDoubleFromPointCloudInfo(OffsetZFromPc)
-            Dim tRotRad = ISH.ISH2DEngine.Math.Math.DegreeToRad(tRotDeg)
+            Dim tRotRad = TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(tRotDeg)
 
-            Dim tRotPoint As New ISHPoint(tRotX, tRotY)
-            Dim tNewPoint = New ISHPoint(point.X, point.Y)
+            Dim tRotPoint As New TORTERIOPoint(tRotX, tRotY)
+            Dim tNewPoint = New TORTERIOPoint(point.X, point.Y)
             tNewPoint.X += tOffsetX
             tNewPoint.Y += tOffsetY
-            tNewPoint = ISH.ISH2DEngine.Math.Math.RotateVector(tRotPoint, tNewPoint, tRotRad)
+            tNewPoint = TORTERIO.TORTERIO2DEngine.Math.Math.RotateVector(tRotPoint, tNewPoint, tRotRad)
             tNewPoint.Z = point.Z + tOffsetZ
             Return tNewPoint
         End Function
@@ -604,14 +604,14 @@ Namespace PointCloudViewer
         End Function
 
         Private Sub CalculateExactSchnitt()
-            Dim schnittPath = System.IO.Path.Combine(ISH.BLL.Baudoku.Base.PointcloudPath, "schnitt")
-            Dim tList As New List(Of ISHPoint)
+            Dim schnittPath = System.IO.Path.Combine(TORTERIO.BLL.Baudoku.Base.PointcloudPath, "schnitt")
+            Dim tList As New List(Of TORTERIOPoint)
             If System.IO.Directory.Exists(schnittPath) Then
                 For Each schnittFile In System.IO.Directory.GetFiles(schnittPath)
                     If System.IO.Path.GetExtension(schnittFile).ToLower() = ".las" Then
                         Dim res = CloudPoint.GetPointsInBounds(schnittFile, p_Schnittbox)
                         For Each tem In res
-                            tList.Add(New ISHPoint(tem.X, tem.Y, tem.Z))
+                            tList.Add(New TORTERIOPoint(tem.X, tem.Y, tem.Z))
                         Next
                     End If
                 Next
@@ -702,7 +702,7 @@ Namespace PointCloudViewer
                     ' The label sits 1.5 below the transformed point. The click ID is the HID,
                     ' looked up in p_VerorteteDoxElements.
                     sb &= CreateAnnotationString(tCloudPoint, rpt.Element.Name, tCloudPoint.HID, False, -1.5)
-                    Dim tTransformedPoint As ISH.ISHGeometrics.ISHPoint = TransformToPointcloud(New ISHPoint(tCloudPoint.X, tCloudPoint.Y, tCloudPoint.Z))
+                    Dim tTransformedPoint As TORTERIO.TORTERIOGeometrics.TORTERIOPoint = TransformToPointcloud(New TORTERIOPoint(tCloudPoint.X, tCloudPoint.Y, tCloudPoint.Z))
                     Dim tInputString As String = ""
                     ' Only this type ID gets a model name. Every other element is placed with an
                     ' empty type string.
@@ -732,7 +732,7 @@ Namespace PointCloudViewer
         ''' matching dictionary.
         ''' </summary>
         Private Function CreateAnnotationString(tPoint As ISHGBase, tPointTitle As String, tPointID As String, useDefaultCollection As Boolean, Optional extraOffsetZ As Double = 0.0) As String
-            Dim tTransformedPoint As ISH.ISHGeometrics.ISHPoint = TransformToPointcloud(New ISHPoint(tPoint.X, tPoint.Y, tPoint.Z))
+            Dim tTransformedPoint As TORTERIO.TORTERIOGeometrics.TORTERIOPoint = TransformToPointcloud(New TORTERIOPoint(tPoint.X, tPoint.Y, tPoint.Z))
             tTransformedPoint.Z += extraOffsetZ
             Dim tXStr As String = tTransformedPoint.X.ToString(CultureInfo.InvariantCulture)
             Dim tYStr As String = tTransformedPoint.Y.ToString(CultureInfo.InvariantCulture)
@@ -765,10 +765,10 @@ Namespace PointCloudViewer
         ''' True after the first point, so commas go only between points. An empty list sends an
         ''' empty polygon.
         ''' </summary>
-        Public Sub AddRoom(tRoom As List(Of ISHPoint), tRoomCount As Integer, tRoomIndex As Integer, tOffsetZ As Double, tRKVID As String)
+        Public Sub AddRoom(tRoom As List(Of TORTERIOPoint), tRoomCount As Integer, tRoomIndex As Integer, tOffsetZ As Double, tRKVID As String)
             Dim tListString As String = "{ 'Polygon':["
             Dim isFirst As Boolean = False
-            For Each p As ISHPoint In tRoom
+            For Each p As TORTERIOPoint In tRoom
                 If isFirst Then
                     tListString &= ","
                 Else
@@ -855,13 +855,13 @@ Namespace PointCloudViewer
         ''' still publishes an empty array and raises the change.
         ''' </summary>
         Private Sub SetMeasurementPoints_JSCallback(tPointText As String)
-            Dim tPointList As New List(Of ISHPoint)
+            Dim tPointList As New List(Of TORTERIOPoint)
             If Not String.IsNullOrWhiteSpace(tPointText) Then
                 For Each pointString As String In tPointText.Split(";")
-                    Dim tPoint As ISHPoint = ParsePoint(pointString)
+                    Dim tPoint As TORTERIOPoint = ParsePoint(pointString)
                     If tPoint IsNot Nothing Then
                         'transform
-                        tPoint = TransformFromPointcloud(New ISHPoint(tPoint.X, tPoint.Y, tPoint.Z))
+                        tPoint = TransformFromPointcloud(New TORTERIOPoint(tPoint.X, tPoint.Y, tPoint.Z))
 
 
                         tPointList.Add(tPoint)
@@ -910,7 +910,7 @@ Namespace PointCloudViewer
         ''' allowed. For example, "1.5_-2_3e2" gives (1.5, -2, 300). Any other shape returns
         ''' Nothing.
         ''' </summary>
-        Public Function ParsePoint(text As String) As ISHPoint
+        Public Function ParsePoint(text As String) As TORTERIOPoint
             Dim xyz() As String = text.Split("_")
 
             If xyz.Length = 3 Then
@@ -930,7 +930,7 @@ Namespace PointCloudViewer
                 If xBool Then
                     If yBool Then
                         If zBool Then
-                            Return New ISHPoint(x, y, z)
+                            Return New TORTERIOPoint(x, y, z)
 
                         End If
                     End If
@@ -958,7 +958,7 @@ Namespace PointCloudViewer
                     Browser.Dispose()
                 End If
             Catch ex As Exception
-                ISH.LogHandler.ShowError(GetType(PointCloudViewer), "Fehler beim Dispose des Browsers!", ex)
+                TORTERIO.LogHandler.ShowError(GetType(PointCloudViewer), "Fehler beim Dispose des Browsers!", ex)
             End Try
         End Sub
 
@@ -1000,7 +1000,7 @@ Namespace PointCloudViewer
             ''' and raises the change.
             ''' </summary>
             Public Sub setSchnittPunkte(tId As String, tPoints As Object)
-                Dim tList As New List(Of ISHPoint)
+                Dim tList As New List(Of TORTERIOPoint)
                 If TypeOf (tPoints) Is List(Of Object) Then
                     For Each line In tPoints
                         Dim tPoint = p_PointCloudViewer.ParsePoint(line)

@@ -1,5 +1,6 @@
 ' Stands in for the host's business layer (BLL): defects, their positions on plans, the 360° camera
 ' positions, lookups and the occupancy layer, read from and written to the data source's tables.
+Imports System.Threading.Tasks
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO.BLL
@@ -96,6 +97,37 @@ Namespace TORTERIO.BLL
         End Sub
     End Class
 
+    ''' <summary>The location text (building, floor, room) of a room by its RKV id.</summary>
+    Public Class RaumIDToStandortConverter
+        Inherits LookupConverter
+
+        Public Sub New()
+            MyBase.New("RAUM", "RKV_ID", "STANDORT")
+        End Sub
+    End Class
+
+    ''' <summary>Runs work on a worker thread, then its continuation on the caller's thread when it has a synchronisation context.</summary>
+    Public Class TaskHelper(Of T)
+        Private ReadOnly m_Cancel As New Threading.CancellationTokenSource
+
+        Public Shared Function Create(work As Func(Of Threading.CancellationToken, T), continuation As Func(Of Task(Of T), Object)) As TaskHelper(Of T)
+            Dim h As New TaskHelper(Of T)
+            Dim scheduler = If(Threading.SynchronizationContext.Current Is Nothing, TaskScheduler.Default, TaskScheduler.FromCurrentSynchronizationContext)
+            Task.Run(Function() work(h.m_Cancel.Token), h.m_Cancel.Token).ContinueWith(continuation, scheduler)
+            Return h
+        End Function
+
+        Public Sub Cancel()
+            m_Cancel.Cancel()
+        End Sub
+    End Class
+
+    ''' <summary>The base of the host's cached value converters.</summary>
+    Public MustInherit Class DataConverterBase
+        Public Overridable Sub InvalidateCache()
+        End Sub
+    End Class
+
     ''' <summary>The settings of a 360° documentation.</summary>
     Public Class Doku360Info
     End Class
@@ -109,5 +141,34 @@ Namespace TORTERIO.BLL.Baudoku
         Public Sub New(row As DataRow)
             Me.Row = row
         End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL.Baudoku
+    Public Enum HotSpotType
+        MangelOpen
+        MangelInside
+        MangelOutside
+        Door
+        DoorCorner
+        Planquadrat
+        Doxsymbol
+    End Enum
+
+    ''' <summary>A photo of the construction documentation.</summary>
+    Public Class BauFoto
+    End Class
+
+    ''' <summary>A 360° photo.</summary>
+    Public Class BauFoto360
+        Inherits BauFoto
+    End Class
+
+    ''' <summary>A 360° camera standpoint.</summary>
+    Public Class Cam360
+    End Class
+
+    ''' <summary>A spot in a 360° photo: direction (angle, pitch), kind and what it points at.</summary>
+    Public Class HotSpot
     End Class
 End Namespace

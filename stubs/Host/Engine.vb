@@ -99,8 +99,13 @@ Namespace TORTERIO.TORTERIO2DEngine
         End Sub
     End Class
 
+    Public Enum ViewModes
+        Normal
+    End Enum
+
     Public Enum GraphObjectType
         Point
+        PolyLine
         TORTERIOScriptIcon
         iaotBlock
     End Enum
@@ -175,7 +180,15 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
         Inherits AESuspendable
         Public Enum DrawCommands
             Abort
+            Commit
+            PointId
+            Delete
+            Move
+            GripPointMove
         End Enum
+
+        Public Delegate Sub CommandCommitAbort(sender As Object, e As CommandCommitAbortEventArgs)
+        Public Delegate Sub ExternalDrawObjects(sender As Object, e As ExternalDrawObjectsEventArgs)
 
         Public ReadOnly Property GraphObjects As New TORTERIOCollections.TORTERIOHashArrayList
         Public ReadOnly Property SelectedObjects As New TORTERIOCollections.TORTERIOHashArrayList
@@ -223,6 +236,38 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
         Public Sub NotifySelectionChangedSubscribers()
             RaiseEvent SelectionChanged(Me, EventArgs.Empty)
         End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
+    ''' <summary>A draw command that ended: the command, the command it ended with, and its object (a point ...).</summary>
+    Public Class CommandCommitAbortEventArgs
+        Inherits EventArgs
+        Public Property CommandText As ISHGDocument.DrawCommands
+        Public Property RealCommandText As ISHGDocument.DrawCommands
+        Public Property CommandObj As Object
+    End Class
+
+    ''' <summary>Lets a plug-in draw onto the plan after the host has drawn it.</summary>
+    Public Class ExternalDrawObjectsEventArgs
+        Inherits EventArgs
+        Public Property Graphics As Graphics
+    End Class
+
+    ''' <summary>A mouse action on the plan, at a screen point.</summary>
+    Public Class EngineMouseEventArgs
+        Inherits EventArgs
+        Public Enum MouseAction
+            Click
+            MouseDown
+            MouseUp
+            MouseMove
+        End Enum
+
+        Public Property Action As MouseAction
+        Public Property Button As Windows.Forms.MouseButtons
+        Public Property X As Integer
+        Public Property Y As Integer
     End Class
 End Namespace
 
@@ -457,6 +502,17 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             Dim topLeft = Document.TransformPoint(TORTERIOGeometrics.TORTERIOPoint.FromPointF(b.Location))
             Return New RectangleF(topLeft, New SizeF(CSng(Document.TransformDist2d(b.Width)), CSng(Document.TransformDist2d(b.Height)))).Contains(CSng(point.X), CSng(point.Y))
         End Function
+    End Class
+
+    ''' <summary>A line through points.</summary>
+    Public Class ISHGPolyLine
+        Inherits ISHGBase
+
+        Public Overrides ReadOnly Property GraphObjectType As GraphObjectType
+            Get
+                Return GraphObjectType.PolyLine
+            End Get
+        End Property
     End Class
 
     ''' <summary>The data node attached to a graph object: its theme and field values.</summary>

@@ -98,3 +98,13 @@ Namespace DOX.Framework.Core.Events
         Public Property GUID As String
     End Class
 End Namespace
+
+Namespace TORTERIO
+    Public Class SessionValueChangedEventArgs
+        Inherits EventArgs
+    End Class
+
+    ''' <summary>Values shared by the host's parts for the session, with a change event.</summary>
+    Public Class SessionService
+    End Class
+End Namespace

@@ -9,6 +9,7 @@ Namespace TORTERIO.XMLStructure
             "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True",
             "BAUDOK_LOOKUP UID TEXT",
             "FIRMA FIRMA_ID NAME",
+            "RAUM RKV_ID STANDORT",
             "DOX_ELEMENT GUID",
             "DOX_POSITION POS_UID:Guid ELEMENT_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID",
             "DOX_SYMB_REPRESENTATION APPSPACE_UID:Guid USER_ID:Int32 REPRESENTATION:Int32"}
