@@ -1027,7 +1027,7 @@ Public MustInherit Class BauBase
                 If selectedCam.GewerkID = 1001 Then
                     Dim cam360Rkv = selectedCam.RKVId
                     If cam360Rkv <> String.Empty Then
-                        Dim password = Crypto.AESCrypto.DecryptByPassword(My.Settings.Cam360Password, "PASSPHRASE_PLACEHOLDER", "SALT_PLACEHOLDER")
+                        Dim password = Crypto.AESCrypto.DecryptByPassword(My.Settings.Cam360Password, BaudokMain.CryptoPwd, BaudokMain.CryptoSalt)
                         statusLable.Content = "Foto wird aufgenommen..."
                         Dim filename = Await TORTERIO_ThetaConnector.Camera360.TakePhoto(My.Settings.Cam360IP, My.Settings.Cam360User, password)
                         ' An empty file name or a missing stream throws into the catch below,
@@ -1063,6 +1063,7 @@ Public MustInherit Class BauBase
                                 TORTERIO.BLL.Documents.DocumentHelper.AddDocument(doc, ds, PlugInManager.Instance, PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
                                 statusLable.Content = "Foto erfolgreich aufgenommen..."
                                 RaiseOnSelectedGraphElementsChanged()
+                                Return True
                             Else
                                 Throw New Exception("Kein gültiges 360°-Fotos gefunden.")
                             End If

@@ -125,11 +125,12 @@ Partial Public Class ucPointCloudView
             Case "MeasurePoints"
                 Dim doc = TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc
                 ' An empty or missing point list removes the measure polyline from the graph
-                ' document. Otherwise one polyline is created once and then reused with the new
-                ' points.
+                ' document and drops it, so the next measurement adds a new one. Otherwise the
+                ' polyline is reused with the new points.
                 If m_PointCloudViewer.MeasurePoints Is Nothing OrElse m_PointCloudViewer.MeasurePoints.Length = 0 Then
                     If m_MeasurePolyLine IsNot Nothing Then
                         doc.RemoveGraphObject(m_MeasurePolyLine)
+                        m_MeasurePolyLine = Nothing
                     End If
                 Else
                     If m_MeasurePolyLine Is Nothing Then

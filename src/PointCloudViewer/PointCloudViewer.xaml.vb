@@ -530,7 +530,7 @@ Namespace PointCloudViewer
         ''' <param name="cam"></param>
         ''' <param name="zOffset"></param>
         ''' <returns></returns>
-        Public Function TransformToPointcloud(point As ISHPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Integer? = Nothing) As ISH.ISHGeometrics.ISHPoint
+        Public Function TransformToPointcloud(point As ISHPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Double? = Nothing) As ISH.ISHGeometrics.ISHPoint
             ' Maps a plan point into scan coordinates: rotate around (OffsetRotationX,
             ' OffsetRotationY) by minus OffsetRotationDegrees, then subtract OffsetX plus
             ' OffsetXToPc (likewise Y). Z is shifted by OffsetZ plus OffsetZToPc and then raised

@@ -1,0 +1,1 @@
+{"version":"1.8","octreeDir":"data","points":0,"boundingBox":{"lx":0,"ly":0,"lz":0,"ux":4,"uy":4,"uz":3},"pointAttributes":["POSITION_CARTESIAN","RGB_PACKED"],"spacing":0.1,"scale":0.001,"hierarchyStepSize":5}
