@@ -530,7 +530,7 @@ Namespace PointCloudViewer
         ''' <param name="cam"></param>
         ''' <param name="zOffset"></param>
         ''' <returns></returns>
-        Public Function TransformToPointcloud(point As TORTERIOPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Integer? = Nothing) As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
+        Public Function TransformToPointcloud(point As TORTERIOPoint, Optional cam As ISHGBase = Nothing, Optional zOffset As Double? = Nothing) As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
             ' Maps a plan point into scan coordinates: rotate around (OffsetRotationX,
             ' OffsetRotationY) by minus OffsetRotationDegrees, then subtract OffsetX plus
             ' OffsetXToPc (likewise Y). Z is shifted by OffsetZ plus OffsetZToPc and then raised
