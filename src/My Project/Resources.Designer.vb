@@ -61,6 +61,15 @@ Namespace My.Resources
         End Property
 
         '''<summary>
+        '''  Looks up a localized string similar to &lt;!DOCTYPE html&gt;.
+        '''</summary>
+        Friend ReadOnly Property Index() As String
+            Get
+                Return ResourceManager.GetString("Index", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
         Friend ReadOnly Property Mangel() As System.Drawing.Bitmap
@@ -87,6 +96,24 @@ Namespace My.Resources
             Get
                 Dim obj As Object = ResourceManager.GetObject("Mangel_Deleted", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized string similar to /* Pannellum 2.5.7, https://github.com/mpetroff/pannellum */.
+        '''</summary>
+        Friend ReadOnly Property pannellum_css() As String
+            Get
+                Return ResourceManager.GetString("pannellum_css", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized string similar to // Pannellum 2.5.7, https://github.com/mpetroff/pannellum.
+        '''</summary>
+        Friend ReadOnly Property pannellum_js() As String
+            Get
+                Return ResourceManager.GetString("pannellum_js", resourceCulture)
             End Get
         End Property
 
