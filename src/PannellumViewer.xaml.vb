@@ -615,6 +615,13 @@ Partial Public Class PannellumViewer
     End Sub
 
     ''' <summary>
+    ''' Returns the hotspot types to show. There is no type filter setting, so every type is shown.
+    ''' </summary>
+    Private Function GetHotspotTypeFilter() As HotSpotType()
+        Return [Enum].GetValues(GetType(HotSpotType)).Cast(Of HotSpotType).ToArray
+    End Function
+
+    ''' <summary>
     ''' Returns the list of defect states to show according to the current filter setting
     ''' </summary>
     Private Function GetMangelStatusFilter() As MangelStatus()
