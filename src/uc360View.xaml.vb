@@ -188,7 +188,7 @@ Public Class uc360View
     ''' The page calls back on the browser's thread.
     ''' </summary>
     Private Sub m_PannellumViewer_PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles m_PannellumViewer.PropertyChanged
-        Dispatcher.BeginInvoke(Sub() ViewerPropertyChanged(e.PropertyName))
+        Dispatcher.InvokeAsync(Sub() ViewerPropertyChanged(e.PropertyName))
     End Sub
 
     Private Sub ViewerPropertyChanged(name As String)
@@ -212,7 +212,7 @@ Public Class uc360View
     ''' hotspot selects that camera and so opens its photos.
     ''' </summary>
     Private Sub m_PannellumViewer_FocusChanged(sender As Object, spot As HotSpot) Handles m_PannellumViewer.FocusChanged
-        Dispatcher.BeginInvoke(Sub()
+        Dispatcher.InvokeAsync(Sub()
                                    If spot.dataRow IsNot Nothing Then
                                        SessionService.Set("FOTODOK_GoToMangel", spot.dataRow("MANGEL_UID").ToString())
                                    Else
