@@ -1,3 +1,5 @@
+Imports System.Windows
+
 Public Class MangelPositioningBox
 
     ''' <summary>

@@ -1,3 +1,5 @@
+Imports System.Windows
+Imports System.Windows.Controls
 Imports TORTERIO.BLL
 
 Public Class dProjektSelection

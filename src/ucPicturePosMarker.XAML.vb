@@ -4,6 +4,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports System.Windows.Input
 Imports System.Windows.Media.Imaging
+Imports Drawing = System.Drawing
 Imports Baudokumentation.Mangelverwaltung.Model
 Imports CloudServices
 Imports TORTERIO
