@@ -115,7 +115,7 @@ Public Class W360RundgangSelection
     ''' Expects m_EditDoku to be set. Angles are rounded to one decimal place.
     ''' </summary>
     Private Sub ShowStartWinkel()
-        lStartView.Content = "Startansicht:  H: " & Math.Round(m_EditDoku.StartYaw, 1) & " V: " & Math.Round(m_EditDoku.StartPitch, 1) & " Zoom: " & Math.Round(m_EditDoku.StartHfov, 1)
+        lStartView.Content = "Startansicht:  H: " & System.Math.Round(m_EditDoku.StartYaw, 1) & " V: " & System.Math.Round(m_EditDoku.StartPitch, 1) & " Zoom: " & System.Math.Round(m_EditDoku.StartHfov, 1)
     End Sub
 
     Private Sub LoadCams()

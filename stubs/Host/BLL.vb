@@ -6,16 +6,210 @@ Imports TORTERIO.XMLStructure
 Namespace TORTERIO.BLL
     Public Class FMBauDoku
         Public Enum MangelStatus
+            Undefined = -1
             Neu = 0
             OK = 10
+            OffenAktuell = 11
             Geschlossen = 20
             Geloescht = 30
+            open_ = 100
+            closed_ = 101
+            unknown_ = 102
+            fm_free = 200
+            fm_corrected = 201
+            fm_abgekportet = 202
         End Enum
 
         Public Enum MangelPosRefType
             Plan
             Planpunkt_360
+            Position
+            PositionNoPlan
+            Foto
+            Foto360
+            RefTypeMGW
         End Enum
+
+        Public Enum MangelView
+            <ComponentModel.Description("Alle Mängel")> Alle
+            <ComponentModel.Description("Offene Mängel")> Offen
+        End Enum
+
+        Public Enum Export360Type
+            <ComponentModel.Description("Rundgang")> Rundgang
+            <ComponentModel.Description("Nur Fotos")> Fotos
+        End Enum
+
+        ''' <summary>The Description attribute of an enum value, else its name.</summary>
+        Public Shared Function GetEnumDescription(Of T)(value As T) As String
+            Dim f = GetType(T).GetField(value.ToString)
+            Dim d = CType(f?.GetCustomAttributes(GetType(ComponentModel.DescriptionAttribute), False).FirstOrDefault, ComponentModel.DescriptionAttribute)
+            Return If(d Is Nothing, value.ToString, d.Description)
+        End Function
+
+        Public Shared Function SelectMaengel(ds As TORTERIODataSource, liegId As String, withDeleted As Boolean) As DataTable
+            Return ds.ToTable("BAUDOK_MANGEL", ds.Rows("BAUDOK_MANGEL").Where(Function(r) (liegId Is Nothing OrElse r("LIEGID").ToString = liegId) AndAlso (withDeleted OrElse Not r("STATUS").Equals(CInt(MangelStatus.Geloescht)))))
+        End Function
+
+        Public Shared Function SelectMaengelForBCF(ds As TORTERIODataSource, mangelUids As IEnumerable(Of String), withDeleted As Boolean) As DataTable
+            Return ds.ToTable("BAUDOK_MANGEL", SelectMaengel(ds, Nothing, withDeleted).Rows.Cast(Of DataRow).Where(Function(r) mangelUids.Contains(r("MANGEL_UID").ToString)))
+        End Function
+
+        ''' <summary>The properties (LIEGID) that have defects.</summary>
+        Public Shared Function SelectMaengelLiegenschaften(ds As TORTERIODataSource) As DataTable
+            Return ds.DataSet.Tables("BAUDOK_MANGEL").DefaultView.ToTable(True, "LIEGID")
+        End Function
+
+        Public Shared Function SelectMaengelArt(ds As TORTERIODataSource) As DataTable
+            Return ds.DataSet.Tables("BAUDOK_MANGEL_ART").Copy
+        End Function
+
+        ''' <summary>Inserts the defect row or updates the one with its MANGEL_UID, noting the user.</summary>
+        Public Shared Sub InsertUpdateMaengel(ds As TORTERIODataSource, row As DataRow, userId As Integer, silent As Boolean)
+            Dim t = ds.DataSet.Tables("BAUDOK_MANGEL")
+            Dim target = ds.Rows("BAUDOK_MANGEL", "MANGEL_UID", row("MANGEL_UID")).FirstOrDefault
+            If target Is Nothing Then target = t.NewRow : target("CRUID") = userId : t.Rows.Add(target)
+            For Each c As DataColumn In t.Columns
+                If row.Table.Columns.Contains(c.ColumnName) AndAlso c.ColumnName <> "CRUID" Then target(c) = row(c.ColumnName)
+            Next
+            target("CHUID") = userId
+        End Sub
+
+        ''' <summary>Hands the defect to the order management: notes the order on the defect.</summary>
+        Public Shared Sub ProcessMangelForAuftrag(ds As TORTERIODataSource, row As DataRow, userId As Integer, auftragId As Integer)
+            For Each r In ds.Rows("BAUDOK_MANGEL", "MANGEL_UID", row("MANGEL_UID"))
+                r("AUFTRAG_ID") = auftragId
+            Next
+        End Sub
+
+        Public Shared Sub PmEventMangelDocAdded(ds As TORTERIODataSource, mangelUid As String, userId As Integer, docId As Integer)
+            ds.DataSet.Tables("BAUDOK_MANGEL_EVENT").Rows.Add(mangelUid, "DocAdded", userId, docId)
+        End Sub
+
+        Public Shared Function IsProjektAdmin(ds As TORTERIODataSource, projektNr As String, pnr As String) As Boolean
+            Return ds.Rows("BAUDOK_PROJEKT", "Projektnr", projektNr, "ADMIN_PNR", pnr).Any
+        End Function
+
+        Public Shared Function GetProjectNrs(ds As TORTERIODataSource, liegId As String) As DataTable
+            Return ds.ToTable("BAUDOK_PROJEKT", If(liegId Is Nothing, ds.Rows("BAUDOK_PROJEKT"), ds.Rows("BAUDOK_PROJEKT", "LIEGID", liegId)))
+        End Function
+
+        ''' <summary>Projects with number and name; all when projektNr is Nothing.</summary>
+        Public Shared Function GetProjekNrsConverter(ds As TORTERIODataSource, projektNr As Object) As DataTable
+            Return ds.ToTable("BAUDOK_PROJEKT", If(projektNr Is Nothing, ds.Rows("BAUDOK_PROJEKT"), ds.Rows("BAUDOK_PROJEKT", "Projektnr", projektNr.ToString)))
+        End Function
+
+        ''' <summary>The plans (RKV_ID, DWF_NAME) on which the defect has a position.</summary>
+        Public Shared Function GetAssociatedPlans(ds As TORTERIODataSource, mangelUid As String) As DataTable
+            Return ds.ToTable("BAUDOK_MANGEL_POS", ds.Rows("BAUDOK_MANGEL_POS").Where(Function(r) r("MANGEL_UID").ToString = mangelUid AndAlso r("REF_TYPE").Equals(CInt(MangelPosRefType.Plan))))
+        End Function
+
+        Public Shared Sub DeleteAssign(ds As TORTERIODataSource, posUid As Guid)
+            For Each r In ds.Rows("BAUDOK_MANGEL_POS", "POS_UID", posUid)
+                r.Delete()
+            Next
+            ds.DataSet.Tables("BAUDOK_MANGEL_POS").AcceptChanges()
+        End Sub
+
+        ''' <summary>The defect data for reports: the defects and their positions.</summary>
+        Public Shared Function GetBauDokuUniverse(ds As TORTERIODataSource, filter As Object) As DataSet
+            Dim result As New DataSet
+            result.Tables.Add(ds.DataSet.Tables("BAUDOK_MANGEL").Copy)
+            result.Tables.Add(ds.DataSet.Tables("BAUDOK_MANGEL_POS").Copy)
+            Return result
+        End Function
+
+        ''' <summary>The report data the user may read.</summary>
+        Public Shared Function GetBauDokuUniverseWord(ds As TORTERIODataSource, security As DRARALIOSecure.DRARALIOSecurityProvider, filter As Object) As DataSet
+            Return If(DRARALIOSecure.DRARALIOSecurityProvider.GetInheritedSecPolicy("Baudokumentation").AllowRead, GetBauDokuUniverse(ds, filter), New DataSet)
+        End Function
+
+        Public Shared Function Get360KameraPosition(ds As TORTERIODataSource, posUid As Guid) As DataRow
+            Return ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid).FirstOrDefault
+        End Function
+
+        ''' <summary>Adds a camera position on the plan and gives its POS_UID.</summary>
+        Public Shared Function InsertKameraPosition(ds As TORTERIODataSource, xmlDoc As XMLDocument.XMLDoc, x As Double, y As Double, rotation As Double, zRel As Double, is360 As Boolean, rkvId As String, zuRkvId As String) As Guid
+            Dim uid = Guid.NewGuid
+            Dim r = ds.DataSet.Tables("BAUDOK_KAMERA_POS").NewRow
+            r("POS_UID") = uid : r("DWF_NAME") = MangelPosition.DwfFileNameFromPath(xmlDoc.XMLPath) : r("X") = x : r("Y") = y
+            r("ROTATION") = rotation : r("Z_REL") = zRel : r("IS360") = is360 : r("RKV_ID") = rkvId : r("ZU_RKV_ID") = zuRkvId
+            ds.DataSet.Tables("BAUDOK_KAMERA_POS").Rows.Add(r)
+            Return uid
+        End Function
+
+        Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, rotation As Double)
+            FMBelegungLayer.UpdateAPPositionRot(ds, posUid, rotation)
+        End Sub
+
+        Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, rkvId As String, zuRkvId As String)
+            For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
+                r("X") = x : r("Y") = y : r("RKV_ID") = rkvId : r("ZU_RKV_ID") = zuRkvId
+            Next
+        End Sub
+
+        Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, rotation As Double, rkvId As String, zuRkvId As String, typeId As Integer?)
+            UpdateKameraPosition(ds, posUid, x, y, rkvId, zuRkvId)
+            For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
+                r("ROTATION") = rotation : r("TYPE_ID") = If(typeId, CObj(DBNull.Value))
+            Next
+        End Sub
+
+        Public Shared Sub DeletePosCam(ds As TORTERIODataSource, posUid As Guid)
+            For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
+                r.Delete()
+            Next
+            ds.DataSet.Tables("BAUDOK_KAMERA_POS").AcceptChanges()
+        End Sub
+
+        ''' <summary>The next free camera id on the plan: the plan's name, "_360" for 360° cameras, and a running number.</summary>
+        Public Shared Function GetNextRkvId(xmlDoc As XMLDocument.XMLDoc, base As TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase, is360 As Boolean) As String
+            Dim prefix = IO.Path.GetFileNameWithoutExtension(MangelPosition.DwfFileNameFromPath(xmlDoc.XMLPath)) & If(is360, "_360_", "_")
+            Dim used = xmlDoc.GraphDoc.GraphObjects.Cast(Of TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase).Select(Function(o) o.RKVId).ToList
+            Dim n = 1
+            While used.Contains(prefix & n.ToString("000"))
+                n += 1
+            End While
+            Return prefix & n.ToString("000")
+        End Function
+
+        Public Shared Function Get360Dokus(ds As TORTERIODataSource, withDeleted As Boolean) As DataTable
+            Return ds.ToTable("BAUDOK_360DOKU", ds.Rows("BAUDOK_360DOKU").Where(Function(r) withDeleted OrElse Not CBool(r("DELETED"))))
+        End Function
+
+        ''' <summary>The 360° documentation stored under the UID (its settings are kept as JSON).</summary>
+        Public Shared Function GetDoku360Info(ds As TORTERIODataSource, uid As Guid) As Doku360Info
+            Dim r = ds.Rows("BAUDOK_360DOKU", "UID", uid).FirstOrDefault
+            Return If(r Is Nothing, Nothing, CType(r("INFO"), Doku360Info).Copy)
+        End Function
+
+        Public Shared Sub InsertUpdate360Dokumentation(ds As TORTERIODataSource, info As Doku360Info)
+            Dim r = ds.Rows("BAUDOK_360DOKU", "UID", info.UID).FirstOrDefault
+            If r Is Nothing Then r = ds.DataSet.Tables("BAUDOK_360DOKU").Rows.Add(info.UID)
+            r("NAME") = info.Name : r("DISPLAYNAME") = info.DisplayName : r("DESCRIPTION") = info.Description : r("INFO") = info.Copy
+        End Sub
+
+        Public Shared Sub SetDeleted360Dokumentation(ds As TORTERIODataSource, uid As Guid)
+            For Each r In ds.Rows("BAUDOK_360DOKU", "UID", uid)
+                r("DELETED") = True
+            Next
+        End Sub
+
+        Public Shared Sub Set360DokumentationtCloudUrl(ds As TORTERIODataSource, uid As Guid, url As String)
+            For Each r In ds.Rows("BAUDOK_360DOKU", "UID", uid)
+                r("CLOUD_URL") = url
+            Next
+        End Sub
+
+        ''' <summary>Takes defects and their positions from an exported 360° documentation into the tables.</summary>
+        Public Shared Sub ImportMaengelFromDoku(ds As TORTERIODataSource, maengel As DataTable, positions As DataTable, userId As Integer, views As IDictionary, overwrite As Boolean, silent As Boolean)
+            For Each r As DataRow In maengel.Rows
+                InsertUpdateMaengel(ds, r, userId, silent)
+            Next
+            For Each r As DataRow In positions.Rows
+                ds.DataSet.Tables("BAUDOK_MANGEL_POS").ImportRow(r)
+            Next
+        End Sub
 
         ''' <summary>The data source the host opened.</summary>
         Public Shared Property DataSource As TORTERIODataSource
@@ -31,7 +225,49 @@ Namespace TORTERIO.BLL
                 Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "DWF_NAME", dwfName, "REF_TYPE", CInt(refType)), withDeleted)
             End Function
 
-            Public Shared Function SelectPosition(ds As TORTERIODataSource, xmlPath As String, mangelUid As Guid, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, mangelUid As Guid) As DataTable
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "MANGEL_UID", mangelUid), False)
+            End Function
+
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, posUid As Guid, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "POS_UID", posUid, "REF_TYPE", CInt(refType)), withDeleted)
+            End Function
+
+            ''' <summary>Positions on a photo: the element (RKV_ID) and the photo's document id.</summary>
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, rkvId As String, docId As Integer, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "RKV_ID", rkvId, "DOC_ID", docId, "REF_TYPE", CInt(refType)), withDeleted)
+            End Function
+
+            ''' <summary>Positions on a photo file of an element: file name and folder.</summary>
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, rkvId As String, fileName As String, filePath As String, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "RKV_ID", rkvId, "FILE_NAME", fileName, "FILE_PATH", filePath, "REF_TYPE", CInt(refType)), withDeleted)
+            End Function
+
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, rkvId As String, mangelUid As String, fileName As String, filePath As String, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
+                Return Positions(ds, SelectPosition(ds, rkvId, fileName, filePath, refType, True).Rows.Cast(Of DataRow).Where(Function(r) r("MANGEL_UID").ToString = mangelUid).ToArray, withDeleted)
+            End Function
+
+            Public Shared Sub InsertPosition(ds As TORTERIODataSource, mangelUid As Guid, dwgPath As String, xmlPath As String, x As Double, y As Double, zRel As Double, layer As String,
+                                             Optional docId As Integer = 0, Optional fileName As String = "", Optional filePath As String = "", Optional rkvId As String = "", Optional z As Double = 0, Optional refType As Boolean = False)
+                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, If(refType, MangelPosRefType.Foto, MangelPosRefType.Plan), DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, docId, fileName, filePath, layer, x, y, z, zRel)
+            End Sub
+
+            Public Shared Sub UpdatePosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, zRel As Double, layer As String, Optional z As Double = 0, Optional withZ As Boolean = False)
+                For Each r In ds.Rows("BAUDOK_MANGEL_POS", "POS_UID", posUid)
+                    r("X") = x : r("Y") = y : r("Z_REL") = zRel : r("LAYER") = layer
+                    If withZ Then r("Z") = z
+                Next
+            End Sub
+
+            Public Shared Sub DeletePosition(ds As TORTERIODataSource, posUid As Guid)
+                FMBauDoku.DeleteAssign(ds, posUid)
+            End Sub
+
+            Public Shared Function DwgFileNameFromPath(dwgPath As String) As String
+                Return IO.Path.GetFileNameWithoutExtension(IO.Path.GetFileNameWithoutExtension(dwgPath)) & ".dwg"
+            End Function
+
+            Public Shared Function SelectPosition(ds As TORTERIODataSource, xmlPath As String, mangelUid As Guid, refType As MangelPosRefType, Optional withDeleted As Boolean = False) As DataTable
                 Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "DWF_NAME", DwfFileNameFromPath(xmlPath), "MANGEL_UID", mangelUid, "REF_TYPE", CInt(refType)), withDeleted)
             End Function
 
@@ -128,8 +364,46 @@ Namespace TORTERIO.BLL
         End Sub
     End Class
 
-    ''' <summary>The settings of a 360° documentation.</summary>
+    ''' <summary>The settings of a 360° documentation: plan, cameras, start view and export choices.</summary>
     Public Class Doku360Info
+        Public Property DS As TORTERIODataSource = FMBauDoku.DataSource
+        Public Property UID As Guid
+        Public Property Name As String
+        Public Property DisplayName As String
+        Public Property Description As String
+        Public Property CHDAT As Date
+        Public Property LiegId As String
+        Public Property DWFName As String
+        Public Property DWFPath As String
+        Public Property DWGName As String
+        Public Property DWGPath As String
+        Public Property Cams As List(Of String)
+        Public Property StartCam As String
+        Public Property StartYaw As Double
+        Public Property StartPitch As Double
+        Public Property StartHfov As Double
+        Public Property StartWithPlan As Boolean
+        Public Property ExportType As FMBauDoku.Export360Type
+        Public Property MangelView As FMBauDoku.MangelView
+        Public Property ExportFotoStart As Date?
+        Public Property ExportFotoEnd As Date?
+        Public Property ElementsFromSameRoom As Boolean
+        Public Property HideMinimap As Boolean
+        Public Property IsDoorNav As Boolean
+        Public Property ShowCamDescription As Boolean
+        Public Property ShowInfoPointsInPlan As Boolean
+        Public Property DoorDist As Double
+        Public Property NavDist As Double
+        Public Property ViewToleranz As Double
+        Public Property SymbScale As Double = 1
+        Public Property MinSymbScale As Double
+        Public Property MaxSymbScale As Double
+
+        Public Function Copy() As Doku360Info
+            Dim c = CType(MemberwiseClone(), Doku360Info)
+            If Cams IsNot Nothing Then c.Cams = New List(Of String)(Cams)
+            Return c
+        End Function
     End Class
 End Namespace
 
@@ -155,20 +429,50 @@ Namespace TORTERIO.BLL.Baudoku
         Doxsymbol
     End Enum
 
-    ''' <summary>A photo of the construction documentation.</summary>
+    ''' <summary>A photo of the construction documentation: a stored document (DocId) or a file in the plan's photo folder.</summary>
     Public Class BauFoto
+        Public Property IsDoc As Boolean
+        Public Property DocId As Integer
+        Public Property FotoPath As String
+        Public Property FotoNameWihtoutThumb As String
+        Public Property FotoBaudokuDirName As String
+        Public Property Image As Image
     End Class
 
-    ''' <summary>A 360° photo.</summary>
+    ''' <summary>A 360° photo taken at a camera standpoint.</summary>
     Public Class BauFoto360
         Inherits BauFoto
+        Public Property FotoDate As Date?
+        Public Property FotoParentFolder As String
+        Public Property StandpunktRkvId As String
+        Public Property ZuRaumId As String
+        Public Property CanDelete As Boolean
+        ''' <summary>Degrees by which the photo's north differs from the plan's.</summary>
+        Public Property Winkelkorretur As Double
+
+        ''' <summary>The stored turn of the standpoint's camera, else Winkelkorretur.</summary>
+        Public Function GetWinkelKorrektur(ds As TORTERIODataSource) As Double
+            Dim r = ds.Rows("BAUDOK_KAMERA_POS", "RKV_ID", If(StandpunktRkvId, "")).FirstOrDefault
+            Return If(r Is Nothing, Winkelkorretur, CDbl(r("ROTATION")))
+        End Function
     End Class
 
     ''' <summary>A 360° camera standpoint.</summary>
     Public Class Cam360
+        Public Property RKVID As String
     End Class
 
     ''' <summary>A spot in a 360° photo: direction (angle, pitch), kind and what it points at.</summary>
     Public Class HotSpot
+        Public Property point As Cam360
+        Public Property BaseJumpPoint As Cam360
+        Public Property title As String
+        Public Property description As String
+        Public Property angle As Double
+        Public Property pitch As Double
+        Public Property type As HotSpotType
+        Public Property dataRow As DataRow
+        Public Property StandpunktRkvID As String
+        Public Property Fade As Boolean
     End Class
 End Namespace

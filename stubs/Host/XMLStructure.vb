@@ -4,9 +4,13 @@ Namespace TORTERIO.XMLStructure
     ''' <summary>The host database: a DataSet holding the tables below; a test or the start example fills them.</summary>
     Public Class TORTERIODataSource
         Private Shared ReadOnly Schema As String() = {
-            "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT",
-            "BAUDOK_MANGEL_POS POS_UID:Guid MANGEL_UID:Guid REF_TYPE:Int32 DWF_NAME X:Double Y:Double Z:Double=0 Z_REL:Double",
-            "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True",
+            "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT ProjektNr LIEGID RKV_ID GEWERK GEFAEHRDUNG CRUID:Int32 CHUID:Int32 AUFTRAG_ID:Int32",
+            "BAUDOK_PROJEKT Projektnr Projektname LIEGID RKV_ID veranw_pnr Projektleiter Beteiligte ADMIN_PNR",
+            "BAUDOK_MANGEL_ART ART_UID TEXT",
+            "BAUDOK_MANGEL_EVENT MANGEL_UID EVENT USER_ID:Int32 DOC_ID:Int32",
+            "BAUDOK_360DOKU UID:Guid NAME DISPLAYNAME DESCRIPTION DELETED:Boolean=False CLOUD_URL INFO:Object",
+            "BAUDOK_MANGEL_POS POS_UID:Guid MANGEL_UID:Guid REF_TYPE:Int32 DWF_NAME DWG_NAME RKV_ID DOC_ID:Int32 FILE_NAME FILE_PATH LAYER X:Double Y:Double Z:Double=0 Z_REL:Double",
+            "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True TYPE_ID:Int32",
             "BAUDOK_LOOKUP UID TEXT",
             "FIRMA FIRMA_ID NAME",
             "RAUM RKV_ID STANDORT",
