@@ -6,6 +6,8 @@ Namespace TORTERIO.TORTERIOGeometrics
         Public Property X As Double
         Public Property Y As Double
         Public Property Z As Double
+        ''' <summary>Degrees for blocks and icons.</summary>
+        Public Property Rotation As Double
 
         Public Sub New()
         End Sub
@@ -117,6 +119,25 @@ Namespace TORTERIO.TORTERIO2DEngine.Math
             Return rad * 180 / System.Math.PI
         End Function
 
+        Public Shared Function DegreeToRad(degree As Double) As Double
+            Return degree * System.Math.PI / 180
+        End Function
+
+        ''' <summary>The angle (radians) of the line from p1 to p2 against the x axis.</summary>
+        Public Shared Function AngleFromXAxis(p1 As TORTERIOGeometrics.TORTERIOPoint, p2 As TORTERIOGeometrics.TORTERIOPoint) As Double
+            Return System.Math.Atan2(p2.Y - p1.Y, p2.X - p1.X)
+        End Function
+
+        Public Shared Function GetDist2d(p1 As TORTERIOGeometrics.TORTERIOPoint, p2 As TORTERIOGeometrics.TORTERIOPoint) As Double
+            Return System.Math.Sqrt((p2.X - p1.X) ^ 2 + (p2.Y - p1.Y) ^ 2)
+        End Function
+
+        ''' <summary>The point p turned about center by rad.</summary>
+        Public Shared Function RotateVector(center As TORTERIOGeometrics.TORTERIOPoint, p As TORTERIOGeometrics.TORTERIOPoint, rad As Double) As TORTERIOGeometrics.TORTERIOPoint
+            Dim dx = p.X - center.X, dy = p.Y - center.Y
+            Return New TORTERIOGeometrics.TORTERIOPoint(center.X + dx * System.Math.Cos(rad) - dy * System.Math.Sin(rad), center.Y + dx * System.Math.Sin(rad) + dy * System.Math.Cos(rad), p.Z)
+        End Function
+
         ''' <summary>Corners of each area inside the other, and the crossings of their edges; empty when they do not meet.</summary>
         Public Shared Function IntersectionAreaWithArea(area1 As TORTERIOGeometrics.TORTERIOPoint(), area2 As TORTERIOGeometrics.TORTERIOPoint()) As List(Of TORTERIOGeometrics.TORTERIOPoint)
             Dim result = area1.Where(Function(p) InArea(p, area2)).Concat(area2.Where(Function(p) InArea(p, area1))).ToList
@@ -189,6 +210,13 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
 
         Public Delegate Sub CommandCommitAbort(sender As Object, e As CommandCommitAbortEventArgs)
         Public Delegate Sub ExternalDrawObjects(sender As Object, e As ExternalDrawObjectsEventArgs)
+        Public Delegate Sub MouseActionHandler(sender As Object, e As EngineMouseEventArgs)
+
+        Private ReadOnly m_CommandHandlers As New Dictionary(Of String, CommandCommitAbort)
+        Private ReadOnly m_ExternalDraws As New SortedList(Of String, ExternalDrawObjects)
+        ''' <summary>Handlers told of mouse actions on the plan.</summary>
+        Public ReadOnly Property MouseHandlers As New List(Of MouseActionHandler)
+        Public Property GraphEditmode As Boolean
 
         Public ReadOnly Property GraphObjects As New TORTERIOCollections.TORTERIOHashArrayList
         Public ReadOnly Property SelectedObjects As New TORTERIOCollections.TORTERIOHashArrayList
@@ -225,9 +253,70 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             Return New TORTERIOGeometrics.TORTERIOPoint((p2.X - p1.X) / Zoom, (p2.Y - p1.Y) / Zoom)
         End Function
 
+        ''' <summary>Ends the running command with cmd and tells the command handlers.</summary>
         Public Sub ExcecuteCmd(cmd As DrawCommands)
             CMDActive = False
+            For Each h In m_CommandHandlers.Values.ToList
+                h(Me, New CommandCommitAbortEventArgs With {.CommandText = cmd, .RealCommandText = cmd})
+            Next
         End Sub
+
+        Public Function ExistEventHandler(key As String) As Boolean
+            Return m_CommandHandlers.ContainsKey(key)
+        End Function
+
+        Public Sub AddEventHandler(key As String, handler As CommandCommitAbort)
+            m_CommandHandlers(key) = handler
+        End Sub
+
+        Public Sub AddEventHandler(handler As MouseActionHandler)
+            MouseHandlers.Add(handler)
+        End Sub
+
+        ''' <summary>Registers a drawing delegate by name; the order places it among the others.</summary>
+        Public Sub SetExternalDrawObjectsDelegate(name As String, handler As ExternalDrawObjects, order As Integer)
+            m_ExternalDraws(order.ToString("000") & name) = handler
+        End Sub
+
+        Public Function AddPolyLine(name As String, points As TORTERIOGeometrics.TORTERIOPoint()) As TORTERIOGraphObjects.ISHGPolyLine
+            Dim line As New TORTERIOGraphObjects.ISHGPolyLine With {.Name = name, .Points = points, .Document = Me}
+            GraphObjects.Add(line, name)
+            Return line
+        End Function
+
+        Public Sub RemoveGraphObject(obj As TORTERIOGraphObjects.ISHGBase)
+            GraphObjects.Remove(obj.Name)
+        End Sub
+
+        Public Sub DeselectObjects()
+            For Each o As TORTERIOGraphObjects.ISHGBase In SelectedObjects
+                o.Selected = False
+            Next
+            SelectedObjects.Clear() : GripPoints.Clear()
+        End Sub
+
+        Public Sub BeginSelectTransaction()
+            SuspendAE()
+        End Sub
+
+        Public Sub EndSelectTransaction()
+            ResumeAE()
+            NotifySelectionChangedSubscribers()
+        End Sub
+
+        Public Function RotatePoint(center As TORTERIOGeometrics.TORTERIOPoint, p As TORTERIOGeometrics.TORTERIOPoint, rad As Double) As TORTERIOGeometrics.TORTERIOPoint
+            Return Math.Math.RotateVector(center, p, rad)
+        End Function
+
+        ''' <summary>Screen point to model point.</summary>
+        Public Function TransformPointCAD(p As PointF) As TORTERIOGeometrics.TORTERIOPoint
+            Return New TORTERIOGeometrics.TORTERIOPoint(p.X / Zoom, p.Y / Zoom)
+        End Function
+
+        ''' <summary>Screen point to model point of the plan turned by Rotation.</summary>
+        Public Function TransformPointCAD_WithRotation(p As PointF) As TORTERIOGeometrics.TORTERIOPoint
+            Return Math.Math.RotateVector(New TORTERIOGeometrics.TORTERIOPoint, TransformPointCAD(p), -Rotation)
+        End Function
 
         Public Sub NotifySubscribers(sender As Object, e As EventArgs)
             If Not DropNotifySubscribers Then RaiseEvent Changed(Me, EventArgs.Empty)
@@ -280,8 +369,8 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
         Public Property Tag As Object
         Public Property HID As String
         Public Property IsReadonly As Boolean
-        ''' <summary>Degrees for blocks.</summary>
-        Public Property Rotation As Double
+        Public Property AcadHandle As String
+        Public Property MarkupElementId As String = String.Empty
         Public Property LayerName As String
         Public Property AttachedObjects As Object
         Public Property FixedScreen As Boolean
@@ -306,6 +395,20 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
                 Return Document.TransformPoint(Me)
             End Get
         End Property
+
+        Public Function GetKey() As String
+            Return Name
+        End Function
+
+        Public Overridable Sub SelectMe(multiSelect As Boolean)
+            Add2SelectedObject(Me, True, multiSelect)
+            SetSelection(True)
+        End Sub
+
+        Public Overridable Sub DeselectMe()
+            SetSelection(False)
+            RemoveSelectedObject(Me, True)
+        End Sub
 
         Public Sub SetSelection(value As Boolean)
             Selected = value
@@ -386,6 +489,14 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             Return ScriptHandler IsNot Nothing AndAlso ScriptHandler.PointInObject(point, Me)
         End Function
 
+        Public Overrides Sub SelectMe(multiSelect As Boolean)
+            ScriptHandler?.SelectMe(Me, multiSelect)
+        End Sub
+
+        Public Overrides Sub DeselectMe()
+            ScriptHandler?.DeselectMe(Me)
+        End Sub
+
         Public Overrides Sub RotateDelta(radDegree As Double)
             ScriptHandler?.RotateDelta(Me, radDegree)
         End Sub
@@ -436,11 +547,20 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
     Public Class ISHGGripPoint
         Inherits ISHGBase
         Public ReadOnly Property Index As Integer
-        Public ReadOnly Property Owner As ISHGBase
+        ''' <summary>The point the grip moves.</summary>
+        Public ReadOnly Property AttachedPoint As TORTERIOGeometrics.TORTERIOPoint
+        ''' <summary>Called with the new point while the grip is dragged.</summary>
+        Public Property MoveHandler As Action(Of TORTERIOGeometrics.TORTERIOPoint)
 
         Public Sub New(point As TORTERIOGeometrics.TORTERIOPoint, document As TORTERIODocuments.ISHGDocument, index As Integer, owner As ISHGBase, isReadonly As Boolean)
             X = point.X : Y = point.Y : Z = point.Z
-            Me.Document = document : Me.Index = index : Me.Owner = owner : Me.IsReadonly = isReadonly
+            Me.Document = document : Me.Index = index : AttachedPoint = owner : Me.IsReadonly = isReadonly
+        End Sub
+
+        ''' <summary>A grip on the given point itself.</summary>
+        Public Sub New(point As TORTERIOGeometrics.TORTERIOPoint, document As TORTERIODocuments.ISHGDocument, isReadonly As Boolean)
+            Me.New(point, document, -1, Nothing, isReadonly)
+            AttachedPoint = point
         End Sub
     End Class
 
@@ -483,6 +603,11 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
                                                                       Y + c.X * ScaleX * System.Math.Sin(a) + c.Y * ScaleY * System.Math.Cos(a))).ToArray
         End Function
 
+        ''' <summary>Shows a grip on the insertion point.</summary>
+        Public Sub DrawGripPoints()
+            If Not Document.GripPoints.ContainsKey(Name & "GRP_0") Then Document.GripPoints.Add(New ISHGGripPoint(Me, Document, 0, Me, IsReadonly), Name & "GRP_0")
+        End Sub
+
         Public Overrides Sub Draw(g As Graphics)
             g.DrawPolygon(New Pen(Color), Corners.Select(Function(c) Document.TransformPoint(c)).ToArray)
         End Sub
@@ -507,6 +632,12 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
     ''' <summary>A line through points.</summary>
     Public Class ISHGPolyLine
         Inherits ISHGBase
+        Public Property Points As TORTERIOGeometrics.TORTERIOPoint()
+        Public Property Filled As Boolean
+        ''' <summary>Show measures: the lengths of the segments and the whole length.</summary>
+        Public Property M_Show As Boolean
+        Public Property M_SingleLengths As Boolean
+        Public Property M_GesLength As Boolean
 
         Public Overrides ReadOnly Property GraphObjectType As GraphObjectType
             Get

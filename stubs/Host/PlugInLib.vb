@@ -15,21 +15,81 @@ Namespace TORTERIO.PlugInLib
         Public ReadOnly Property Published As New List(Of Tuple(Of String, String))
         Public Event ViewRefreshRequested As EventHandler
 
+        Public Shared Property ReportsPath As String = IO.Path.Combine(AppDataPath, "Reports")
+        Public Shared Property BaudokuTemplatePath As String = IO.Path.Combine(AppDataPath, "Baudoku")
+        Public Shared Property LibCefPath As String = IO.Path.Combine(AppDataPath, "cef")
+        ''' <summary>The loaded plug-ins by type name.</summary>
+        Public ReadOnly Property PlugIns As New Dictionary(Of String, PlugInEntry)
+        ''' <summary>The element last zoomed to.</summary>
+        Public Property ZoomedElement As Object
+
+        ''' <summary>Whether the browser engine's library is installed.</summary>
+        Public Shared ReadOnly Property LibCefExists As Boolean
+            Get
+                Return IO.File.Exists(IO.Path.Combine(LibCefPath, "libcef.dll"))
+            End Get
+        End Property
+
         Public Sub RefreshDWFView()
             RaiseEvent ViewRefreshRequested(Me, EventArgs.Empty)
         End Sub
+
+        Public Sub UpdateView()
+            RefreshDWFView()
+        End Sub
+
+        Public Sub ZoomOnElement(element As Object, viewDistance As Double)
+            ZoomedElement = element
+            RefreshDWFView()
+        End Sub
+
+        Public Sub ZoomOnElement(rkvId As String, handle As String, hid As String, doc As Object, viewDistance As Double, selectIt As Boolean)
+            ZoomOnElement(rkvId, viewDistance)
+        End Sub
+
+        ''' <summary>The current plan drawn onto a bitmap.</summary>
+        Public Function GetBitmap() As Image
+            Dim bmp As New Bitmap(800, 600)
+            Using g = Graphics.FromImage(bmp)
+                For Each o As TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+                    o.Draw(g)
+                Next
+            End Using
+            Return bmp
+        End Function
+
+        ''' <summary>Opens the plan (its .xml beside the given file) as the current plan.</summary>
+        Public Sub OpenDrawingWaitForNew(path As String)
+            XMLDoc.CurrentXMLDoc = New XMLDoc With {.XMLPath = path & ".xml", .DWGPath = IO.Path.ChangeExtension(path, ".dwg")}
+            If XMLDoc.MainXMLDoc Is Nothing Then XMLDoc.MainXMLDoc = XMLDoc.CurrentXMLDoc
+        End Sub
+
+        ''' <summary>Asks the other plug-ins; none answers in the stand-in.</summary>
+        Public Function QueryInformation(query As String, target As String, source As String) As Object
+            Return Nothing
+        End Function
 
         Public Sub PublishInformation(topic As String, target As String, data As Object, param As Object)
             Published.Add(Tuple.Create(topic, target))
         End Sub
     End Class
 
+    Public Class PlugInEntry
+        Public Property TabName As String
+    End Class
+
     ''' <summary>Brings another plug-in to the front, showing the given item.</summary>
     Public Class PlugInSwitcher
         Public Property CurrentMangelUid As String
 
+        Public Property CurrentAuftragId As Integer
+
         Public Sub SwitchPluginBaudokumentationMangel(mangelUid As String)
             CurrentMangelUid = mangelUid
+        End Sub
+
+        Public Sub SwitchPluginAuftragsverwaltung(auftragId As Integer)
+            CurrentAuftragId = auftragId
         End Sub
     End Class
 

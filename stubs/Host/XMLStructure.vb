@@ -3,6 +3,7 @@
 Namespace TORTERIO.XMLStructure
     ''' <summary>The host database: a DataSet holding the tables below; a test or the start example fills them.</summary>
     Public Class TORTERIODataSource
+        Inherits XMLDataSource
         Private Shared ReadOnly Schema As String() = {
             "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT ProjektNr LIEGID RKV_ID GEWERK GEFAEHRDUNG CRUID:Int32 CHUID:Int32 AUFTRAG_ID:Int32",
             "BAUDOK_PROJEKT Projektnr Projektname LIEGID RKV_ID veranw_pnr Projektleiter Beteiligte ADMIN_PNR",
@@ -14,6 +15,7 @@ Namespace TORTERIO.XMLStructure
             "BAUDOK_LOOKUP UID TEXT",
             "FIRMA FIRMA_ID NAME",
             "RAUM RKV_ID STANDORT",
+            "MARKUP_HEADER UID:Guid DWF_NAME NAME STATE GEWERK_ID:Int32",
             "DOX_ELEMENT GUID",
             "DOX_POSITION POS_UID:Guid ELEMENT_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID",
             "DOX_SYMB_REPRESENTATION APPSPACE_UID:Guid USER_ID:Int32 REPRESENTATION:Int32"}
@@ -42,6 +44,23 @@ Namespace TORTERIO.XMLStructure
                                    r(columnValues(2 * i)).Equals(columnValues(2 * i + 1))))).ToArray
         End Function
 
+        ''' <summary>There is no database server: no connection.</summary>
+        Public ReadOnly Property Connection As Common.DbConnection
+
+        Public Function GetNewParameter(name As String, value As Object) As Common.DbParameter
+            Return New SqlClient.SqlParameter(name, value)
+        End Function
+
+        ''' <summary>Given SQL is not run: it gives an empty table.</summary>
+        Public Function RunQuery(sql As String, parameters As Common.DbParameter()) As DataTable
+            Return New DataTable
+        End Function
+
+        ''' <summary>Given SQL is not run: it gives no value.</summary>
+        Public Function GetValue(sql As String, parameters As Common.DbParameter()) As Object
+            Return Nothing
+        End Function
+
         ''' <summary>A new table with the given table's columns, holding copies of the rows.</summary>
         Friend Function ToTable(table As String, rows As IEnumerable(Of DataRow)) As DataTable
             Dim result = DataSet.Tables(table).Clone
@@ -50,6 +69,17 @@ Namespace TORTERIO.XMLStructure
             Next
             Return result
         End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.XMLStructure
+    Public Class XMLDataSource
+    End Class
+
+    ''' <summary>The open project; the host sets it.</summary>
+    Public Class XMLProject
+        Public Shared Property ActiveProject As New XMLProject
+        Public Property DefaultDataSource As TORTERIODataSource
     End Class
 End Namespace
 
@@ -65,6 +95,13 @@ Namespace TORTERIO.XMLStructure.XMLDocument
         Public Property IsViewportAviable As Boolean
         Public ReadOnly Property GraphDoc As New TORTERIO2DEngine.TORTERIODocuments.ISHGDocument
         Public ReadOnly Property Themes As New TORTERIOCollections.TORTERIOHashArrayList
+        ''' <summary>The plan's viewports, counted from 1.</summary>
+        Public ReadOnly Property ViewPortCol As New Collection
+    End Class
+
+    ''' <summary>A viewport of a CAD plan: the point its view is turned about.</summary>
+    Public Class TORTERIOAcadViewport
+        Public Property RotationNullPoint As New TORTERIOGeometrics.TORTERIOPoint
     End Class
 End Namespace
 
