@@ -342,6 +342,42 @@ Namespace TORTERIO.BLL
         End Sub
     End Class
 
+    ''' <summary>Common helpers: dates as 14-digit text (yyyyMMddHHmmss), list rows, module texts.</summary>
+    Public Class FMCommon
+        Public Shared Function ToX14Date(d As Date) As String
+            Return d.ToString("yyyyMMddHHmmss")
+        End Function
+
+        ''' <summary>Like ToX14Date, with the time set to zero.</summary>
+        Public Shared Function ToX14DateNulled(d As Date) As String
+            Return ToX14Date(d.Date)
+        End Function
+
+        Public Shared Function FromX14Date(s As String) As Date
+            Return Date.ParseExact(s, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>Puts a first row (an "all" entry) with an empty key and the given text into a list table.</summary>
+        Public Shared Sub InsertLeerzeileToDatatable(table As DataTable, keyColumn As String, textColumn As String, text As String)
+            Dim r = table.NewRow
+            r(textColumn) = text
+            table.Rows.InsertAt(r, 0)
+        End Sub
+
+        ''' <summary>The module's own texts (table MODUL_TEXT: MODUL, KEY, TEXT).</summary>
+        Public Shared Function GetIndividuelleModulText(ds As TORTERIODataSource, modul As String) As Dictionary(Of String, String)
+            Return ds.Rows("MODUL_TEXT", "MODUL", modul).ToDictionary(Function(r) r("KEY").ToString, Function(r) r("TEXT").ToString)
+        End Function
+    End Class
+
+    ''' <summary>The view of a plan for reports and 360° documentations.</summary>
+    Public Class ViewInfo
+        Public Property RKVID As String
+        Public Property X As Double
+        Public Property Y As Double
+        Public Property Zoom As Double
+    End Class
+
     ''' <summary>Runs work on a worker thread, then its continuation on the caller's thread when it has a synchronisation context.</summary>
     Public Class TaskHelper(Of T)
         Private ReadOnly m_Cancel As New Threading.CancellationTokenSource
@@ -407,7 +443,46 @@ Namespace TORTERIO.BLL
     End Class
 End Namespace
 
+Namespace TORTERIO.BLL.Common
+    ''' <summary>Keys of the plan's objects; the rooms are the polylines with the room floor trade.</summary>
+    Public Class ObjectKeyProvider
+        Public Enum GewerkIds
+            Raumboden = 1
+            Wand = 2
+        End Enum
+
+        Friend Shared Function Rooms() As IEnumerable(Of TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase)
+            Return XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase).Where(Function(o) o.GewerkID = GewerkIds.Raumboden AndAlso o.RKVId IsNot Nothing)
+        End Function
+
+        ''' <summary>The floors of the rooms on the plan: the first 14 characters of their RKV ids.</summary>
+        Public Shared Function GetFloorIds_FromROOMs_Arr() As String()
+            Return Rooms.Where(Function(r) r.RKVId.Length >= 14).Select(Function(r) r.RKVId.Substring(0, 14)).Distinct.ToArray
+        End Function
+
+        ''' <summary>The properties of the rooms on the plan: the first 6 characters of their RKV ids.</summary>
+        Public Shared Function GetLiegIds_FromROOMs_Arr() As String()
+            Return Rooms.Where(Function(r) r.RKVId.Length >= 6).Select(Function(r) r.RKVId.Substring(0, 6)).Distinct.ToArray
+        End Function
+    End Class
+End Namespace
+
 Namespace TORTERIO.BLL.Baudoku
+    Public Class Base
+        Public Shared ReadOnly Property PointcloudPath As String = IO.Path.Combine(PlugInLib.PlugInManager.AppDataPath, "Pointclouds")
+        Public Shared ReadOnly Property GeometryPath As String = IO.Path.Combine(PlugInLib.PlugInManager.AppDataPath, "Geometry")
+
+        Public Shared Function Check360KameraBlockName(blockName As String) As Boolean
+            Return blockName = "AL_FO_STANDPUNKT_360"
+        End Function
+
+        ''' <summary>Whether the block is a camera standpoint (of the 360° kind when is360).</summary>
+        Public Shared Function CheckKameraBlockName(blockName As String, Optional is360 As Boolean? = Nothing) As Boolean
+            If Not is360.HasValue Then Return blockName = "AL_FO_STANDPUNKT" OrElse Check360KameraBlockName(blockName)
+            Return If(is360.Value, Check360KameraBlockName(blockName), blockName = "AL_FO_STANDPUNKT")
+        End Function
+    End Class
+
     ''' <summary>What a defect icon carries: its position row.</summary>
     Public Class TagDataMangelScriptBase
         Public Property Row As DataRow

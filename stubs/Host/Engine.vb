@@ -651,6 +651,10 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
         Public Property GElement As ISHGBase
         Public Property ThemeStr As String
         Public ReadOnly Property ThemeFieldValues As New TORTERIOTypeDescriptor
+
+        Public Function GetThemeFieldValue(name As String) As Object
+            Return If(ThemeFieldValues.ContainsKey(name), ThemeFieldValues(name), Nothing)
+        End Function
     End Class
 
     Public Class TORTERIOTypeDescriptor

@@ -128,11 +128,197 @@ Namespace Markup.Core
     End Class
 End Namespace
 
+Namespace TORTERIO
+    ''' <summary>The host's settings by key; a test or the start example sets them.</summary>
+    Public Class PropertyService
+        Public Shared ReadOnly Property Settings As New Dictionary(Of String, Object)
+
+        Public Shared Function [Get](key As String) As String
+            Return [Get](Of String)(key, String.Empty)
+        End Function
+
+        Public Shared Function [Get](Of T)(key As String, defaultValue As T) As T
+            Return If(Settings.ContainsKey(key), CType(Settings(key), T), defaultValue)
+        End Function
+    End Class
+
+    Namespace Utilites
+        Public Class Info
+            Public Shared ReadOnly Property TempFolder As String = IO.Path.GetTempPath
+        End Class
+
+        Public Class M_Utilities
+            ''' <summary>Whether the text is a usable name: not empty and without characters a file name cannot hold.</summary>
+            Public Shared Function CheckString(text As String) As Boolean
+                Return Not String.IsNullOrWhiteSpace(text) AndAlso text.IndexOfAny(IO.Path.GetInvalidFileNameChars) < 0
+            End Function
+        End Class
+    End Namespace
+
+    Namespace Crypto
+        Public Class AESCrypto
+            ''' <summary>Decrypts nothing: the text is handed on unchanged.</summary>
+            Public Shared Function DecryptByPassword(text As String, password As String, salt As String) As String
+                Return text
+            End Function
+        End Class
+    End Namespace
+End Namespace
+
+Namespace CloudServices
+    ''' <summary>The host's document cloud, kept in memory: users log in, files are uploaded as documents.</summary>
+    Public Class CloudServices
+        Public Enum DOC_CAT
+            S360FOTODOKU
+        End Enum
+
+        Public Enum DOC_WID
+            RKV_IMMOBILIEN
+        End Enum
+
+        Public Class CloudUser
+            Public Property URL As String
+            Public Property UserName As String
+            Public Property Password As String
+        End Class
+
+        Public Class CloudDocument
+            Public Property ID As Integer
+            Public Property Name As String
+            Public Property Title As String
+            Public Property Schlagwoerter1 As String
+            Public Property Schlagwoerter2 As String
+            Public Property Data As Byte()
+        End Class
+
+        Public Shared Property CurrentUser As CloudUser
+        Public Shared ReadOnly Property Documents As New List(Of CloudDocument)
+        Public ReadOnly Property Url As String
+        Private m_LoggedIn As Boolean
+
+        Public Sub New(url As String)
+            Me.Url = url
+        End Sub
+
+        Public Function Login(userName As String, password As String, domain As String) As Boolean
+            m_LoggedIn = CurrentUser IsNot Nothing AndAlso CurrentUser.UserName = userName AndAlso CurrentUser.Password = password
+            Return m_LoggedIn
+        End Function
+
+        ''' <summary>Stores the stream as a document and gives its ID; 0 when not logged in.</summary>
+        Public Function UploadStream(data As IO.Stream, name As String, keyWord1 As String, title As String, description As String, cat As DOC_CAT, wid As DOC_WID, keyWord2 As String, folder As String, key As String) As Integer
+            If Not m_LoggedIn Then Return 0
+            Using ms As New IO.MemoryStream
+                data.CopyTo(ms)
+                Documents.Add(New CloudDocument With {.ID = Documents.Count + 1, .Name = name, .Title = title, .Schlagwoerter1 = keyWord1, .Schlagwoerter2 = key, .Data = ms.ToArray})
+            End Using
+            Return Documents.Count
+        End Function
+
+        Public Function GetDocumentNoData(id As Integer) As CloudDocument
+            Dim d = Documents.FirstOrDefault(Function(x) x.ID = id)
+            Return If(d Is Nothing, Nothing, New CloudDocument With {.ID = d.ID, .Name = d.Name, .Title = d.Title, .Schlagwoerter1 = d.Schlagwoerter1, .Schlagwoerter2 = d.Schlagwoerter2})
+        End Function
+    End Class
+End Namespace
+
 Namespace Baudokumentation.Core
+    ''' <summary>Writes a 360° documentation into a folder: the template, the settings and the defects with their positions as JSON.</summary>
     Public Class Export360
+        Private ReadOnly m_Template, m_Export As String
+        Private ReadOnly m_Info As Doku360Info
+
+        Public Sub New(templatePath As String, exportPath As String, info As Doku360Info)
+            m_Template = templatePath : m_Export = exportPath : m_Info = info
+        End Sub
+
+        Public Sub ExportDoku(ds As TORTERIODataSource)
+            If IO.Directory.Exists(m_Template) Then
+                For Each f In IO.Directory.GetFiles(m_Template, "*", IO.SearchOption.AllDirectories)
+                    Dim target = IO.Path.Combine(m_Export, f.Substring(m_Template.Length).TrimStart(IO.Path.DirectorySeparatorChar))
+                    IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(target))
+                    IO.File.Copy(f, target, True)
+                Next
+            End If
+            Dim data = Dokumentation360.FolderData(m_Export)
+            IO.Directory.CreateDirectory(data)
+            Dim info = m_Info.Copy : info.DS = Nothing
+            IO.File.WriteAllText(IO.Path.Combine(data, "Doku360Info.json"), Newtonsoft.Json.JsonConvert.SerializeObject(info))
+            IO.File.WriteAllText(IO.Path.Combine(data, "maengel.json"), Newtonsoft.Json.JsonConvert.SerializeObject(FMBauDoku.SelectMaengel(ds, Nothing, False)))
+            IO.File.WriteAllText(IO.Path.Combine(data, "maengelPos.json"), Newtonsoft.Json.JsonConvert.SerializeObject(ds.DataSet.Tables("BAUDOK_MANGEL_POS")))
+        End Sub
+
         ''' <summary>Makes defect positions set in 360° photos usable as plan points; the in-memory rows already hold plan coordinates.</summary>
         Public Shared Sub Maengel360ToPlanPunkte(dokuInfo As Doku360Info, positions As DataTable)
         End Sub
+    End Class
+
+    ''' <summary>Reads what Export360 wrote.</summary>
+    Public Class Dokumentation360
+        Public Shared Function FolderData(doku360Path As String) As String
+            Return IO.Path.Combine(doku360Path, "data")
+        End Function
+
+        Public Shared Function FolderPlan(doku360Path As String) As String
+            Return IO.Path.Combine(doku360Path, "plan")
+        End Function
+
+        Public Shared Function ReaDoku360InfoJson(path As String) As Doku360Info
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Doku360Info)(IO.File.ReadAllText(path))
+        End Function
+
+        Public Shared Function ReadMaengelJson(path As String) As DataTable
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(IO.File.ReadAllText(path))
+        End Function
+
+        Public Shared Function ReadMaengelPosJson(path As String) As DataTable
+            Return ReadMaengelJson(path)
+        End Function
+
+        Public Class PlanViewInfo
+            Public Property viewInfo As ViewInfo
+        End Class
+
+        Public Shared Function ReadPlanViewInfo(path As String) As PlanViewInfo
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of PlanViewInfo)(IO.File.ReadAllText(path))
+        End Function
+
+        ''' <summary>Sets the documentation's cameras to the 360° cameras of its plan, when none are chosen.</summary>
+        Public Shared Sub GetDokuCams(info As Doku360Info)
+            If info.Cams Is Nothing Then info.Cams = Base.GetAllPlan360Cams(info).Select(Function(c) c.RKVId).ToList
+        End Sub
+    End Class
+
+    ''' <summary>Finds rooms and cameras on the current plan; rooms are polylines of the room floor trade.</summary>
+    Public Class Base
+        Public Shared Function GetAllPlan360Cams(info As Doku360Info) As List(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase)
+            Return XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase).Where(Function(o) TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(o.BlockName)).ToList
+        End Function
+
+        Public Shared Function GetRoomsFromCurrentPlan(info As Doku360Info) As Dictionary(Of String, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode)
+            Return TORTERIO.BLL.Common.ObjectKeyProvider.Rooms.Where(Function(r) TypeOf r.AttachedObjects Is TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode).
+                GroupBy(Function(r) r.RKVId).ToDictionary(Function(g) g.Key, Function(g) CType(g.First.AttachedObjects, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode))
+        End Function
+
+        ''' <summary>The polyline of the trade whose area holds the point.</summary>
+        Public Shared Function GetPolyFromGewerk(point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, gewerk As TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds) As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine
+            Return doc.GraphDoc.GraphObjects.OfType(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine).FirstOrDefault(
+                Function(p) p.GewerkID = gewerk AndAlso p.Points?.Length > 2 AndAlso TORTERIO.TORTERIO2DEngine.Math.Math.IntersectionAreaWithArea({point}, p.Points).Count > 0)
+        End Function
+
+        Public Shared Function GetRoomRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As String
+            Return GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc), TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)?.RKVId
+        End Function
+
+        ''' <summary>The plan's floor id (its .dwf name) and the room holding the point.</summary>
+        Public Shared Function GetRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As Tuple(Of String, String)
+            Dim d = If(doc, XMLDocument.XMLDoc.CurrentXMLDoc)
+            Return Tuple.Create(IO.Path.GetFileNameWithoutExtension(FMBauDoku.MangelPosition.DwfFileNameFromPath(d.XMLPath)), GetRoomRkvIdByPoint(info, point, d))
+        End Function
+
+        Public Shared Function ZuRaumIdFromElement(info As Doku360Info, element As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase, ParamArray options As Boolean()) As String
+            Return GetRoomRkvIdByPoint(info, element, Nothing)
+        End Function
     End Class
 End Namespace
 

@@ -103,6 +103,13 @@ Namespace TORTERIO.PlugInLib
     End Class
 End Namespace
 
+Namespace TORTERIO.PlugInLib.Infrastructure
+    ''' <summary>Names of the host's property-service settings.</summary>
+    Public Class Configs
+        Public Const RKVView_Baudokumentation_Update360Template As String = "RKVView.Baudokumentation.Update360Template"
+    End Class
+End Namespace
+
 Namespace DRARALIOSecure
     Public Class DRARALIOUser
         Public Property ID As Integer

@@ -15,6 +15,7 @@ Namespace TORTERIO.XMLStructure
             "BAUDOK_LOOKUP UID TEXT",
             "FIRMA FIRMA_ID NAME",
             "RAUM RKV_ID STANDORT",
+            "MODUL_TEXT MODUL KEY TEXT",
             "MARKUP_HEADER UID:Guid DWF_NAME NAME STATE GEWERK_ID:Int32",
             "DOX_ELEMENT GUID",
             "DOX_POSITION POS_UID:Guid ELEMENT_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID",
