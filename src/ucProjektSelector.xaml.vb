@@ -5,7 +5,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports TORTERIO
 Imports TORTERIO.XMLStructure
-Imports GarlaRen.DRARALIOSecurityProvider
+Imports DRARALIOSecure.DRARALIOSecurityProvider
 
 Partial Public Class ucProjektSelector
     Inherits System.Windows.Controls.UserControl

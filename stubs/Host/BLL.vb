@@ -342,6 +342,22 @@ Namespace TORTERIO.BLL
         End Sub
     End Class
 
+    Public Class FMFirmen
+        Public Shared Function GetAlleFirmen(ds As TORTERIODataSource, withEmpty As Boolean, onlyActive As Boolean) As DataTable
+            Return ds.DataSet.Tables("FIRMA").Copy
+        End Function
+    End Class
+
+    Public Class FMLiegenschaftsLayer
+        Public Shared Function GetAlleLiegenschaften(ds As TORTERIODataSource, kind As String) As DataTable
+            Return ds.DataSet.Tables("LIEGENSCHAFT").Copy
+        End Function
+
+        Public Shared Function GetAlleObjekte(ds As TORTERIODataSource, liegId As String) As DataTable
+            Return ds.ToTable("OBJEKT", If(liegId Is Nothing, ds.Rows("OBJEKT"), ds.Rows("OBJEKT", "LIEGID", liegId)))
+        End Function
+    End Class
+
     ''' <summary>Common helpers: dates as 14-digit text (yyyyMMddHHmmss), list rows, module texts.</summary>
     Public Class FMCommon
         Public Shared Function ToX14Date(d As Date) As String
@@ -549,5 +565,8 @@ Namespace TORTERIO.BLL.Baudoku
         Public Property dataRow As DataRow
         Public Property StandpunktRkvID As String
         Public Property Fade As Boolean
+        Public Property Scale As Double = 1
+        ''' <summary>The catalogue element the spot shows, if any.</summary>
+        Public Property doxElement As DOX.Framework.Core.DataElement
     End Class
 End Namespace

@@ -76,3 +76,25 @@ Namespace TORTERIO.BLL.DRARALIO
         Inherits Form
     End Class
 End Namespace
+
+Namespace TORTERIO.Multimedia.Camera
+    ''' <summary>A camera device: its photo is a frame it draws itself.</summary>
+    Public Class CameraDevice
+        Public ReadOnly Property Photo As Image
+            Get
+                Dim bmp As New Bitmap(640, 480)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.LightGray)
+                    g.DrawString(Date.Now.ToString("G"), SystemFonts.DefaultFont, Brushes.Black, 8, 8)
+                End Using
+                Return bmp
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The take-a-photo dialog; the caller reads Camera.Photo after OK.</summary>
+    Public Class FCamera
+        Inherits Form
+        Public ReadOnly Property Camera As New CameraDevice
+    End Class
+End Namespace

@@ -1,6 +1,7 @@
 ' Stands in for the host's smaller parts the plug-in calls: logging, the markup palettes (Markup.Core),
 ' the construction-documentation core (Baudokumentation.Core) and the element framework (DOX.Framework.Core).
 Imports TORTERIO.BLL
+Imports System.Threading.Tasks
 Imports TORTERIO.XMLStructure
 
 Namespace TORTERIO
@@ -81,6 +82,8 @@ Namespace Markup.Core
         Public ReadOnly Property NewValue As Object
         Public ReadOnly Property OldPosition As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
         Public ReadOnly Property NewPosition As TORTERIO.TORTERIOGeometrics.TORTERIOPoint
+        Public Property OldRotation As Double
+        Public Property NewRotation As Double
 
         Public Sub New(element As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase, text As String, oldValue As Object, newValue As Object, oldPosition As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, newPosition As TORTERIO.TORTERIOGeometrics.TORTERIOPoint)
             Me.Element = element : Me.Text = text : Me.OldValue = oldValue : Me.NewValue = newValue : Me.OldPosition = oldPosition : Me.NewPosition = newPosition
@@ -123,6 +126,7 @@ Namespace Markup.Core
 
     ''' <summary>A palette symbol: the block instance and the palette plan holding its definition.</summary>
     Public Class PaletteItem
+        Public Property Thumbnail As Image
         Public Property Item As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase
         Public Property XMLDoc As XMLDocument.XMLDoc
     End Class
@@ -333,16 +337,45 @@ Namespace DOX.Framework.Core
 
     Public Class DataElement
         Public Property GUID As String
+        Public Property TypeId As String
+    End Class
+
+    ''' <summary>The key of a catalogue element.</summary>
+    Public Class HID
+        Private ReadOnly m_Value As String
+
+        Public Sub New(value As String)
+            m_Value = value
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return m_Value
+        End Function
+    End Class
+
+    ''' <summary>The host's handler for catalogue element icons.</summary>
+    Public MustInherit Class DoxScriptIconHandler
+        Inherits TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconHandlerBase
+
+        Protected Sub New(name As String, description As String)
+            MyBase.New(name, description)
+        End Sub
+
+        Public MustOverride Sub OnXmlDocChanged(doc As XMLDocument.XMLDoc, ds As TORTERIODataSource, appSpace As ApplicationSpace)
     End Class
 
     Public Class DataElements
         Public Shared Function SelectElement(ds As TORTERIODataSource, key As Object, appSpace As String) As DataElement
             Dim r = ds.Rows("DOX_ELEMENT", "GUID", key.ToString).FirstOrDefault
-            Return If(r Is Nothing, Nothing, New DataElement With {.GUID = r("GUID").ToString})
+            Return If(r Is Nothing, Nothing, New DataElement With {.GUID = r("GUID").ToString, .TypeId = r("TYPE_ID").ToString})
         End Function
     End Class
 
     Public Class DataElementPosition
+        ''' <summary>The markup symbol assigned to an element type for the representation; Nothing when none is.</summary>
+        Public Shared Function SelectAssignedMarkupSymbolName(ds As TORTERIODataSource, typeId As String, representation As Integer) As String
+            Return ds.Rows("DOX_SYMBOL", "TYPE_ID", typeId, "REPRESENTATION", representation).FirstOrDefault?("SYMBOL_NAME").ToString
+        End Function
         ''' <summary>The element's positions on the plan of the given xml path.</summary>
         Public Shared Function SelectPosition(ds As TORTERIODataSource, xmlPath As String, elementUid As Guid, representation As Integer) As DataTable
             Dim dwf = FMBauDoku.MangelPosition.DwfFileNameFromPath(xmlPath)
@@ -403,5 +436,26 @@ Namespace TORTERIO
             m_Values(key) = value
             RaiseEvent SessionValueChanged(source, New SessionValueChangedEventArgs With {.Source = source, .Key = key, .NewValue = value})
         End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO_ThetaConnector
+    ''' <summary>A 360° camera; answers with photos it draws itself, over no network.</summary>
+    Public Class Camera360
+        Public Shared Function TakePhoto(ip As String, user As String, password As String) As Task(Of String)
+            Return Task.FromResult("R" & Date.Now.ToString("yyyyMMddHHmmss") & ".JPG")
+        End Function
+
+        ''' <summary>A 2:1 panorama: sky over ground, with the file name written on it.</summary>
+        Public Shared Function DownloadPhoto(ip As String, user As String, password As String, fileName As String) As Task(Of IO.MemoryStream)
+            Dim ms As New IO.MemoryStream
+            Using bmp As New Bitmap(512, 256), g = Graphics.FromImage(bmp)
+                g.Clear(Color.SkyBlue)
+                g.FillRectangle(Brushes.DarkGreen, 0, 128, 512, 128)
+                g.DrawString(fileName, SystemFonts.DefaultFont, Brushes.White, 4, 4)
+                bmp.Save(ms, Imaging.ImageFormat.Jpeg)
+            End Using
+            Return Task.FromResult(ms)
+        End Function
     End Class
 End Namespace
