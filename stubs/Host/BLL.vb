@@ -394,6 +394,24 @@ Namespace TORTERIO.BLL
         Public Property Zoom As Double
     End Class
 
+    ''' <summary>The name of a person by personnel number.</summary>
+    Public Class PNRNameConverter
+        Inherits LookupConverter
+
+        Public Sub New()
+            MyBase.New("PERSON", "PNR", "NAME")
+        End Sub
+    End Class
+
+    ''' <summary>The name of a user by user id.</summary>
+    Public Class UIDNameConverter
+        Inherits LookupConverter
+
+        Public Sub New()
+            MyBase.New("BENUTZER", "USER_ID", "NAME")
+        End Sub
+    End Class
+
     ''' <summary>Runs work on a worker thread, then its continuation on the caller's thread when it has a synchronisation context.</summary>
     Public Class TaskHelper(Of T)
         Private ReadOnly m_Cancel As New Threading.CancellationTokenSource
@@ -456,6 +474,112 @@ Namespace TORTERIO.BLL
             If Cams IsNot Nothing Then c.Cams = New List(Of String)(Cams)
             Return c
         End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL.Documents
+    Public Enum DocumentAssignType
+        Mangel
+    End Enum
+
+    ''' <summary>A document: its key (what it belongs to), category and word, names and data.</summary>
+    Public Class Document
+        Public Property ID As Integer
+        Public Property KeyType As DocumentHelper.DocumentKeyType
+        Public Property Key As String
+        Public Property Sub_Key_Type As String
+        Public Property Sub_Key_Value As String
+        Public Property Category As Integer
+        Public Property Word As Integer
+        Public Property Name As String
+        Public Property Label As String
+        Public Property Bezeichnung As String
+        Public Property Ext As String
+        Public Property SourceFile As String
+        Public Property Data As Byte()
+        Public Property BinaryFormat As DocumentHelper.DocumentBinaryFormat
+        Public Property DataType As DocumentHelper.DocumentDataType
+
+        Public Sub SetNewDocumentData(data As Byte(), replace As Boolean)
+            Me.Data = data
+        End Sub
+    End Class
+
+    ''' <summary>Stores documents in the table DOKUMENT.</summary>
+    Public Class DocumentHelper
+        Public Enum DocumentKeyType
+            RKVId
+            MangelUid
+            DOCUMENTKEY
+        End Enum
+
+        Public Enum DocumentBinaryFormat
+            PNG
+        End Enum
+
+        Public Enum DocumentDataType
+            DOCDATA
+            DOCDATA_TABLE
+            FMDS
+            JpegImage
+        End Enum
+
+        Public Shared Property UseDatabaseDocuments As Boolean = True
+
+        Public Shared Function AddDocument(doc As Document, ds As TORTERIODataSource, plugInManager As PlugInLib.PlugInManager, userId As Integer) As Integer
+            Dim t = ds.DataSet.Tables("DOKUMENT")
+            doc.ID = t.Rows.Count + 1
+            t.Rows.Add(doc.ID, doc.ID, doc.KeyType, doc.Key, doc.Category, doc.Word, doc.Name, doc.Label, doc.Bezeichnung, doc.Ext, doc.Data)
+            Return doc.ID
+        End Function
+
+        Public Shared Sub RemoveDocument(ds As TORTERIODataSource, id As Integer, plugInManager As PlugInLib.PlugInManager)
+            FMDocuments.DeleteDocument(ds, id)
+        End Sub
+
+        Public Shared Function GetDocumentWeb(id As Integer, ds As TORTERIODataSource, withData As Boolean) As Document
+            Dim r = ds.Rows("DOKUMENT", "ID", id).FirstOrDefault
+            If r Is Nothing Then Return Nothing
+            Return New Document With {.ID = id, .KeyType = CType(r("KEY_TYPE"), DocumentKeyType), .Key = r("DOC_KEY").ToString, .Category = CInt(r("CATEGORY")), .Word = CInt(r("WORD")),
+                .Name = r("NAME").ToString, .Label = r("LABEL").ToString, .Bezeichnung = r("BEZEICHNUNG").ToString, .Ext = r("EXT").ToString, .Data = If(withData, TryCast(r("DATA"), Byte()), Nothing)}
+        End Function
+
+        ''' <summary>Writes the document into the folder and gives the file's path.</summary>
+        Public Shared Function TempDownloadDocument(id As Integer, ds As TORTERIODataSource, isPdf As Boolean, folder As String, overwrite As Boolean, withData As Boolean) As String
+            Dim doc = GetDocumentWeb(id, ds, True)
+            Dim path = IO.Path.Combine(folder, doc.Name & doc.Ext)
+            IO.Directory.CreateDirectory(folder)
+            IO.File.WriteAllBytes(path, If(doc.Data, New Byte() {}))
+            Return path
+        End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL
+    Public Class FMDocuments
+        Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As Documents.DocumentHelper.DocumentKeyType, key As String) As DataTable
+            Return ds.ToTable("DOKUMENT", ds.Rows("DOKUMENT", "KEY_TYPE", CInt(keyType), "DOC_KEY", key))
+        End Function
+
+        ''' <summary>The documents of a key in a category and word that the user may read.</summary>
+        Public Shared Function GetAlleDokumente(ds As TORTERIODataSource, security As DRARALIOSecure.DRARALIOSecurityProvider, key As String, category As Integer, word As Integer) As DataTable
+            Return ds.ToTable("DOKUMENT", ds.Rows("DOKUMENT", "DOC_KEY", key, "CATEGORY", category, "WORD", word))
+        End Function
+
+        Public Shared Sub DeleteDocument(ds As TORTERIODataSource, id As Integer)
+            For Each r In ds.Rows("DOKUMENT", "ID", id)
+                r.Delete()
+            Next
+            ds.DataSet.Tables("DOKUMENT").AcceptChanges()
+        End Sub
+
+        Public Shared Sub CreateCategory(ds As TORTERIODataSource, id As String, name As String, code As String, text As String)
+            If Not ds.Rows("DOC_CATEGORY", "ID", id).Any Then ds.DataSet.Tables("DOC_CATEGORY").Rows.Add(id, name, code, text)
+        End Sub
+
+        Public Shared Sub CreateWord(ds As TORTERIODataSource, category As Integer, word As Integer, text As String)
+            If Not ds.Rows("DOC_WORD", "CATEGORY", category, "WORD", word).Any Then ds.DataSet.Tables("DOC_WORD").Rows.Add(category, word, text)
+        End Sub
     End Class
 End Namespace
 

@@ -67,13 +67,91 @@ Namespace TORTERIO
 End Namespace
 
 Namespace TORTERIO.BLL.DRARALIO
+    Public Enum ReportWindowStyle
+        Filter
+    End Enum
+
+    Public Enum EnumReportAusgabe
+        Vorschau
+    End Enum
+
+    ''' <summary>Asks the caller for a report's data: the window's data in Data, the caller's answer in UpdatedData.</summary>
     Public Class UpdateReportDataSetEventArgs
         Inherits EventArgs
+        Public Enum ReportTypes
+            MaengelSarch
+            UniverseExcel
+        End Enum
+
+        Public Property ReportType As ReportTypes
+        Public Property ReportName As String
+        Public Property ReportPath As String
+        Public Property Data As DataTable
+        Public Property UpdatedData As DataTable
     End Class
 
-    ''' <summary>The report window.</summary>
+    ''' <summary>The report window: lists the reports of a folder and asks its owner for their data.</summary>
     Public Class FReports
         Inherits Form
+        Public Enum FilterScope
+            Maengel
+        End Enum
+
+        Public ReadOnly Property ID As Guid = Guid.NewGuid
+        Public ReadOnly Property ReportPath As String
+        Public Property Filter As FilterScope
+        Public ReadOnly Property SQLParameters As New Dictionary(Of String, Object)
+        Public Event ArrangeReportWindows As EventHandler
+        Public Event MinimizeReportWindows As EventHandler
+        Public Event RestoreReportWindows As EventHandler
+        Public Event UpdateReportDataSetEvent As EventHandler(Of UpdateReportDataSetEventArgs)
+
+        Public Sub New(reportPath As String, prefix As String, sohlen As String(), connection As System.Data.Common.DbConnection, infoText As String, userName As String, style As ReportWindowStyle, output As EnumReportAusgabe)
+            Me.ReportPath = reportPath : Text = prefix & " " & infoText
+        End Sub
+
+        ''' <summary>Asks the owner for the data of a report and gives its answer.</summary>
+        Public Function RequestData(e As UpdateReportDataSetEventArgs) As DataTable
+            RaiseEvent UpdateReportDataSetEvent(Me, e)
+            Return e.UpdatedData
+        End Function
+    End Class
+
+    ''' <summary>The documents dialog of a key (an element, a defect); returns the key it was given.</summary>
+    Public Class FDoc
+        Inherits Form
+        Public ReadOnly Property Key As String
+        Public ReadOnly Property AllowWrite As Boolean
+        Public ReadOnly Property ZusaetzlicheRkvIds As New List(Of String)
+        Public Property DocAssignType As Documents.DocumentAssignType
+
+        Public Sub New(ds As XMLStructure.TORTERIODataSource, plugInManager As PlugInLib.PlugInManager, categoryId As Integer, wordId As Integer, key As String, allowWrite As Boolean)
+            Me.Key = key : Me.AllowWrite = allowWrite : Text = key
+        End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL
+    ''' <summary>The location picker: starts at the given RKV id and gives the chosen one by ToString.</summary>
+    Public Class StandortSelector
+        Inherits Form
+        Public Property SelectedRkvId As String
+
+        Public Sub New(ds As XMLStructure.TORTERIODataSource, rkvId As String, modal As Boolean)
+            SelectedRkvId = rkvId
+        End Sub
+
+        ''' <summary>True after OK, False after Cancel, Nothing before the dialog closed.</summary>
+        Public ReadOnly Property NonModualDialogResult As Boolean?
+            Get
+                If DialogResult = DialogResult.None Then Return Nothing
+                Return DialogResult = DialogResult.OK
+            End Get
+        End Property
+
+        Public Overrides Function ToString() As String
+            Return SelectedRkvId
+        End Function
     End Class
 End Namespace
 
