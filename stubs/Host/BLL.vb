@@ -105,10 +105,7 @@ Namespace TORTERIO.BLL
         End Function
 
         Public Shared Sub DeleteAssign(ds As TORTERIODataSource, posUid As Guid)
-            For Each r In ds.Rows("BAUDOK_MANGEL_POS", "POS_UID", posUid)
-                r.Delete()
-            Next
-            ds.DataSet.Tables("BAUDOK_MANGEL_POS").AcceptChanges()
+            ds.Delete("BAUDOK_MANGEL_POS", "POS_UID", posUid)
         End Sub
 
         ''' <summary>The defect data for reports: the defects and their positions.</summary>
@@ -156,10 +153,7 @@ Namespace TORTERIO.BLL
         End Sub
 
         Public Shared Sub DeletePosCam(ds As TORTERIODataSource, posUid As Guid)
-            For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
-                r.Delete()
-            Next
-            ds.DataSet.Tables("BAUDOK_KAMERA_POS").AcceptChanges()
+            ds.Delete("BAUDOK_KAMERA_POS", "POS_UID", posUid)
         End Sub
 
         ''' <summary>The next free camera id on the plan: the plan's name, "_360" for 360° cameras, and a running number.</summary>
@@ -498,6 +492,8 @@ Namespace TORTERIO.BLL.Documents
         Public Property SourceFile As String
         Public Property Data As Byte()
         Public Property BinaryFormat As DocumentHelper.DocumentBinaryFormat
+        Public Property FileCreateDate As Date
+        Public Property FileChangeDate As Date
         Public Property DataType As DocumentHelper.DocumentDataType
 
         Public Sub SetNewDocumentData(data As Byte(), replace As Boolean)
@@ -522,6 +518,7 @@ Namespace TORTERIO.BLL.Documents
             DOCDATA_TABLE
             FMDS
             JpegImage
+            FMDS_DOC_TYPE_ISO_IMG
         End Enum
 
         Public Shared Property UseDatabaseDocuments As Boolean = True
@@ -567,10 +564,7 @@ Namespace TORTERIO.BLL
         End Function
 
         Public Shared Sub DeleteDocument(ds As TORTERIODataSource, id As Integer)
-            For Each r In ds.Rows("DOKUMENT", "ID", id)
-                r.Delete()
-            Next
-            ds.DataSet.Tables("DOKUMENT").AcceptChanges()
+            ds.Delete("DOKUMENT", "ID", id)
         End Sub
 
         Public Shared Sub CreateCategory(ds As TORTERIODataSource, id As String, name As String, code As String, text As String)
@@ -580,6 +574,164 @@ Namespace TORTERIO.BLL
         Public Shared Sub CreateWord(ds As TORTERIODataSource, category As Integer, word As Integer, text As String)
             If Not ds.Rows("DOC_WORD", "CATEGORY", category, "WORD", word).Any Then ds.DataSet.Tables("DOC_WORD").Rows.Add(category, word, text)
         End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL
+    ''' <summary>The web configuration: settings by name (table WEB_CONFIG).</summary>
+    Public Class FMWebLayer
+        Public Shared Function GetWebConfigProperty(ds As TORTERIODataSource, name As String, defaultValue As String) As String
+            Dim r = ds.Rows("WEB_CONFIG", "NAME", name).FirstOrDefault
+            Return If(r Is Nothing, defaultValue, r("VALUE").ToString)
+        End Function
+    End Class
+
+    ''' <summary>Plans published for the web (tables WEB_PLAN_LAYER, WEB_PLAN) and their images.</summary>
+    Public Class FMWebPlan
+        Public Shared Function SelectWebPlanLayerByPlanId(ds As TORTERIODataSource, planId As Guid) As DataTable
+            Return ds.ToTable("WEB_PLAN_LAYER", ds.Rows("WEB_PLAN_LAYER", "plan_id", planId))
+        End Function
+
+        Public Shared Function GetViewInfo(ds As TORTERIODataSource, planId As Guid) As ViewInfo
+            Dim r = ds.Rows("WEB_PLAN", "PLAN_ID", planId).FirstOrDefault
+            Return If(r Is Nothing, Nothing, New ViewInfo With {.RKVID = r("RKV_ID").ToString})
+        End Function
+
+        ''' <summary>A plan cut of the given model size around the point, as a JPEG of the given pixel size with the point marked.</summary>
+        Public Shared Function GetPlanImageFromPoint(ds As TORTERIODataSource, planId As Guid, doc As Object, point As TORTERIOGeometrics.TORTERIOPoint, cadWidth As Double, cadHeight As Double, imgWidth As Integer, imgHeight As Integer,
+                                                     drawMarker As Boolean, layerId As Guid, viewInfo As ViewInfo) As Byte()
+            Using bmp As New Bitmap(imgWidth, imgHeight), g = Graphics.FromImage(bmp), ms As New IO.MemoryStream
+                g.Clear(Color.White)
+                g.DrawRectangle(Pens.Gray, 0, 0, imgWidth - 1, imgHeight - 1)
+                If drawMarker Then g.FillEllipse(Brushes.Red, imgWidth \ 2 - 5, imgHeight \ 2 - 5, 10, 10)
+                bmp.Save(ms, Imaging.ImageFormat.Jpeg)
+                Return ms.ToArray
+            End Using
+        End Function
+
+        ''' <summary>The plan overview: the image and the same image as the second item (for the next call).</summary>
+        Public Shared Function GetPlanOverview(ds As TORTERIODataSource, planId As Guid, doc As Object, depth As Integer, point As TORTERIOGeometrics.TORTERIOPoint, cadWidth As Double, cadHeight As Double, imgWidth As Integer, imgHeight As Integer,
+                                               layerId As Guid, viewInfo As ViewInfo, lastImage As Byte(), drawMarker As Boolean) As Tuple(Of Byte(), Byte())
+            Dim img = GetPlanImageFromPoint(ds, planId, doc, point, cadWidth, cadHeight, imgWidth, imgHeight, drawMarker, layerId, viewInfo)
+            Return Tuple.Create(img, img)
+        End Function
+    End Class
+
+    Public Class UniversHelper
+        ''' <summary>Removes the columns whose name starts with "TAB_" (layout helpers) from the tables.</summary>
+        Public Shared Sub RemoveTabColumnsFromTable(data As DataSet, keep As IEnumerable(Of String), tables As IEnumerable(Of String))
+            For Each t As DataTable In data.Tables
+                For Each c In t.Columns.Cast(Of DataColumn).Where(Function(col) col.ColumnName.StartsWith("TAB_") AndAlso (keep Is Nothing OrElse Not keep.Contains(col.ColumnName))).ToList
+                    t.Columns.Remove(c)
+                Next
+            Next
+        End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL.Report
+    Public Class ExcelReportConfig
+        Public ReadOnly Property ReportName As String
+        Public ReadOnly Property TemplatePath As String
+        Public Property OutPutPath As String
+
+        Public Sub New(reportName As String, templatePath As String)
+            Me.ReportName = reportName : Me.TemplatePath = templatePath
+            OutPutPath = IO.Path.Combine(IO.Path.GetTempPath, reportName & ".csv")
+        End Sub
+    End Class
+
+    ''' <summary>Writes the first table as a semicolon-separated file at the config's output path.</summary>
+    Public Class Excel
+        Public Shared Sub WriteExcel(ds As TORTERIODataSource, data As DataSet, config As ExcelReportConfig, withHeader As Boolean)
+            Dim t = data.Tables(0)
+            Dim lines = t.Rows.Cast(Of DataRow).Select(Function(r) String.Join(";", r.ItemArray))
+            If withHeader Then lines = {String.Join(";", t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))}.Concat(lines)
+            IO.File.WriteAllLines(config.OutPutPath, lines)
+        End Sub
+    End Class
+
+    Public Class Word
+        ''' <summary>Copies the template to the target; the in-memory host fills no fields.</summary>
+        Public Shared Sub NewWordFromTemplate(ds As TORTERIODataSource, templatePath As String, targetPath As String, data As DataTable)
+            IO.File.Copy(templatePath, targetPath, True)
+        End Sub
+
+        ''' <summary>Display names of a report's columns (table COLUMN_DISPLAY: REPORT, COLUMN_NAME, DISPLAY_NAME).</summary>
+        Public Shared Function GetColumnDisplayNames(ds As TORTERIODataSource, language As Integer, report As String) As Dictionary(Of String, String)
+            Return ds.Rows("COLUMN_DISPLAY", "REPORT", If(report, "")).ToDictionary(Function(r) r("COLUMN_NAME").ToString, Function(r) r("DISPLAY_NAME").ToString)
+        End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.BCF_Writer
+    ''' <summary>A defect as a BCF topic: title, place, people, dates, text and its files.</summary>
+    Public Class BCFMangel
+        Public Property RKVID As String
+        Public Property Titel As String
+        Public Property X As Double
+        Public Property Y As Double
+        Public Property Z As Double
+        Public Property Z_Rel As Double
+        Public Property Autor As String
+        Public Property Status As String
+        Public Property Dokumente As List(Of String)
+        Public Property CreationDate As Date?
+        Public Property ModifiedDate As Date?
+        Public Property ModifiedAuthor As String
+        Public Property MangelText As String
+        Public Property Planauschnitt As String
+    End Class
+
+    ''' <summary>Writes BCF files: a zip with one folder per topic holding its markup and files.</summary>
+    Public Class BCF_Writer
+        Public Shared Sub MangelPinBCFM(file As String, topics As List(Of BCFMangel))
+            If IO.File.Exists(file) Then IO.File.Delete(file)
+            Using zip = IO.Compression.ZipFile.Open(file, IO.Compression.ZipArchiveMode.Create)
+                For Each t In topics
+                    Dim folder = Guid.NewGuid.ToString
+                    Dim markup As New XElement("Markup", New XElement("Topic",
+                        New XElement("Title", t.Titel), New XElement("ReferenceLink", t.RKVID), New XElement("TopicStatus", t.Status),
+                        New XElement("CreationAuthor", t.Autor), New XElement("CreationDate", t.CreationDate), New XElement("ModifiedAuthor", t.ModifiedAuthor),
+                        New XElement("ModifiedDate", t.ModifiedDate), New XElement("Description", t.MangelText),
+                        New XElement("Position", New XAttribute("X", t.X), New XAttribute("Y", t.Y), New XAttribute("Z", t.Z))))
+                    Using w As New IO.StreamWriter(zip.CreateEntry(folder & "/markup.bcf").Open)
+                        w.Write(markup.ToString)
+                    End Using
+                    For Each f In If(t.Dokumente, New List(Of String))
+                        IO.Compression.ZipFileExtensions.CreateEntryFromFile(zip, f, folder & "/" & IO.Path.GetFileName(f))
+                    Next
+                Next
+            End Using
+        End Sub
+    End Class
+End Namespace
+
+Namespace TORTERIO.BLL.Baudoku
+    ''' <summary>Sizes of the plan images in defect reports.</summary>
+    Public Class BaudokuReportSettings
+        Public Property DrawIconMarker As Boolean = True
+        Public Property PlanOverviewDepth As Integer
+        Public Property PlanOverviewCadWidth As Double
+        Public Property PlanOverviewCadHeight As Double
+        Public Property PlanOverviewImgWidth As Integer
+        Public Property PlanOverviewImgHeight As Integer
+        Public Property PlanSnipCadWidth As Double
+        Public Property PlanSnipCadHeight As Double
+        Public Property PlanSnipImgWidth As Integer
+        Public Property PlanSnipImgHeight As Integer
+
+        ''' <summary>Sets the sizes not given to the web configuration's or the built-in ones.</summary>
+        Public Sub SetDefaultsFromWebConfig(ds As TORTERIODataSource)
+            If PlanOverviewCadWidth = 0 Then PlanOverviewCadWidth = 100 : PlanOverviewCadHeight = 70
+            If PlanOverviewImgWidth = 0 Then PlanOverviewImgWidth = 800 : PlanOverviewImgHeight = 560
+            If PlanSnipCadWidth = 0 Then PlanSnipCadWidth = 20 : PlanSnipCadHeight = 14
+            If PlanSnipImgWidth = 0 Then PlanSnipImgWidth = 400 : PlanSnipImgHeight = 280
+        End Sub
+    End Class
+
+    Public Class BaudokuReportParam
+        Public Property Settings As BaudokuReportSettings
     End Class
 End Namespace
 

@@ -661,3 +661,12 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
         Inherits Dictionary(Of String, Object)
     End Class
 End Namespace
+
+Namespace TORTERIO.TORTERIO2DEngine.Win32
+    ''' <summary>The Windows GDI call the engine uses to free bitmap handles.</summary>
+    Public Class GDI
+        <Runtime.InteropServices.DllImport("gdi32.dll")>
+        Public Shared Function DeleteObject(hObject As IntPtr) As Boolean
+        End Function
+    End Class
+End Namespace

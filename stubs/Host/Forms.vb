@@ -124,6 +124,7 @@ Namespace TORTERIO.BLL.DRARALIO
         Public ReadOnly Property AllowWrite As Boolean
         Public ReadOnly Property ZusaetzlicheRkvIds As New List(Of String)
         Public Property DocAssignType As Documents.DocumentAssignType
+        Public Property DocAssignPrimaryKey As String
 
         Public Sub New(ds As XMLStructure.TORTERIODataSource, plugInManager As PlugInLib.PlugInManager, categoryId As Integer, wordId As Integer, key As String, allowWrite As Boolean)
             Me.Key = key : Me.AllowWrite = allowWrite : Text = key

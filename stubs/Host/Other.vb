@@ -459,3 +459,19 @@ Namespace TORTERIO_ThetaConnector
         End Function
     End Class
 End Namespace
+
+Namespace TORTERIO.QRCode
+    Public Class QRCode
+        Public Enum BorderSize
+            None
+            Medium
+        End Enum
+
+        ''' <summary>The QR code of the text; size is pixels per module (-1: 10), a border adds the quiet zone.</summary>
+        Public Shared Function GetQRCode(text As String, size As Integer, border As BorderSize) As Bitmap
+            Using gen As New QRCoder.QRCodeGenerator, data = gen.CreateQrCode(text, QRCoder.QRCodeGenerator.ECCLevel.M), code As New QRCoder.QRCode(data)
+                Return code.GetGraphic(If(size > 0, size, 10), Color.Black, Color.White, border <> BorderSize.None)
+            End Using
+        End Function
+    End Class
+End Namespace

@@ -17,6 +17,10 @@ Namespace TORTERIO.XMLStructure
             "RAUM RKV_ID STANDORT",
             "MODUL_TEXT MODUL KEY TEXT",
             "PERSON PNR NAME",
+            "WEB_CONFIG NAME VALUE",
+            "WEB_PLAN PLAN_ID:Guid RKV_ID",
+            "WEB_PLAN_LAYER plan_id:Guid layer_id:Guid",
+            "COLUMN_DISPLAY REPORT COLUMN_NAME DISPLAY_NAME",
             "DOKUMENT ID:Int32 DOCID:Int32 KEY_TYPE:Int32 DOC_KEY CATEGORY:Int32 WORD:Int32 NAME LABEL BEZEICHNUNG EXT DATA:Byte[]",
             "DOC_CATEGORY ID NAME CODE TEXT",
             "DOC_WORD CATEGORY:Int32 WORD:Int32 TEXT",
@@ -69,6 +73,14 @@ Namespace TORTERIO.XMLStructure
         Public Function GetValue(sql As String, parameters As Common.DbParameter()) As Object
             Return Nothing
         End Function
+
+        ''' <summary>Removes the rows of a table whose columns equal the given values.</summary>
+        Friend Sub Delete(table As String, ParamArray columnValues As Object())
+            For Each r In Rows(table, columnValues)
+                r.Delete()
+            Next
+            DataSet.Tables(table).AcceptChanges()
+        End Sub
 
         ''' <summary>A new table with the given table's columns, holding copies of the rows.</summary>
         Friend Function ToTable(table As String, rows As IEnumerable(Of DataRow)) As DataTable
