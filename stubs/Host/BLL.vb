@@ -95,16 +95,29 @@ Namespace TORTERIO.BLL
         End Function
 
         ''' <summary>Projects with number and name; all when projektNr is Nothing.</summary>
-        Public Shared Function GetProjekNrsConverter(ds As TORTERIODataSource, projektNr As Object) As DataTable
-            Return ds.ToTable("BAUDOK_PROJEKT", If(projektNr Is Nothing, ds.Rows("BAUDOK_PROJEKT"), ds.Rows("BAUDOK_PROJEKT", "Projektnr", projektNr.ToString)))
+        Public Shared Function GetProjekNrsConverter(ds As TORTERIODataSource, projektNr As Object) As ProjektNrsDataTable
+            Dim result As New ProjektNrsDataTable With {.TableName = "BAUDOK_PROJEKT"}
+            result.Merge(ds.ToTable("BAUDOK_PROJEKT", If(projektNr Is Nothing, ds.Rows("BAUDOK_PROJEKT"), ds.Rows("BAUDOK_PROJEKT", "Projektnr", projektNr.ToString))))
+            Return result
         End Function
+
+        ''' <summary>Projects (number, name) as a typed table whose rows are read by index.</summary>
+        Public Class ProjektNrsDataTable
+            Inherits DataTable
+
+            Default Public ReadOnly Property Item(index As Integer) As DataRow
+                Get
+                    Return Rows(index)
+                End Get
+            End Property
+        End Class
 
         ''' <summary>The plans (RKV_ID, DWF_NAME) on which the defect has a position.</summary>
         Public Shared Function GetAssociatedPlans(ds As TORTERIODataSource, mangelUid As String) As DataTable
             Return ds.ToTable("BAUDOK_MANGEL_POS", ds.Rows("BAUDOK_MANGEL_POS").Where(Function(r) r("MANGEL_UID").ToString = mangelUid AndAlso r("REF_TYPE").Equals(CInt(MangelPosRefType.Plan))))
         End Function
 
-        Public Shared Sub DeleteAssign(ds As TORTERIODataSource, posUid As Guid)
+        Public Shared Sub DeleteAssign(ds As TORTERIODataSource, posUid As String)
             ds.Delete("BAUDOK_MANGEL_POS", "POS_UID", posUid)
         End Sub
 
@@ -177,11 +190,15 @@ Namespace TORTERIO.BLL
             Return If(r Is Nothing, Nothing, CType(r("INFO"), Doku360Info).Copy)
         End Function
 
-        Public Shared Sub InsertUpdate360Dokumentation(ds As TORTERIODataSource, info As Doku360Info)
-            Dim r = ds.Rows("BAUDOK_360DOKU", "UID", info.UID).FirstOrDefault
-            If r Is Nothing Then r = ds.DataSet.Tables("BAUDOK_360DOKU").Rows.Add(info.UID)
+        ''' <summary>Stores the documentation and gives its UID (a new one for a documentation without).</summary>
+        Public Shared Function InsertUpdate360Dokumentation(ds As TORTERIODataSource, info As Doku360Info) As Guid
+            Dim uid = If(info.UID = Guid.Empty, Guid.NewGuid, info.UID)
+            Dim r = ds.Rows("BAUDOK_360DOKU", "UID", uid).FirstOrDefault
+            If r Is Nothing Then r = ds.DataSet.Tables("BAUDOK_360DOKU").Rows.Add(uid)
             r("NAME") = info.Name : r("DISPLAYNAME") = info.DisplayName : r("DESCRIPTION") = info.Description : r("INFO") = info.Copy
-        End Sub
+            CType(r("INFO"), Doku360Info).UID = uid
+            Return uid
+        End Function
 
         Public Shared Sub SetDeleted360Dokumentation(ds As TORTERIODataSource, uid As Guid)
             For Each r In ds.Rows("BAUDOK_360DOKU", "UID", uid)
@@ -254,7 +271,7 @@ Namespace TORTERIO.BLL
             End Sub
 
             Public Shared Sub DeletePosition(ds As TORTERIODataSource, posUid As Guid)
-                FMBauDoku.DeleteAssign(ds, posUid)
+                FMBauDoku.DeleteAssign(ds, posUid.ToString)
             End Sub
 
             Public Shared Function DwgFileNameFromPath(dwgPath As String) As String

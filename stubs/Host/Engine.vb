@@ -38,46 +38,34 @@ Namespace TORTERIO.TORTERIOGeometrics
 End Namespace
 
 Namespace TORTERIO.TORTERIOCollections
-    ''' <summary>A list whose items also have a key: an Integer reads by position, anything else by key.</summary>
+    ''' <summary>A list whose items also have a key: an Integer reads by position, a String by key (Nothing when missing).</summary>
     Public Class TORTERIOHashArrayList
-        Implements IEnumerable
-        Private ReadOnly m_Items As New List(Of Object)
+        Inherits ArrayList
         Private ReadOnly m_Keys As New List(Of String)
 
-        Public ReadOnly Property Count As Integer
+        Default Public Overloads ReadOnly Property Item(key As String) As Object
             Get
-                Return m_Items.Count
+                Dim i = m_Keys.IndexOf(key)
+                Return If(i < 0, Nothing, MyBase.Item(i))
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(key As Object) As Object
-            Get
-                If TypeOf key Is Integer Then Return m_Items(CInt(key))
-                Dim i = m_Keys.IndexOf(CStr(key))
-                Return If(i < 0, Nothing, m_Items(i))
-            End Get
-        End Property
-
-        Public Sub Add(item As Object, key As String)
-            m_Items.Add(item) : m_Keys.Add(key)
+        Public Overloads Sub Add(item As Object, key As String)
+            MyBase.Add(item) : m_Keys.Add(key)
         End Sub
 
         Public Function ContainsKey(key As String) As Boolean
             Return m_Keys.Contains(key)
         End Function
 
-        Public Sub Remove(key As String)
+        Public Overloads Sub Remove(key As String)
             Dim i = m_Keys.IndexOf(key)
-            If i >= 0 Then m_Items.RemoveAt(i) : m_Keys.RemoveAt(i)
+            If i >= 0 Then RemoveAt(i) : m_Keys.RemoveAt(i)
         End Sub
 
-        Public Sub Clear()
-            m_Items.Clear() : m_Keys.Clear()
+        Public Overrides Sub Clear()
+            MyBase.Clear() : m_Keys.Clear()
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_Items.ToList.GetEnumerator
-        End Function
     End Class
 End Namespace
 

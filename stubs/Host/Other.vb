@@ -17,7 +17,7 @@ Namespace TORTERIO
             LogError(source, message, ex)
         End Sub
 
-        Public Shared Sub ShowInfo(source As Type, message As String)
+        Public Shared Sub ShowInfo(source As Type, message As String, Optional title As String = Nothing)
             Entries.Add(source.Name & ": " & message)
         End Sub
 
@@ -305,13 +305,13 @@ Namespace Baudokumentation.Core
         End Function
 
         ''' <summary>The polyline of the trade whose area holds the point.</summary>
-        Public Shared Function GetPolyFromGewerk(point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, gewerk As TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds) As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine
-            Return doc.GraphDoc.GraphObjects.OfType(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine).FirstOrDefault(
+        Public Shared Function GetPolyFromGewerk(point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, gewerk As TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds) As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine
+            Return doc.GraphObjects.OfType(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine).FirstOrDefault(
                 Function(p) p.GewerkID = gewerk AndAlso p.Points?.Length > 2 AndAlso TORTERIO.TORTERIO2DEngine.Math.Math.IntersectionAreaWithArea({point}, p.Points).Count > 0)
         End Function
 
         Public Shared Function GetRoomRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As String
-            Return GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc), TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)?.RKVId
+            Return GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc).GraphDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)?.RKVId
         End Function
 
         ''' <summary>The plan's floor id (its .dwf name) and the room holding the point.</summary>
