@@ -423,6 +423,18 @@ Namespace TORTERIO.BLL
         End Sub
     End Class
 
+    ''' <summary>The MIME type of a file by its extension.</summary>
+    Public Class MimeTypeMappings
+        Private Shared ReadOnly Types As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+            {".html", "text/html"}, {".htm", "text/html"}, {".js", "application/javascript"}, {".css", "text/css"}, {".json", "application/json"},
+            {".png", "image/png"}, {".jpg", "image/jpeg"}, {".jpeg", "image/jpeg"}, {".svg", "image/svg+xml"}, {".bin", "application/octet-stream"}}
+
+        Public Shared Function GetMimeForFile(fileName As String) As String
+            Dim ext = IO.Path.GetExtension(fileName)
+            Return If(Types.ContainsKey(ext), Types(ext), "application/octet-stream")
+        End Function
+    End Class
+
     ''' <summary>Runs work on a worker thread, then its continuation on the caller's thread when it has a synchronisation context.</summary>
     Public Class TaskHelper(Of T)
         Private ReadOnly m_Cancel As New Threading.CancellationTokenSource
