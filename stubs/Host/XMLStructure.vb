@@ -3,14 +3,33 @@
 Namespace TORTERIO.XMLStructure
     ''' <summary>The host database: a DataSet holding the tables below; a test or the start example fills them.</summary>
     Public Class TORTERIODataSource
+        Inherits XMLDataSource
         Private Shared ReadOnly Schema As String() = {
-            "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT",
-            "BAUDOK_MANGEL_POS POS_UID:Guid MANGEL_UID:Guid REF_TYPE:Int32 DWF_NAME X:Double Y:Double Z:Double=0 Z_REL:Double",
-            "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True",
+            "BAUDOK_MANGEL MANGEL_UID:Guid MANGEL_TEXT STATUS:Int32 ATV_STATUS_NUM:Int32 ATV_STATUS_CLOSED:Boolean=False ART_UID FIRMA FIRMA_TEXT ProjektNr LIEGID RKV_ID GEWERK GEFAEHRDUNG CRUID:Int32 CHUID:Int32 AUFTRAG_ID:Int32",
+            "BAUDOK_PROJEKT Projektnr Projektname LIEGID RKV_ID veranw_pnr Projektleiter Beteiligte ADMIN_PNR",
+            "BAUDOK_MANGEL_ART ART_UID TEXT",
+            "BAUDOK_MANGEL_EVENT MANGEL_UID EVENT USER_ID:Int32 DOC_ID:Int32",
+            "BAUDOK_360DOKU UID:Guid NAME DISPLAYNAME DESCRIPTION DELETED:Boolean=False CLOUD_URL INFO:Object",
+            "BAUDOK_MANGEL_POS POS_UID:Guid MANGEL_UID:Guid REF_TYPE:Int32 DWF_NAME DWG_NAME RKV_ID DOC_ID:Int32 FILE_NAME FILE_PATH LAYER X:Double Y:Double Z:Double=0 Z_REL:Double",
+            "BAUDOK_KAMERA_POS POS_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID SYMBOL_NAME IS360:Boolean=True TYPE_ID:Int32",
             "BAUDOK_LOOKUP UID TEXT",
             "FIRMA FIRMA_ID NAME",
             "RAUM RKV_ID STANDORT",
-            "DOX_ELEMENT GUID",
+            "MODUL_TEXT MODUL KEY TEXT",
+            "PERSON PNR NAME",
+            "WEB_CONFIG NAME VALUE",
+            "WEB_PLAN PLAN_ID:Guid RKV_ID",
+            "WEB_PLAN_LAYER plan_id:Guid layer_id:Guid",
+            "COLUMN_DISPLAY REPORT COLUMN_NAME DISPLAY_NAME",
+            "DOKUMENT ID:Int32 DOCID:Int32 KEY_TYPE:Int32 DOC_KEY CATEGORY:Int32 WORD:Int32 NAME LABEL BEZEICHNUNG EXT DATA:Byte[]",
+            "DOC_CATEGORY ID NAME CODE TEXT",
+            "DOC_WORD CATEGORY:Int32 WORD:Int32 TEXT",
+            "BENUTZER USER_ID NAME",
+            "LIEGENSCHAFT liegid wirtMitLiegID",
+            "OBJEKT OBJID BEZ_Text LIEGID",
+            "DOX_SYMBOL TYPE_ID REPRESENTATION:Int32 SYMBOL_NAME",
+            "MARKUP_HEADER UID:Guid DWF_NAME NAME STATE GEWERK_ID:Int32",
+            "DOX_ELEMENT GUID TYPE_ID",
             "DOX_POSITION POS_UID:Guid ELEMENT_UID:Guid DWF_NAME X:Double Y:Double Z_REL:Double ROTATION:Double=0 RKV_ID ZU_RKV_ID",
             "DOX_SYMB_REPRESENTATION APPSPACE_UID:Guid USER_ID:Int32 REPRESENTATION:Int32"}
 
@@ -38,6 +57,31 @@ Namespace TORTERIO.XMLStructure
                                    r(columnValues(2 * i)).Equals(columnValues(2 * i + 1))))).ToArray
         End Function
 
+        ''' <summary>There is no database server: no connection.</summary>
+        Public ReadOnly Property Connection As Common.DbConnection
+
+        Public Function GetNewParameter(name As String, value As Object) As Common.DbParameter
+            Return New SqlClient.SqlParameter(name, value)
+        End Function
+
+        ''' <summary>Given SQL is not run: it gives an empty table.</summary>
+        Public Function RunQuery(sql As String, parameters As Common.DbParameter()) As DataTable
+            Return New DataTable
+        End Function
+
+        ''' <summary>Given SQL is not run: it gives no value.</summary>
+        Public Function GetValue(sql As String, parameters As Common.DbParameter()) As Object
+            Return Nothing
+        End Function
+
+        ''' <summary>Removes the rows of a table whose columns equal the given values.</summary>
+        Friend Sub Delete(table As String, ParamArray columnValues As Object())
+            For Each r In Rows(table, columnValues)
+                r.Delete()
+            Next
+            DataSet.Tables(table).AcceptChanges()
+        End Sub
+
         ''' <summary>A new table with the given table's columns, holding copies of the rows.</summary>
         Friend Function ToTable(table As String, rows As IEnumerable(Of DataRow)) As DataTable
             Dim result = DataSet.Tables(table).Clone
@@ -46,6 +90,17 @@ Namespace TORTERIO.XMLStructure
             Next
             Return result
         End Function
+    End Class
+End Namespace
+
+Namespace TORTERIO.XMLStructure
+    Public Class XMLDataSource
+    End Class
+
+    ''' <summary>The open project; the host sets it.</summary>
+    Public Class XMLProject
+        Public Shared Property ActiveProject As New XMLProject
+        Public Property DefaultDataSource As TORTERIODataSource
     End Class
 End Namespace
 
@@ -61,6 +116,13 @@ Namespace TORTERIO.XMLStructure.XMLDocument
         Public Property IsViewportAviable As Boolean
         Public ReadOnly Property GraphDoc As New TORTERIO2DEngine.TORTERIODocuments.ISHGDocument
         Public ReadOnly Property Themes As New TORTERIOCollections.TORTERIOHashArrayList
+        ''' <summary>The plan's viewports, counted from 1.</summary>
+        Public ReadOnly Property ViewPortCol As New Collection
+    End Class
+
+    ''' <summary>A viewport of a CAD plan: the point its view is turned about.</summary>
+    Public Class TORTERIOAcadViewport
+        Public Property RotationNullPoint As New TORTERIOGeometrics.TORTERIOPoint
     End Class
 End Namespace
 
