@@ -357,6 +357,7 @@ Public MustInherit Class BauBase
                 Dim cams = From lists In Markup.Core.Markup.Instance.Paletts.PalettsItems.Values
                            From item In lists
                            Where Baudoku.Base.CheckKameraBlockName(item.Item.BlockName, m_Is360)
+                           Select item
 
                 If cams.Count = 0 Then
                     Dim message = "Das Kamerasymbol konnte leider nicht in den vorhandenen Paletten gefunden werden."
@@ -918,7 +919,7 @@ Public MustInherit Class BauBase
 
             Dim graphDoc = XMLDoc.CurrentXMLDoc.GraphDoc
 
-            Dim point = graphDoc.TransformPointCAD(New Drawing.PointF(e.X, e.Y))
+            Dim point = graphDoc.TransformPointCAD(New System.Drawing.PointF(e.X, e.Y))
 
             If XMLDoc.CurrentXMLDoc.IsViewportAviable Then
                 Dim viewPort As TORTERIOAcadViewport = XMLDoc.CurrentXMLDoc.ViewPortCol.Item(1)

@@ -1870,7 +1870,7 @@ Public Class MaengelViewModel
                             ' included and expired ones never are.
                             SqlDocs &= "where right(doc.RKVID,len(lower(@mangel_uid)))=lower(@mangel_uid) and isnull(LaufzeitBis,DATEADD(DAY, 1, GETDATE())) > GETDATE()" & vbCrLf
 
-                            Dim tDocs As DataTable = BLL.FMBauDoku.DataSource.RunQuery(SqlDocs, New Common.DbParameter() {BLL.FMBauDoku.DataSource.GetNewParameter("@mangel_uid", row("mangel_uid"))})
+                            Dim tDocs As DataTable = BLL.FMBauDoku.DataSource.RunQuery(SqlDocs, New System.Data.Common.DbParameter() {BLL.FMBauDoku.DataSource.GetNewParameter("@mangel_uid", row("mangel_uid"))})
                             If tDocs.Rows.Count > 0 Then
                                 For Each docRow As DataRow In tDocs.Rows
                                     'Daten aus dem Dokument holen und in den Docpath als Datei speichern
@@ -1920,7 +1920,7 @@ Public Class MaengelViewModel
 #End Region
 
     Private Function GetAllCurrentIds() As String
-        Dim sb As New Text.StringBuilder()
+        Dim sb As New System.Text.StringBuilder()
 
         If Maengel?.Count > 0 Then
             For Each tRow As DataRowView In Maengel

@@ -1,4 +1,5 @@
 Imports System.Windows
+Imports Threading = System.Threading
 Imports TORTERIO.Wpf.Controls
 
 ''' <summary>

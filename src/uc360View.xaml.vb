@@ -131,7 +131,7 @@ Public Class uc360View
         Dim fotos = ucFotoView.LadeFotos(base, cacheOrdner)
         m_PannellumViewer.SetFiles(cacheOrdner, fotos)
         cbFotoDatum.ItemsSource = fotos
-        cbFotoDatum.SelectedItem = If(fotos.FirstOrDefault(Function(f) selectedDate.HasValue AndAlso f.FotoDate.Date = selectedDate.Value.Date), fotos.FirstOrDefault())
+        cbFotoDatum.SelectedItem = ucFotoView.FotoVomTag(fotos, selectedDate)
         If fotos.Count = 0 Then
             ' Clears the photo of the previous camera.
             ZeigeFoto()

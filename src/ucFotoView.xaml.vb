@@ -125,10 +125,17 @@ Public Class ucFotoView
         ' A missing or unreadable date leaves that side of the filter open.
         Dim vonDatum = If(Datum(lbMinDate), Date.MinValue)
         Dim bisDatum = If(Datum(lbMaxDate), Date.MaxValue)
-        Dim fotos = m_Fotos.Where(Function(f) f.FotoDate.Date >= vonDatum AndAlso f.FotoDate.Date <= bisDatum).ToList()
+        Dim fotos = m_Fotos.Where(Function(f) f.FotoDate.Value.Date >= vonDatum AndAlso f.FotoDate.Value.Date <= bisDatum).ToList()
         lbFotos.ItemsSource = fotos
-        lbFotos.SelectedItem = If(fotos.FirstOrDefault(Function(f) selectedDate.HasValue AndAlso f.FotoDate.Date = selectedDate.Value.Date), fotos.FirstOrDefault())
+        lbFotos.SelectedItem = FotoVomTag(fotos, selectedDate)
         Return fotos.Count > 0
+    End Function
+
+    ''' <summary>
+    ''' The photo taken on the given day, else the newest.
+    ''' </summary>
+    Friend Shared Function FotoVomTag(fotos As List(Of BauFoto360), tag As DateTime?) As BauFoto360
+        Return If(fotos.FirstOrDefault(Function(f) tag.HasValue AndAlso f.FotoDate.Value.Date = tag.Value.Date), fotos.FirstOrDefault())
     End Function
 
     ''' <summary>
@@ -221,8 +228,8 @@ Public Class ucFotoView
     Private Sub ZeigeFoto(foto As BauFoto360)
         If foto IsNot Nothing Then
             ' A photo outside the date filter widens the filter to its day.
-            If Datum(lbMinDate) > foto.FotoDate.Date Then lbMinDate.Text = foto.FotoDate.ToString("dd.MM.yyyy")
-            If Datum(lbMaxDate) < foto.FotoDate.Date Then lbMaxDate.Text = foto.FotoDate.ToString("dd.MM.yyyy")
+            If Datum(lbMinDate) > foto.FotoDate.Value.Date Then lbMinDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
+            If Datum(lbMaxDate) < foto.FotoDate.Value.Date Then lbMaxDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
             lbFotos.SelectedItem = foto
         End If
     End Sub

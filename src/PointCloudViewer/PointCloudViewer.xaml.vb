@@ -440,7 +440,7 @@ Namespace PointCloudViewer
                             LoadGeometry(geom)
                         Next
                     End If
-                    Threading.Thread.Sleep(10)
+                    System.Threading.Thread.Sleep(10)
                     Dim x = GetDoubleFromPointCloudInfo(DefaultCameraX)
                     Dim y = GetDoubleFromPointCloudInfo(DefaultCameraY)
                     Dim z = GetDoubleFromPointCloudInfo(DefaultCameraZ)
