@@ -175,7 +175,7 @@ Public Class uc360View
             m_PannellumViewer.AddHotSpot(Nothing, Right(kamera.RKVId, 3), yaw, 0, typ, kamera.RKVId, "KAMERA_" & kamera.RKVId, standpunktRkvId:=kamera.RKVId)
         Next
 
-        Dim positionen = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, foto.FotoBaudokuDirName, foto.FotoNameWihtoutThumb, FMBauDoku.MangelPosRefType.Foto360, False)
+        Dim positionen = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto360, False)
         If positionen IsNot Nothing Then
             For Each row As DataRow In positionen.Rows
                 ' X is the yaw without the correction and Y the pitch (SaveMangelVerortung).

@@ -600,7 +600,7 @@ Public Class ucBaudokMain
                         positionsDT = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, xmlElementId, selectedBauDokuImage.DocId, FMBauDoku.MangelPosRefType.Foto, False)
                     Else
                         rkvId = selectedBauDokuImage.FotoBaudokuDirName
-                        positionsDT = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, xmlElementId, rkvId, baudokuDirName, FMBauDoku.MangelPosRefType.Foto, False)
+                        positionsDT = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, xmlElementId, baudokuDirName, rkvId, FMBauDoku.MangelPosRefType.Foto, False)
                     End If
                 End If
             Else
