@@ -369,6 +369,25 @@ Namespace TORTERIO.BLL
         End Function
     End Class
 
+    ''' <summary>Saved list layouts (table LISTENANSICHT): a column's setting (Width, Index) by module, view and user.</summary>
+    Public Class FMWPFLayer
+        Public Shared Sub SaveListenansicht(ds As TORTERIODataSource, modul As String, ansicht As String, userId As Integer, spalte As String, eigenschaft As String, wert As Object)
+            Dim row = ds.Rows("LISTENANSICHT", "MODUL", modul, "ANSICHT", ansicht, "USER_ID", userId, "SPALTE", spalte, "EIGENSCHAFT", eigenschaft).FirstOrDefault
+            If row Is Nothing Then row = ds.DataSet.Tables("LISTENANSICHT").Rows.Add(modul, ansicht, userId, spalte, eigenschaft)
+            row("WERT") = Convert.ToString(wert, Globalization.CultureInfo.InvariantCulture)
+        End Sub
+
+        ''' <summary>Gives the grid's columns (found by header) their saved width and position.</summary>
+        Public Shared Sub ApplyListenansicht(ds As TORTERIODataSource, modul As String, ansicht As String, userId As Integer, dataGrid As Object)
+            For Each column In dataGrid.Columns
+                For Each row In ds.Rows("LISTENANSICHT", "MODUL", modul, "ANSICHT", ansicht, "USER_ID", userId, "SPALTE", If(column.Header, "").ToString)
+                    Dim prop = column.GetType.GetProperty(If(row("EIGENSCHAFT").ToString = "Index", "DisplayIndex", row("EIGENSCHAFT").ToString))
+                    prop.SetValue(column, ComponentModel.TypeDescriptor.GetConverter(prop.PropertyType).ConvertFromInvariantString(row("WERT").ToString))
+                Next
+            Next
+        End Sub
+    End Class
+
     ''' <summary>Common helpers: dates as 14-digit text (yyyyMMddHHmmss), list rows, module texts.</summary>
     Public Class FMCommon
         Public Shared Function ToX14Date(d As Date) As String
@@ -489,6 +508,20 @@ Namespace TORTERIO.BLL
         Public Property NavDist As Double
         Public Property ViewToleranz As Double
         Public Property SymbScale As Double = 1
+        ''' <summary>The rooms of the current plan, by room id (FillRooms).</summary>
+        Public Property Rooms As New Dictionary(Of String, TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode)
+        ''' <summary>The rooms of every plan filled so far, by room id (FillCombinedRooms).</summary>
+        Public Property CombinedRooms As New Dictionary(Of String, TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode)
+
+        Public Sub FillRooms()
+            Rooms = Baudokumentation.Core.Base.GetRoomsFromCurrentPlan(Me)
+        End Sub
+
+        Public Sub FillCombinedRooms()
+            For Each room In Baudokumentation.Core.Base.GetRoomsFromCurrentPlan(Me)
+                CombinedRooms(room.Key) = room.Value
+            Next
+        End Sub
         Public Property MinSymbScale As Double
         Public Property MaxSymbScale As Double
 

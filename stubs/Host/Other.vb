@@ -475,3 +475,12 @@ Namespace TORTERIO.QRCode
         End Function
     End Class
 End Namespace
+
+Namespace DOX.[Module].Common
+    ''' <summary>The DOX module's plan-reference view and its view model; the plug-in names them only as the source of log entries.</summary>
+    Public Class DrawingRef
+    End Class
+
+    Public Class DrawingRefViewModel
+    End Class
+End Namespace

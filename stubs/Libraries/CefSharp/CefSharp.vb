@@ -153,3 +153,18 @@ Namespace CefSharp
         End Sub
     End Module
 End Namespace
+
+Namespace CefSharp.Handler
+    ''' <summary>The default resource request handler: its callbacks keep their defaults; GetResourceHandler gives none.</summary>
+    Public Class ResourceRequestHandler
+        Implements IResourceRequestHandler
+
+        Protected Overridable Function GetResourceHandler(chromiumWebBrowser As IWebBrowser, browser As IBrowser, frame As IFrame, request As IRequest) As IResourceHandler
+            Return Nothing
+        End Function
+
+        Private Function IResourceRequestHandler_GetResourceHandler(chromiumWebBrowser As IWebBrowser, browser As IBrowser, frame As IFrame, request As IRequest) As IResourceHandler Implements IResourceRequestHandler.GetResourceHandler
+            Return GetResourceHandler(chromiumWebBrowser, browser, frame, request)
+        End Function
+    End Class
+End Namespace
