@@ -253,7 +253,7 @@ Namespace PointCloudViewer
                 End If
             Catch ex As Exception
                 ' Any exception is logged and ends in Nothing being returned.
-                TORTERIO.LogHandler.LogError(GetType(ucBaudokMain), "Fehler im CEFResourceHandler " & vbNewLine & ex.Message, ex)
+                TORTERIO.LogHandler.LogError(GetType(CEFResourceHandler), "Fehler im CEFResourceHandler " & vbNewLine & ex.Message, ex)
             End Try
             Return Nothing
         End Function
