@@ -1,7 +1,7 @@
 Public Class LasTests
     Implements IDisposable
 
-    Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+    Friend ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
     Private Const PointStart As Integer = 287 ' 227-byte header + one 60-byte VLR
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -10,7 +10,7 @@ Public Class LasTests
 
     ' A LAS 1.<minor> file of n records in format 2 (26 bytes) or 3 (34 bytes). Record i has X = i,
     ' GPS time i / 2 and, as CompareLasToPly stores it, the colour of distance 1.005 + i / 4.
-    Private Function MakeLas(name As String, format As Integer, n As Integer, Optional minor As Byte = 2) As String
+    Friend Function MakeLas(name As String, format As Integer, n As Integer, Optional minor As Byte = 2) As String
         Dim file = Path.Combine(Dir, name)
         Using w As New BinaryWriter(IO.File.Create(file))
             w.Write("LASF".ToCharArray) : w.Write(New Byte(19) {}) : w.Write(CByte(1)) : w.Write(minor)
