@@ -349,8 +349,8 @@ Public Class MangelPositioningBoxViewModel
           End If
 
           XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
-          m_CurrentPosRow = Nothing
-          OnPropertyChanged("ZRel")
+          ' Clears m_CurrentPosRow and tells the box (X, Y, ZRel, IsZRelEnabled).
+          QueryCurrentElementPosition()
           If BaudokMain.MangelScriptIconHandler IsNot Nothing Then
             BaudokMain.MangelScriptIconHandler.OnXmlDocChanged(XMLDoc.CurrentXMLDoc, m_ds, Nothing, New Doku360Info)
           End If

@@ -6,8 +6,8 @@ Imports TORTERIO.XMLStructure
 Namespace TORTERIO.BLL
     Public Class FMBauDoku
         Public Enum MangelStatus
-            Undefined = -1
-            Neu = 0
+            Undefined = 0
+            Neu = 1
             OK = 10
             OffenAktuell = 11
             Geschlossen = 20
@@ -51,28 +51,43 @@ Namespace TORTERIO.BLL
             Return ds.ToTable("BAUDOK_MANGEL", ds.Rows("BAUDOK_MANGEL").Where(Function(r) (liegId Is Nothing OrElse r("LIEGID").ToString = liegId) AndAlso (withDeleted OrElse Not r("STATUS").Equals(CInt(MangelStatus.Geloescht)))))
         End Function
 
+        ''' <summary>The defects with their status text, their plan position (X, Y, Z_REL) and that plan's web plan (PLAN_ID by DWF_NAME); HOEHE_UEBER_0 stays empty.</summary>
         Public Shared Function SelectMaengelForBCF(ds As TORTERIODataSource, mangelUids As IEnumerable(Of String), withDeleted As Boolean) As DataTable
-            Return ds.ToTable("BAUDOK_MANGEL", SelectMaengel(ds, Nothing, withDeleted).Rows.Cast(Of DataRow).Where(Function(r) mangelUids.Contains(r("MANGEL_UID").ToString)))
+            Dim result = ds.ToTable("BAUDOK_MANGEL", SelectMaengel(ds, Nothing, withDeleted).Rows.Cast(Of DataRow).Where(Function(r) mangelUids.Contains(r("MANGEL_UID").ToString)))
+            result.Columns.Add("StatusText") : result.Columns.Add("HOEHE_UEBER_0") : result.Columns.Add("PLAN_ID", GetType(Guid))
+            For Each c In {"X", "Y", "Z_REL"}
+                result.Columns.Add(c, GetType(Double))
+            Next
+            For Each r As DataRow In result.Rows
+                r("StatusText") = GetEnumDescription(CType(r("STATUS"), MangelStatus))
+                Dim pos = ds.Rows("BAUDOK_MANGEL_POS", "MANGEL_UID", r("MANGEL_UID"), "REF_TYPE", CInt(MangelPosRefType.Plan)).FirstOrDefault
+                If pos Is Nothing Then Continue For
+                r("X") = pos("X") : r("Y") = pos("Y") : r("Z_REL") = pos("Z_REL")
+                r("PLAN_ID") = If(ds.Rows("WEB_PLAN", "DWF_NAME", pos("DWF_NAME").ToString).FirstOrDefault?("PLAN_ID"), DBNull.Value)
+            Next
+            Return result
         End Function
 
-        ''' <summary>The properties (LIEGID) that have defects.</summary>
+        ''' <summary>The locations (RKV_ID) that have defects; a property's have its LIEGID in front.</summary>
         Public Shared Function SelectMaengelLiegenschaften(ds As TORTERIODataSource) As DataTable
-            Return ds.DataSet.Tables("BAUDOK_MANGEL").DefaultView.ToTable(True, "LIEGID")
+            Return ds.DataSet.Tables("BAUDOK_MANGEL").DefaultView.ToTable(True, "RKV_ID")
         End Function
 
         Public Shared Function SelectMaengelArt(ds As TORTERIODataSource) As DataTable
             Return ds.DataSet.Tables("BAUDOK_MANGEL_ART").Copy
         End Function
 
-        ''' <summary>Inserts the defect row or updates the one with its MANGEL_UID, noting the user.</summary>
+        ''' <summary>Inserts the defect row (a new one gets its MANGEL_UID written into the row) or updates the one with its MANGEL_UID, noting user and time.</summary>
         Public Shared Sub InsertUpdateMaengel(ds As TORTERIODataSource, row As DataRow, userId As Integer, silent As Boolean)
             Dim t = ds.DataSet.Tables("BAUDOK_MANGEL")
+            If IsDBNull(row("MANGEL_UID")) Then row("MANGEL_UID") = Guid.NewGuid
             Dim target = ds.Rows("BAUDOK_MANGEL", "MANGEL_UID", row("MANGEL_UID")).FirstOrDefault
             If target Is Nothing Then target = t.NewRow : target("CRUID") = userId : t.Rows.Add(target)
             For Each c As DataColumn In t.Columns
                 If row.Table.Columns.Contains(c.ColumnName) AndAlso c.ColumnName <> "CRUID" Then target(c) = row(c.ColumnName)
             Next
-            target("CHUID") = userId
+            target("CHUID") = userId : target("CHDAT") = Now
+            If IsDBNull(target("CRDAT")) Then target("CRDAT") = Now
         End Sub
 
         ''' <summary>Hands the defect to the order management: notes the order on the defect.</summary>
@@ -112,20 +127,33 @@ Namespace TORTERIO.BLL
             End Property
         End Class
 
-        ''' <summary>The plans (RKV_ID, DWF_NAME) on which the defect has a position.</summary>
+        ''' <summary>The defect's positions (plan in DWF_NAME): their kind as text (REF_TYPE) and number (REF_TYPE_ID), IS360,
+        ''' the object on the plan (HID of the defect's pin = MANGEL_UID; no HANDLE) and a second sort key ID2 (empty).</summary>
         Public Shared Function GetAssociatedPlans(ds As TORTERIODataSource, mangelUid As String) As DataTable
-            Return ds.ToTable("BAUDOK_MANGEL_POS", ds.Rows("BAUDOK_MANGEL_POS").Where(Function(r) r("MANGEL_UID").ToString = mangelUid AndAlso r("REF_TYPE").Equals(CInt(MangelPosRefType.Plan))))
+            Dim result = ds.ToTable("BAUDOK_MANGEL_POS", ds.Rows("BAUDOK_MANGEL_POS").Where(Function(r) r("MANGEL_UID").ToString = mangelUid))
+            result.Columns("REF_TYPE").ColumnName = "REF_TYPE_ID"
+            result.Columns.Add("IS360", GetType(Boolean))
+            For Each c In {"REF_TYPE", "ID2", "HANDLE", "HID"}
+                result.Columns.Add(c)
+            Next
+            For Each r As DataRow In result.Rows
+                Dim kind = CType(r("REF_TYPE_ID"), MangelPosRefType)
+                r("REF_TYPE") = kind.ToString : r("HID") = mangelUid
+                r("IS360") = kind = MangelPosRefType.Planpunkt_360 OrElse kind = MangelPosRefType.Foto360
+            Next
+            Return result
         End Function
 
         Public Shared Sub DeleteAssign(ds As TORTERIODataSource, posUid As String)
             ds.Delete("BAUDOK_MANGEL_POS", "POS_UID", posUid)
         End Sub
 
-        ''' <summary>The defect data for reports: the defects and their positions.</summary>
+        ''' <summary>The defect data for reports: the defects (table Mangel) and their positions.</summary>
         Public Shared Function GetBauDokuUniverse(ds As TORTERIODataSource, filter As Object) As DataSet
-            Dim result As New DataSet
+            Dim result As New DataSet("BauDoku")
             result.Tables.Add(ds.DataSet.Tables("BAUDOK_MANGEL").Copy)
             result.Tables.Add(ds.DataSet.Tables("BAUDOK_MANGEL_POS").Copy)
+            result.Tables(0).TableName = "Mangel" : result.Tables(1).TableName = "Position"
             Return result
         End Function
 
@@ -251,7 +279,7 @@ Namespace TORTERIO.BLL
 
             ''' <summary>Positions on a photo file of an element: file name and folder.</summary>
             Public Shared Function SelectPosition(ds As TORTERIODataSource, rkvId As String, fileName As String, filePath As String, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
-                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "RKV_ID", rkvId, "FILE_NAME", fileName, "FILE_PATH", filePath, "REF_TYPE", CInt(refType)), withDeleted)
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "RKV_ID", rkvId, "DATEINAME", fileName, "DATEIPATH", filePath, "REF_TYPE", CInt(refType)), withDeleted)
             End Function
 
             Public Shared Function SelectPosition(ds As TORTERIODataSource, rkvId As String, mangelUid As String, fileName As String, filePath As String, refType As MangelPosRefType, withDeleted As Boolean) As DataTable
@@ -260,7 +288,7 @@ Namespace TORTERIO.BLL
 
             Public Shared Sub InsertPosition(ds As TORTERIODataSource, mangelUid As Guid, dwgPath As String, xmlPath As String, x As Double, y As Double, zRel As Double, layer As String,
                                              Optional docId As Integer = 0, Optional fileName As String = "", Optional filePath As String = "", Optional rkvId As String = "", Optional z As Double = 0, Optional refType As Boolean = False)
-                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, If(refType, MangelPosRefType.Foto, MangelPosRefType.Plan), DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, docId, fileName, filePath, layer, x, y, z, zRel)
+                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, If(refType, MangelPosRefType.Foto, MangelPosRefType.Plan), DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, If(docId > 0, CObj(docId), DBNull.Value), fileName, filePath, layer, x, y, z, zRel, IO.Path.GetDirectoryName(xmlPath))
             End Sub
 
             Public Shared Sub UpdatePosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, zRel As Double, layer As String, Optional z As Double = 0, Optional withZ As Boolean = False)
@@ -278,8 +306,9 @@ Namespace TORTERIO.BLL
                 Return IO.Path.GetFileNameWithoutExtension(IO.Path.GetFileNameWithoutExtension(dwgPath)) & ".dwg"
             End Function
 
+            ''' <summary>RefTypeMGW asks for the defect's own position on the plan (stored as Plan).</summary>
             Public Shared Function SelectPosition(ds As TORTERIODataSource, xmlPath As String, mangelUid As Guid, refType As MangelPosRefType, Optional withDeleted As Boolean = False) As DataTable
-                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "DWF_NAME", DwfFileNameFromPath(xmlPath), "MANGEL_UID", mangelUid, "REF_TYPE", CInt(refType)), withDeleted)
+                Return Positions(ds, ds.Rows("BAUDOK_MANGEL_POS", "DWF_NAME", DwfFileNameFromPath(xmlPath), "MANGEL_UID", mangelUid, "REF_TYPE", CInt(If(refType = MangelPosRefType.RefTypeMGW, MangelPosRefType.Plan, refType))), withDeleted)
             End Function
 
             ''' <summary>"Plan.dwf.xml" gives "Plan.dwf".</summary>
@@ -403,9 +432,10 @@ Namespace TORTERIO.BLL
             Return Date.ParseExact(s, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
         End Function
 
-        ''' <summary>Puts a first row (an "all" entry) with an empty key and the given text into a list table.</summary>
+        ''' <summary>Puts a first row (an "all" entry) with the key "-1" and the given text into a list table.</summary>
         Public Shared Sub InsertLeerzeileToDatatable(table As DataTable, keyColumn As String, textColumn As String, text As String)
             Dim r = table.NewRow
+            r(keyColumn) = "-1"
             r(textColumn) = text
             table.Rows.InsertAt(r, 0)
         End Sub
@@ -588,6 +618,7 @@ Namespace TORTERIO.BLL.Documents
         Public Shared Function AddDocument(doc As Document, ds As TORTERIODataSource, plugInManager As PlugInLib.PlugInManager, userId As Integer) As Integer
             Dim t = ds.DataSet.Tables("DOKUMENT")
             doc.ID = t.Rows.Count + 1
+            If String.IsNullOrEmpty(doc.Ext) Then doc.Ext = IO.Path.GetExtension(If(doc.SourceFile, "")).TrimStart("."c)
             t.Rows.Add(doc.ID, doc.ID, doc.KeyType, doc.Key, doc.Category, doc.Word, doc.Name, doc.Label, doc.Bezeichnung, doc.Ext, doc.Data)
             Return doc.ID
         End Function
@@ -603,10 +634,10 @@ Namespace TORTERIO.BLL.Documents
                 .Name = r("NAME").ToString, .Label = r("LABEL").ToString, .Bezeichnung = r("BEZEICHNUNG").ToString, .Ext = r("EXT").ToString, .Data = If(withData, TryCast(r("DATA"), Byte()), Nothing)}
         End Function
 
-        ''' <summary>Writes the document into the folder and gives the file's path.</summary>
+        ''' <summary>Writes the document into the folder (as its name with its extension) and gives the file's path.</summary>
         Public Shared Function TempDownloadDocument(id As Integer, ds As TORTERIODataSource, isPdf As Boolean, folder As String, overwrite As Boolean, withData As Boolean) As String
             Dim doc = GetDocumentWeb(id, ds, True)
-            Dim path = IO.Path.Combine(folder, doc.Name & doc.Ext)
+            Dim path = IO.Path.Combine(folder, IO.Path.ChangeExtension(doc.Name, doc.Ext))
             IO.Directory.CreateDirectory(folder)
             IO.File.WriteAllBytes(path, If(doc.Data, New Byte() {}))
             Return path

@@ -645,8 +645,18 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
         End Function
     End Class
 
+    ''' <summary>Field values by name; a missing field reads as Nothing.</summary>
     Public Class TORTERIOTypeDescriptor
         Inherits Dictionary(Of String, Object)
+
+        Default Public Shadows Property Item(key As String) As Object
+            Get
+                Return If(ContainsKey(key), MyBase.Item(key), Nothing)
+            End Get
+            Set(value As Object)
+                MyBase.Item(key) = value
+            End Set
+        End Property
     End Class
 End Namespace
 

@@ -81,6 +81,8 @@ Namespace TORTERIO.BLL.DRARALIO
         Public Enum ReportTypes
             MaengelSarch
             UniverseExcel
+            ''' <summary>A list report run on the window's data (e.g. "maengel").</summary>
+            Liste
         End Enum
 
         Public Property ReportType As ReportTypes

@@ -43,8 +43,9 @@ Namespace TORTERIO.PlugInLib
             RefreshDWFView()
         End Sub
 
-        Public Sub ZoomOnElement(rkvId As String, handle As String, hid As String, doc As Object, viewDistance As Double, selectIt As Boolean)
-            ZoomOnElement(rkvId, viewDistance)
+        ''' <summary>Zooms on the element given by key, RKV id, HID or handle (the first one given).</summary>
+        Public Sub ZoomOnElement(key As String, rkvId As String, hid As String, handle As String, viewDistance As Double, selectIt As Boolean)
+            ZoomOnElement({key, rkvId, hid, handle}.FirstOrDefault(Function(s) s <> ""), viewDistance)
         End Sub
 
         ''' <summary>The current plan drawn onto a bitmap.</summary>
@@ -58,8 +59,9 @@ Namespace TORTERIO.PlugInLib
             Return bmp
         End Function
 
-        ''' <summary>Opens the plan (its .xml beside the given file) as the current plan.</summary>
+        ''' <summary>Opens the plan (its .xml beside the given file) as the current plan; the plan already open (same .dwf name) stays as it is.</summary>
         Public Sub OpenDrawingWaitForNew(path As String)
+            If XMLDoc.CurrentXMLDoc IsNot Nothing AndAlso BLL.FMBauDoku.MangelPosition.DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath) = BLL.FMBauDoku.MangelPosition.DwfFileNameFromPath(path) Then Return
             XMLDoc.CurrentXMLDoc = New XMLDoc With {.XMLPath = path & ".xml", .DWGPath = IO.Path.ChangeExtension(path, ".dwg")}
             If XMLDoc.MainXMLDoc Is Nothing Then XMLDoc.MainXMLDoc = XMLDoc.CurrentXMLDoc
         End Sub
