@@ -139,7 +139,6 @@ Public Class ucBaudokMain
                 AddHandler View360.OnViewAnglesChanged, AddressOf OnViewAnglesChanged
                 AddHandler PointCloudView.OnViewAnglesChanged, AddressOf OnViewAnglesChanged
 
-                AddHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
                 AddHandler SelectedBauDokuImageChanged, AddressOf SelectedBauDokuImageChangedMangel
 
                 AddHandler FotoView.OnLockTab, AddressOf LockTab
@@ -852,15 +851,15 @@ Public Class ucBaudokMain
             'DataTable Column Name Handling
             Dim colName = excelCell.Text.Trim()
 
-            ' A gap in the header row gets a "Header_n" column. Example: cells in A and C give
-            ' "X", "Header_2" and C's name.
-            If excelCell.Start.Column <> indexCompare Then
+            ' Each empty cell in the header row gets a "Header_n" column. Example: cells in A and
+            ' D give "X", "Header_2", "Header_3" and D's name.
+            While excelCell.Start.Column <> indexCompare
                 Dim missingColumnName = "Header_" & indexCompare
                 names.Add(missingColumnName)
 
                 result.Columns.Add(missingColumnName)
                 indexCompare = indexCompare + 1
-            End If
+            End While
 
             names.Add(colName)
 

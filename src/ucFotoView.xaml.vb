@@ -6,7 +6,6 @@ Imports TORTERIO.BLL
 Imports TORTERIO.BLL.Baudoku
 Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
 Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.TORTERIOGeometrics
 Imports TORTERIO.XMLStructure.XMLDocument
 
 ''' <summary>
@@ -291,7 +290,7 @@ Public Class ucFotoView
 
     ''' <summary>
     ''' The angles change in the viewers without a selection change, so the view grip of a selected
-    ''' 360° camera is brought up to date on each drawing, and its view field drawn.
+    ''' 360° camera is brought up to date on each drawing.
     ''' </summary>
     Public Sub ExtDraw(sender As Object, e As ExternalDrawObjectsEventArgs, dokuInfo As Doku360Info)
         Dim doc = XMLDoc.CurrentXMLDoc?.GraphDoc
@@ -299,16 +298,6 @@ Public Class ucFotoView
             Dim kamera = CType(doc.SelectedObjects(0), ISHGBase)
             If Baudoku.Base.Check360KameraBlockName(kamera.BlockName) Then
                 RaiseEvent OnUpdateGrippointPos(kamera, doc)
-                ' The same turn as the grip in ucBaudokMain, half the field of view to each side.
-                Dim mitte = -TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(ucBaudokMain.Theta) - System.Math.PI
-                Dim halb = TORTERIO.TORTERIO2DEngine.Math.Math.DegreeToRad(ucBaudokMain.Hfov) / 2
-                Dim p0 = doc.TransformPoint(New TORTERIOPoint(kamera.X, kamera.Y))
-                Using stift As New Pen(Color.Orange, 2)
-                    For Each winkel In {mitte - halb, mitte + halb}
-                        Dim p = doc.TransformPoint(doc.RotatePoint(kamera, New TORTERIOPoint(kamera.X, kamera.Y + 3), winkel))
-                        e.Graphics.DrawLine(stift, p0.X, p0.Y, p.X, p.Y)
-                    Next
-                End Using
             End If
         End If
     End Sub

@@ -27,7 +27,8 @@ Namespace TORTERIO.BLL
             PositionNoPlan
             Foto
             Foto360
-            RefTypeMGW
+            ' The positioning box reads its plan position by this name; InsertPosition stores it as Plan.
+            RefTypeMGW = Plan
         End Enum
 
         Public Enum MangelView
@@ -259,8 +260,10 @@ Namespace TORTERIO.BLL
             End Function
 
             Public Shared Sub InsertPosition(ds As TORTERIODataSource, mangelUid As Guid, dwgPath As String, xmlPath As String, x As Double, y As Double, zRel As Double, layer As String,
-                                             Optional docId As Integer = 0, Optional fileName As String = "", Optional filePath As String = "", Optional rkvId As String = "", Optional z As Double = 0, Optional refType As Boolean = False)
-                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, If(refType, MangelPosRefType.Foto, MangelPosRefType.Plan), DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, docId, fileName, filePath, layer, x, y, z, zRel)
+                                             Optional docId As Integer = 0, Optional fileName As String = "", Optional filePath As String = "", Optional rkvId As String = "", Optional z As Double = 0, Optional is360 As Boolean = False)
+                ' A position in a 360° photo, else in a normal photo of an element (rkvId), else on the plan.
+                Dim refType = If(is360, MangelPosRefType.Foto360, If(rkvId <> "", MangelPosRefType.Foto, MangelPosRefType.Plan))
+                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, refType, DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, docId, fileName, filePath, layer, x, y, z, zRel)
             End Sub
 
             Public Shared Sub UpdatePosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, zRel As Double, layer As String, Optional z As Double = 0, Optional withZ As Boolean = False)
@@ -290,6 +293,8 @@ Namespace TORTERIO.BLL
             ''' <summary>Copies of the position rows joined with their defect; without withDeleted, deleted defects are left out.</summary>
             Private Shared Function Positions(ds As TORTERIODataSource, rows As DataRow(), withDeleted As Boolean) As DataTable
                 Dim result = ds.ToTable("BAUDOK_MANGEL_POS", rows)
+                ' The photo's element comes as ZU_RKV_ID; RKV_ID is the defect's, from the join below.
+                result.Columns("RKV_ID").ColumnName = "ZU_RKV_ID"
                 Dim mangel = ds.DataSet.Tables("BAUDOK_MANGEL")
                 For Each c As DataColumn In mangel.Columns
                     If Not result.Columns.Contains(c.ColumnName) Then result.Columns.Add(c.ColumnName, c.DataType)

@@ -1,5 +1,7 @@
 ' Stand-in for the WebCam_Capture library's webcam. It has no camera device: on a WinForms timer
-' it draws a frame of its own (frame number and time on grey) and hands it out by ImageCaptured.
+' it draws a frame of its own (frame number and time on grey) and hands it out by ImageCaptured as a
+' decoded JPEG, as a webcam sending JPEG (MJPEG) frames does; under Mono only such an image, not an
+' in-memory bitmap, takes the EXIF property item Webcam sets.
 Imports System.Drawing
 
 Namespace WebCam_Capture
@@ -31,12 +33,16 @@ Namespace WebCam_Capture
 
         Private Sub Capture(sender As Object, e As EventArgs) Handles m_Timer.Tick
             FrameNumber += 1UL
-            Dim frame As New Bitmap(320, 240)
-            Using g = Graphics.FromImage(frame)
-                g.Clear(Color.Gray)
-                g.DrawString(FrameNumber & "  " & Now.ToString("HH:mm:ss.fff"), SystemFonts.DefaultFont, Brushes.White, 10, 10)
+            Dim jpeg As New IO.MemoryStream
+            Using frame As New Bitmap(320, 240)
+                Using g = Graphics.FromImage(frame)
+                    g.Clear(Color.Gray)
+                    g.DrawString(FrameNumber & "  " & Now.ToString("HH:mm:ss.fff"), SystemFonts.DefaultFont, Brushes.White, 10, 10)
+                End Using
+                frame.Save(jpeg, Imaging.ImageFormat.Jpeg)
             End Using
-            RaiseEvent ImageCaptured(Me, New WebcamEventArgs With {.WebCamImage = frame})
+            ' The image keeps reading its stream, so the stream is left open.
+            RaiseEvent ImageCaptured(Me, New WebcamEventArgs With {.WebCamImage = Image.FromStream(jpeg)})
         End Sub
     End Class
 End Namespace
