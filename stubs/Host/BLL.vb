@@ -801,7 +801,8 @@ Namespace TORTERIO.BLL.Common
     ''' <summary>Keys of the plan's objects; the rooms are the polylines with the room floor trade.</summary>
     Public Class ObjectKeyProvider
         Public Enum GewerkIds
-            Raumboden = 1
+            ' The rooms' trade: ucPointCloudView selects rooms by GewerkID 49, and ucBaudokMain links a camera's room with 49.
+            Raumboden = 49
             Wand = 2
         End Enum
 
@@ -823,8 +824,9 @@ End Namespace
 
 Namespace TORTERIO.BLL.Baudoku
     Public Class Base
-        Public Shared ReadOnly Property PointcloudPath As String = IO.Path.Combine(PlugInLib.PlugInManager.AppDataPath, "Pointclouds")
-        Public Shared ReadOnly Property GeometryPath As String = IO.Path.Combine(PlugInLib.PlugInManager.AppDataPath, "Geometry")
+        ''' <summary>The host's point-cloud data: stubs/Host/Pointcloud, which the build copies into the program's folder.</summary>
+        Public Shared ReadOnly Property PointcloudPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Pointcloud")
+        Public Shared ReadOnly Property GeometryPath As String = IO.Path.Combine(PointcloudPath, "geometries")
 
         Public Shared Function Check360KameraBlockName(blockName As String) As Boolean
             Return blockName = "AL_FO_STANDPUNKT_360"
