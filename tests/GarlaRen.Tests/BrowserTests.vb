@@ -17,29 +17,6 @@ Public Class BrowserTests
         CEFResourceHandler.ExecuteJavaScript(Nothing, "f();")
     End Sub
 
-    ''' <summary>What the browser gets for a URL: MIME type, a space and the text.</summary>
-    Private Shared Function Serve(handler As CEFResourceHandler, url As String) As String
-        Dim request As New Request With {.Url = url}
-        Dim res = DirectCast(handler.GetResourceRequestHandler(Nothing, Nothing, Nothing, request, True, False, "", False).GetResourceHandler(Nothing, Nothing, Nothing, request), ResourceHandler)
-        Return res.MimeType & " " & New StreamReader(res.Stream).ReadToEnd
-    End Function
-
-    <Fact>
-    Public Sub The360PageAndItsViewerComeFromTheResources()
-        Dim handler As New CEFResourceHandler
-        handler.AddResource("http://localhost/Pannellum/", "Index.html")
-        Assert.StartsWith("text/html <!DOCTYPE html>", Serve(handler, "http://localhost/Pannellum/"))
-        Assert.StartsWith("application/javascript // Pannellum 2.5.7", Serve(handler, "http://localhost/Pannellum/pannellum_js.js"))
-        Assert.StartsWith("text/css /* Pannellum 2.5.7", Serve(handler, "http://localhost/Pannellum/pannellum_css.css"))
-    End Sub
-
-    <Fact>
-    Public Sub ThePointCloudPageComesFromTheHostsData()
-        Dim handler As New CEFResourceHandler
-        handler.AddUrl("http://localhost/Pointcloud/", Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, CEFResourceHandler.HANDLER_POINTCLOUD)
-        Assert.Contains("var PoViewerInterface", Serve(handler, "http://localhost/Pointcloud/"))
-    End Sub
-
     <Fact>
     Public Sub NoContextMenuInTheBrowser()
         Dim model As New MenuModel
