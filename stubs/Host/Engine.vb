@@ -257,8 +257,9 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             m_CommandHandlers(key) = handler
         End Sub
 
+        ''' <summary>Registers a mouse handler once; the same method of the same object again is ignored.</summary>
         Public Sub AddEventHandler(handler As MouseActionHandler)
-            MouseHandlers.Add(handler)
+            If Not MouseHandlers.Contains(handler) Then MouseHandlers.Add(handler)
         End Sub
 
         ''' <summary>Registers a drawing delegate by name; the order places it among the others.</summary>
