@@ -35,6 +35,7 @@ Public Class CloudPoint
 
         Dim minGlobal As Double = Double.MaxValue
         Dim maxGlobal As Double = Double.MinValue
+        Dim minMaxLock As New Object
         Dim globalOffset = lasfile.LasInfo.Header.OffsetToPointData
 
         'build output
@@ -54,7 +55,8 @@ Public Class CloudPoint
 
         Dim CorrectByteRange = Sub(pointIndexSerial As Integer)
                                    Dim startIndex As Integer = pointIndexSerial * readPointCount
-                                   Dim endIndex As Integer = startIndex + readPointCount - 1
+                                   ' The last range of a block ends at the last record read.
+                                   Dim endIndex As Integer = Math.Min(startIndex + readPointCount, readBytes \ blockSize) - 1
                                    For pointIndex = startIndex To endIndex
 
                                        ' This is an offset into the current block buffer, not into
@@ -90,8 +92,10 @@ Public Class CloudPoint
                                        readBuffer(colorByteIndex + 4) = colorArray(2) And 255
                                        readBuffer(colorByteIndex + 5) = (colorArray(2) And 65280) >> 8
 
-                                       If distance < minGlobal Then minGlobal = distance
-                                       If distance > maxGlobal Then maxGlobal = distance
+                                       SyncLock minMaxLock
+                                           If distance < minGlobal Then minGlobal = distance
+                                           If distance > maxGlobal Then maxGlobal = distance
+                                       End SyncLock
                                    Next
                                End Sub
 
@@ -112,7 +116,7 @@ Public Class CloudPoint
 
                     lasInStream.Read(readBuffer, 0, readBytes)
 
-                    Parallel.For(0, CInt(readBytes / blockSize / readPointCount), CorrectByteRange)
+                    Parallel.For(0, CInt(Math.Ceiling(readBytes / blockSize / readPointCount)), CorrectByteRange)
 
 
                     lasOutStream.Write(readBuffer, 0, readBytes)

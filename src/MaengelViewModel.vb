@@ -1341,7 +1341,7 @@ Public Class MaengelViewModel
         Dim r As DataRow = Maengel.Table.NewRow
         r("STATUS") = BLL.FMBauDoku.MangelStatus.OffenAktuell
         r("SCHADEN") = False
-        r("MANGEL_TEXT") = "neuer Mangel " & Now.ToString("yyyy.MM.dd hh:mm")
+        r("MANGEL_TEXT") = "neuer Mangel " & Now.ToString("yyyy.MM.dd HH:mm")
         r("CRUID") = DRARALIOSecurityProvider.CurrentUser.ID
         r("CHUID") = DRARALIOSecurityProvider.CurrentUser.ID
         r("MASSNAHME_VERANLDT") = Now
@@ -2058,9 +2058,9 @@ Public Class MaengelViewModel
                 e.UpdatedData.Columns.Add("T_FIRMA")
                 ' False and 1 are the defaults for the defect rows themselves. Only the
                 ' appended image rows get IsImage True.
-                e.UpdatedData.Columns.Add("IsImage", GetType(Boolean)).DefaultValue = False
+                e.UpdatedData.Columns.Add(New DataColumn("IsImage", GetType(Boolean)) With {.DefaultValue = False})
                 e.UpdatedData.Columns.Add("IMG_PATH")
-                e.UpdatedData.Columns.Add("IMG_TABLE", GetType(Integer)).DefaultValue = 1
+                e.UpdatedData.Columns.Add(New DataColumn("IMG_TABLE", GetType(Integer)) With {.DefaultValue = 1})
                 e.UpdatedData.Columns.Add("T_ART")
                 e.UpdatedData.Columns.Add("STANDORT_TEXT")
 

@@ -599,10 +599,10 @@ Public Class PointCloudMath
     End Function
 
     Public Shared Function GetColorFromDistance(dist As Double, minDist As Double, maxDist As Double, colors As List(Of Drawing.Color)) As System.Drawing.Color
-        ' Index = floor((Count - 1) * (dist - minDist) / (maxDist - minDist)), capped at Count - 1. With
-        ' 121 colours, range 0..10 and dist 2.5 this gives 30. dist = minDist gives index 0.
+        ' Index = floor((Count - 1) * (dist - minDist) / (maxDist - minDist)), kept within 0..Count - 1. With
+        ' 121 colours, range 0..10 and dist 2.5 this gives 30. dist at or below minDist gives index 0.
         Dim arraypos As Double = Math.Floor(((colors.Count - 1) / ((maxDist - minDist) / (dist - minDist))))
-        Return colors(Math.Min(arraypos, colors.Count - 1))
+        Return colors(Math.Max(0, Math.Min(arraypos, colors.Count - 1)))
     End Function
 
 End Class

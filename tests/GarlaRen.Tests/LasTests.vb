@@ -91,5 +91,8 @@ Public Class LasTests
             Assert.Equal(PointCloudMath.CorrectColorForLas(c.R, c.G, c.B), {0, 2, 4}.Select(Function(k) BitConverter.ToUInt16(outp, at + k)))
             Assert.Equal(inp.Take(at).Skip(at - 28), outp.Take(at).Skip(at - 28))
         Next
+        ' Closer than the minimum (1.005 of 1.2..3), a point gets the ramp's first colour.
+        outp = CloudPoint.ConvertColorsInLASFile(src, 1.2, 3, colors).ToArray
+        Assert.Equal(PointCloudMath.CorrectColorForLas(colors(0).R, colors(0).G, colors(0).B), {0, 2, 4}.Select(Function(k) BitConverter.ToUInt16(outp, PointStart + 28 + k)))
     End Sub
 End Class
