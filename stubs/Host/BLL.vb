@@ -167,13 +167,14 @@ Namespace TORTERIO.BLL
             Return ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid).FirstOrDefault
         End Function
 
-        ''' <summary>Adds a camera position on the plan and gives its POS_UID.</summary>
-        Public Shared Function InsertKameraPosition(ds As TORTERIODataSource, xmlDoc As XMLDocument.XMLDoc, x As Double, y As Double, rotation As Double, zRel As Double, is360 As Boolean, rkvId As String, zuRkvId As String) As Guid
+        ''' <summary>Adds a camera position, with a camera id of its own, in the given room (of the given type) on the plan and gives its POS_UID.</summary>
+        Public Shared Function InsertKameraPosition(ds As TORTERIODataSource, xmlDoc As XMLDocument.XMLDoc, x As Double, y As Double, rotation As Double, zRel As Double, is360 As Boolean, zuRkvId As String, typeId As Integer?) As Guid
             Dim uid = Guid.NewGuid
             Dim r = ds.DataSet.Tables("BAUDOK_KAMERA_POS").NewRow
-            r("POS_UID") = uid : r("DWF_NAME") = MangelPosition.DwfFileNameFromPath(xmlDoc.XMLPath) : r("X") = x : r("Y") = y
-            r("ROTATION") = rotation : r("Z_REL") = zRel : r("IS360") = is360 : r("RKV_ID") = rkvId : r("ZU_RKV_ID") = zuRkvId
+            r("POS_UID") = uid : r("DWF_NAME") = MangelPosition.DwfFileNameFromPath(xmlDoc.XMLPath) : r("RKV_ID") = GetNextRkvId(xmlDoc, Nothing, is360)
+            r("ROTATION") = rotation : r("Z_REL") = zRel : r("IS360") = is360
             ds.DataSet.Tables("BAUDOK_KAMERA_POS").Rows.Add(r)
+            UpdateKameraPosition(ds, uid, x, y, zuRkvId, typeId)
             Return uid
         End Function
 
@@ -181,16 +182,17 @@ Namespace TORTERIO.BLL
             FMBelegungLayer.UpdateAPPositionRot(ds, posUid, rotation)
         End Sub
 
-        Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, rkvId As String, zuRkvId As String)
+        ''' <summary>Moves the camera position into the given room (of the given type).</summary>
+        Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, zuRkvId As String, typeId As Integer?)
             For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
-                r("X") = x : r("Y") = y : r("RKV_ID") = rkvId : r("ZU_RKV_ID") = zuRkvId
+                r("X") = x : r("Y") = y : r("ZU_RKV_ID") = zuRkvId : r("TYPE_ID") = If(typeId, CObj(DBNull.Value))
             Next
         End Sub
 
         Public Shared Sub UpdateKameraPosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, rotation As Double, rkvId As String, zuRkvId As String, typeId As Integer?)
-            UpdateKameraPosition(ds, posUid, x, y, rkvId, zuRkvId)
+            UpdateKameraPosition(ds, posUid, x, y, zuRkvId, typeId)
             For Each r In ds.Rows("BAUDOK_KAMERA_POS", "POS_UID", posUid)
-                r("ROTATION") = rotation : r("TYPE_ID") = If(typeId, CObj(DBNull.Value))
+                r("ROTATION") = rotation : r("RKV_ID") = rkvId
             Next
         End Sub
 
@@ -224,7 +226,9 @@ Namespace TORTERIO.BLL
             Dim uid = If(info.UID = Guid.Empty, Guid.NewGuid, info.UID)
             Dim r = ds.Rows("BAUDOK_360DOKU", "UID", uid).FirstOrDefault
             If r Is Nothing Then r = ds.DataSet.Tables("BAUDOK_360DOKU").Rows.Add(uid)
-            r("NAME") = info.Name : r("DISPLAYNAME") = info.DisplayName : r("DESCRIPTION") = info.Description : r("INFO") = info.Copy
+            info.CHDAT = Now
+            r("NAME") = info.Name : r("DISPLAYNAME") = info.DisplayName : r("DESCRIPTION") = info.Description : r("INFO") = info.Copy : r("CHDAT") = info.CHDAT
+            If IsDBNull(r("CRDAT")) Then r("CRDAT") = info.CHDAT
             CType(r("INFO"), Doku360Info).UID = uid
             Return uid
         End Function
@@ -241,12 +245,13 @@ Namespace TORTERIO.BLL
             Next
         End Sub
 
-        ''' <summary>Takes defects and their positions from an exported 360° documentation into the tables.</summary>
+        ''' <summary>Takes defects and their positions from an exported 360° documentation into the tables; a position already stored is replaced.</summary>
         Public Shared Sub ImportMaengelFromDoku(ds As TORTERIODataSource, maengel As DataTable, positions As DataTable, userId As Integer, views As IDictionary, overwrite As Boolean, silent As Boolean)
             For Each r As DataRow In maengel.Rows
                 InsertUpdateMaengel(ds, r, userId, silent)
             Next
             For Each r As DataRow In positions.Rows
+                ds.Delete("BAUDOK_MANGEL_POS", "POS_UID", r("POS_UID").ToString)
                 ds.DataSet.Tables("BAUDOK_MANGEL_POS").ImportRow(r)
             Next
         End Sub
@@ -291,7 +296,7 @@ Namespace TORTERIO.BLL
                                              Optional docId As Integer = 0, Optional fileName As String = "", Optional filePath As String = "", Optional rkvId As String = "", Optional z As Double = 0, Optional is360 As Boolean = False)
                 ' A position in a 360° photo, else in a normal photo of an element (rkvId), else on the plan.
                 Dim refType = If(is360, MangelPosRefType.Foto360, If(rkvId <> "", MangelPosRefType.Foto, MangelPosRefType.Plan))
-                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, refType, DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, If(docId > 0, CObj(docId), DBNull.Value), fileName, filePath, layer, x, y, z, zRel, IO.Path.GetDirectoryName(xmlPath), rkvId)
+                ds.DataSet.Tables("BAUDOK_MANGEL_POS").Rows.Add(Guid.NewGuid, mangelUid, refType, DwfFileNameFromPath(xmlPath), DwgFileNameFromPath(dwgPath), rkvId, If(docId > 0, CObj(docId), DBNull.Value), fileName, filePath, layer, x, y, z, zRel, IO.Path.GetDirectoryName(xmlPath), If(rkvId = "", DBNull.Value, CObj(rkvId)))
             End Sub
 
             Public Shared Sub UpdatePosition(ds As TORTERIODataSource, posUid As Guid, x As Double, y As Double, zRel As Double, layer As String, Optional z As Double = 0, Optional withZ As Boolean = False)
@@ -620,9 +625,9 @@ Namespace TORTERIO.BLL.Documents
 
         Public Shared Function AddDocument(doc As Document, ds As TORTERIODataSource, plugInManager As PlugInLib.PlugInManager, userId As Integer) As Integer
             Dim t = ds.DataSet.Tables("DOKUMENT")
-            doc.ID = t.Rows.Count + 1
+            doc.ID = t.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))).DefaultIfEmpty.Max + 1
             If String.IsNullOrEmpty(doc.Ext) Then doc.Ext = IO.Path.GetExtension(If(doc.SourceFile, "")).TrimStart("."c)
-            t.Rows.Add(doc.ID, doc.ID, doc.KeyType, doc.Key, doc.Category, doc.Word, doc.Name, doc.Label, doc.Bezeichnung, doc.Ext, doc.Data)
+            t.Rows.Add(doc.ID, doc.ID, doc.KeyType, doc.Key, doc.Category, doc.Word, doc.Name, doc.Label, doc.Bezeichnung, doc.Ext, doc.Data, doc.FileCreateDate)
             Return doc.ID
         End Function
 
@@ -634,7 +639,8 @@ Namespace TORTERIO.BLL.Documents
             Dim r = ds.Rows("DOKUMENT", "ID", id).FirstOrDefault
             If r Is Nothing Then Return Nothing
             Return New Document With {.ID = id, .KeyType = CType(r("KEY_TYPE"), DocumentKeyType), .Key = r("DOC_KEY").ToString, .Category = CInt(r("CATEGORY")), .Word = CInt(r("WORD")),
-                .Name = r("NAME").ToString, .Label = r("LABEL").ToString, .Bezeichnung = r("BEZEICHNUNG").ToString, .Ext = r("EXT").ToString, .Data = If(withData, TryCast(r("DATA"), Byte()), Nothing)}
+                .Name = r("NAME").ToString, .Label = r("LABEL").ToString, .Bezeichnung = r("BEZEICHNUNG").ToString, .Ext = r("EXT").ToString, .Data = If(withData, TryCast(r("DATA"), Byte()), Nothing),
+                .FileCreateDate = If(IsDBNull(r("FILE_CREATE_DATE")), Nothing, CDate(r("FILE_CREATE_DATE")))}
         End Function
 
         ''' <summary>Writes the document into the folder (as its name with its extension) and gives the file's path.</summary>
@@ -728,11 +734,10 @@ End Namespace
 Namespace TORTERIO.BLL.Report
     Public Class ExcelReportConfig
         Public ReadOnly Property ReportName As String
-        Public ReadOnly Property TemplatePath As String
         Public Property OutPutPath As String
 
         Public Sub New(reportName As String, templatePath As String)
-            Me.ReportName = reportName : Me.TemplatePath = templatePath
+            Me.ReportName = reportName
             OutPutPath = IO.Path.Combine(IO.Path.GetTempPath, reportName & ".csv")
         End Sub
     End Class
@@ -866,10 +871,9 @@ Namespace TORTERIO.BLL.Baudoku
             Return blockName = "AL_FO_STANDPUNKT_360"
         End Function
 
-        ''' <summary>Whether the block is a camera standpoint (of the 360° kind when is360).</summary>
+        ''' <summary>Whether the block is the plain camera standpoint (the 360° one when is360).</summary>
         Public Shared Function CheckKameraBlockName(blockName As String, Optional is360 As Boolean? = Nothing) As Boolean
-            If Not is360.HasValue Then Return blockName = "AL_FO_STANDPUNKT" OrElse Check360KameraBlockName(blockName)
-            Return If(is360.Value, Check360KameraBlockName(blockName), blockName = "AL_FO_STANDPUNKT")
+            Return If(is360.GetValueOrDefault, Check360KameraBlockName(blockName), blockName = "AL_FO_STANDPUNKT")
         End Function
     End Class
 
@@ -915,10 +919,11 @@ Namespace TORTERIO.BLL.Baudoku
         ''' <summary>Degrees by which the photo's north differs from the plan's.</summary>
         Public Property Winkelkorretur As Double
 
-        ''' <summary>The stored turn of the standpoint's camera, else Winkelkorretur.</summary>
+        ''' <summary>Sets Winkelkorretur to the stored turn of the standpoint's camera (if stored) and gives it.</summary>
         Public Function GetWinkelKorrektur(ds As TORTERIODataSource) As Double
             Dim r = ds.Rows("BAUDOK_KAMERA_POS", "RKV_ID", If(StandpunktRkvId, "")).FirstOrDefault
-            Return If(r Is Nothing, Winkelkorretur, CDbl(r("ROTATION")))
+            If r IsNot Nothing Then Winkelkorretur = CDbl(r("ROTATION"))
+            Return Winkelkorretur
         End Function
     End Class
 

@@ -96,7 +96,7 @@ Namespace TORTERIO.TORTERIO2DEngine
     Public Enum GraphObjectType
         Point
         PolyLine
-        TORTERIOScriptIcon
+        TORTERIOScriptIcon = 12
         iaotBlock
     End Enum
 End Namespace
@@ -163,7 +163,6 @@ End Namespace
 Namespace TORTERIO.TORTERIO2DEngine.TORTERIOLayers
     Public Class ISHLayer
         Public Property Name As String
-        Public Property Parent As String
         Public Property InheritFromParent As Boolean = True
         Public Property PrintAble As Boolean
         Public Property DrawOrder As Integer
@@ -178,7 +177,7 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOLayers
         End Function
 
         Public Sub AddLayer(name As String, parent As String)
-            m_Layers(name) = New ISHLayer With {.Name = name, .Parent = parent}
+            m_Layers(name) = New ISHLayer With {.Name = name}
         End Sub
     End Class
 End Namespace
@@ -217,9 +216,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
         Public Property CMDActive As Boolean
         Public Property DropNotifySubscribers As Boolean
 
-        Public Event Changed As EventHandler
-        Public Event SelectionChanged As EventHandler
-
         Public Function AddScriptIcon(name As String, point As TORTERIOGeometrics.TORTERIOPoint, Optional scriptName As String = Nothing) As TORTERIOGraphObjects.ISHGScriptIcon
             Dim icon As New TORTERIOGraphObjects.ISHGScriptIcon With {.Name = name, .X = point.X, .Y = point.Y, .Z = point.Z, .Document = Me}
             If scriptName IsNot Nothing Then icon.ScriptName = scriptName
@@ -241,9 +237,14 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             Return New TORTERIOGeometrics.TORTERIOPoint((p2.X - p1.X) / Zoom, (p2.Y - p1.Y) / Zoom)
         End Function
 
-        ''' <summary>Ends the running command with cmd and tells the command handlers.</summary>
+        ''' <summary>Ends the running command with cmd (Delete removes the selected objects from the plan) and tells the command handlers.</summary>
         Public Sub ExcecuteCmd(cmd As DrawCommands)
             CMDActive = False
+            If cmd = DrawCommands.Delete Then
+                For Each o As TORTERIOGraphObjects.ISHGBase In SelectedObjects
+                    RemoveGraphObject(o)
+                Next
+            End If
             For Each h In m_CommandHandlers.Values.ToList
                 h(Me, New CommandCommitAbortEventArgs With {.CommandText = cmd, .RealCommandText = cmd})
             Next
@@ -307,12 +308,11 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             Return Math.Math.RotateVector(New TORTERIOGeometrics.TORTERIOPoint, TransformPointCAD(p), -Rotation)
         End Function
 
+        ''' <summary>Tells the plan's views of a change; the stand-in has none.</summary>
         Public Sub NotifySubscribers(sender As Object, e As EventArgs)
-            If Not DropNotifySubscribers Then RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
 
         Public Sub NotifySelectionChangedSubscribers()
-            RaiseEvent SelectionChanged(Me, EventArgs.Empty)
         End Sub
     End Class
 End Namespace
@@ -389,7 +389,7 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             Return Name
         End Function
 
-        Public Overridable Sub SelectMe(multiSelect As Boolean)
+        Public Overridable Sub SelectMe(Optional multiSelect As Boolean = False)
             Add2SelectedObject(Me, True, multiSelect)
             SetSelection(True)
         End Sub
@@ -478,7 +478,7 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
             Return ScriptHandler IsNot Nothing AndAlso ScriptHandler.PointInObject(point, Me)
         End Function
 
-        Public Overrides Sub SelectMe(multiSelect As Boolean)
+        Public Overrides Sub SelectMe(Optional multiSelect As Boolean = False)
             ScriptHandler?.SelectMe(Me, multiSelect)
         End Sub
 

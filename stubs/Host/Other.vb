@@ -112,13 +112,14 @@ Namespace Markup.Core
             Return PalettsItems.Values.SelectMany(Function(l) l).FirstOrDefault(Function(i) i.Item.BlockName = name)
         End Function
 
-        ''' <summary>Places a new instance of the item on the current plan (at the origin) and hands it to placed.</summary>
+        ''' <summary>Places a new instance of the item (with its trade, and with an id in the open markup) on the current plan (at the origin) and hands it to placed.</summary>
         Public Sub DrawItem(item As PaletteItem, placed As Action(Of TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase))
             Dim doc = XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc
             Dim block = item.Item.BlockName
             If Not doc.GeomGroupDefinitions.ContainsKey(block) Then doc.GeomGroupDefinitions.Add(item.XMLDoc.GraphDoc.GeomGroupDefinitions(block), block)
             Dim inst As New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupInstance(Guid.NewGuid.ToString, block, New TORTERIO.TORTERIOGeometrics.TORTERIOPoint) With {
-                .Document = doc, .AttachedObjects = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode}
+                .Document = doc, .AttachedObjects = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.TORTERIOGraphNode, .GewerkID = item.Item.GewerkID,
+                .MarkupElementId = If(Markup.Instance.MarkupActive, Guid.NewGuid.ToString, String.Empty)}
             doc.GraphObjects.Add(inst, inst.Name)
             placed(inst)
         End Sub
@@ -190,12 +191,12 @@ Namespace CloudServices
             Public Property ID As Integer
             Public Property Name As String
             Public Property Title As String
-            Public Property Schlagwoerter1 As String
             Public Property Schlagwoerter2 As String
             Public Property Data As Byte()
         End Class
 
-        Public Shared Property CurrentUser As CloudUser
+        ''' <summary>The user signed in to the host, with the cloud's address.</summary>
+        Public Shared Property CurrentUser As New CloudUser With {.URL = "https://cloud.example/CloudServices/"}
         Public Shared ReadOnly Property Documents As New List(Of CloudDocument)
         Public ReadOnly Property Url As String
         Private m_LoggedIn As Boolean
@@ -214,20 +215,20 @@ Namespace CloudServices
             If Not m_LoggedIn Then Return 0
             Using ms As New IO.MemoryStream
                 data.CopyTo(ms)
-                Documents.Add(New CloudDocument With {.ID = Documents.Count + 1, .Name = name, .Title = title, .Schlagwoerter1 = keyWord1, .Schlagwoerter2 = key, .Data = ms.ToArray})
+                Documents.Add(New CloudDocument With {.ID = Documents.Count + 1, .Name = name, .Title = title, .Schlagwoerter2 = key, .Data = ms.ToArray})
             End Using
             Return Documents.Count
         End Function
 
         Public Function GetDocumentNoData(id As Integer) As CloudDocument
             Dim d = Documents.FirstOrDefault(Function(x) x.ID = id)
-            Return If(d Is Nothing, Nothing, New CloudDocument With {.ID = d.ID, .Name = d.Name, .Title = d.Title, .Schlagwoerter1 = d.Schlagwoerter1, .Schlagwoerter2 = d.Schlagwoerter2})
+            Return If(d Is Nothing, Nothing, New CloudDocument With {.ID = d.ID, .Name = d.Name, .Title = d.Title, .Schlagwoerter2 = d.Schlagwoerter2})
         End Function
     End Class
 End Namespace
 
 Namespace Baudokumentation.Core
-    ''' <summary>Writes a 360° documentation into a folder: the template, the settings and the defects with their positions as JSON.</summary>
+    ''' <summary>Writes a 360° documentation into a folder: the template, and into its package.nw the settings and the defects with their positions as JSON.</summary>
     Public Class Export360
         Private ReadOnly m_Template, m_Export As String
         Private ReadOnly m_Info As Doku360Info
@@ -244,12 +245,12 @@ Namespace Baudokumentation.Core
                     IO.File.Copy(f, target, True)
                 Next
             End If
-            Dim data = Dokumentation360.FolderData(m_Export)
+            Dim data = IO.Path.Combine(m_Export, "package.nw")
             IO.Directory.CreateDirectory(data)
             Dim info = m_Info.Copy : info.DS = Nothing
             IO.File.WriteAllText(IO.Path.Combine(data, "Doku360Info.json"), Newtonsoft.Json.JsonConvert.SerializeObject(info))
             IO.File.WriteAllText(IO.Path.Combine(data, "maengel.json"), Newtonsoft.Json.JsonConvert.SerializeObject(FMBauDoku.SelectMaengel(ds, Nothing, False)))
-            IO.File.WriteAllText(IO.Path.Combine(data, "maengelPos.json"), Newtonsoft.Json.JsonConvert.SerializeObject(ds.DataSet.Tables("BAUDOK_MANGEL_POS")))
+            IO.File.WriteAllText(IO.Path.Combine(data, "maengelPosition.json"), Newtonsoft.Json.JsonConvert.SerializeObject(ds.DataSet.Tables("BAUDOK_MANGEL_POS")))
         End Sub
 
         ''' <summary>Makes defect positions set in 360° photos usable as plan points; the in-memory rows already hold plan coordinates.</summary>
@@ -259,10 +260,6 @@ Namespace Baudokumentation.Core
 
     ''' <summary>Reads what Export360 wrote.</summary>
     Public Class Dokumentation360
-        Public Shared Function FolderData(doku360Path As String) As String
-            Return IO.Path.Combine(doku360Path, "data")
-        End Function
-
         Public Shared Function FolderPlan(doku360Path As String) As String
             Return IO.Path.Combine(doku360Path, "plan")
         End Function
@@ -314,10 +311,10 @@ Namespace Baudokumentation.Core
             Return GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc).GraphDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)?.RKVId
         End Function
 
-        ''' <summary>The plan's floor id (its .dwf name) and the room holding the point.</summary>
-        Public Shared Function GetRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As Tuple(Of String, String)
-            Dim d = If(doc, XMLDocument.XMLDoc.CurrentXMLDoc)
-            Return Tuple.Create(IO.Path.GetFileNameWithoutExtension(FMBauDoku.MangelPosition.DwfFileNameFromPath(d.XMLPath)), GetRoomRkvIdByPoint(info, point, d))
+        ''' <summary>The RKV id and type (its trade) of the room holding the point; both Nothing outside every room.</summary>
+        Public Shared Function GetRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As Tuple(Of String, Integer?)
+            Dim room = GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc).GraphDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)
+            Return Tuple.Create(room?.RKVId, room?.GewerkID)
         End Function
 
         Public Shared Function ZuRaumIdFromElement(info As Doku360Info, element As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase, ParamArray options As Boolean()) As String
@@ -337,7 +334,8 @@ Namespace DOX.Framework.Core
 
     Public Class DataElement
         Public Property GUID As String
-        Public Property TypeId As String
+        Public Property Name As String
+        Public Property TypeId As Guid
     End Class
 
     ''' <summary>The key of a catalogue element.</summary>
@@ -353,27 +351,16 @@ Namespace DOX.Framework.Core
         End Function
     End Class
 
-    ''' <summary>The host's handler for catalogue element icons.</summary>
-    Public MustInherit Class DoxScriptIconHandler
-        Inherits TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconHandlerBase
-
-        Protected Sub New(name As String, description As String)
-            MyBase.New(name, description)
-        End Sub
-
-        Public MustOverride Sub OnXmlDocChanged(doc As XMLDocument.XMLDoc, ds As TORTERIODataSource, appSpace As ApplicationSpace)
-    End Class
-
     Public Class DataElements
         Public Shared Function SelectElement(ds As TORTERIODataSource, key As Object, appSpace As String) As DataElement
             Dim r = ds.Rows("DOX_ELEMENT", "GUID", key.ToString).FirstOrDefault
-            Return If(r Is Nothing, Nothing, New DataElement With {.GUID = r("GUID").ToString, .TypeId = r("TYPE_ID").ToString})
+            Return If(r Is Nothing, Nothing, New DataElement With {.GUID = r("GUID").ToString, .Name = r("NAME").ToString, .TypeId = CType(r("TYPE_ID"), Guid)})
         End Function
     End Class
 
     Public Class DataElementPosition
         ''' <summary>The markup symbol assigned to an element type for the representation; Nothing when none is.</summary>
-        Public Shared Function SelectAssignedMarkupSymbolName(ds As TORTERIODataSource, typeId As String, representation As Integer) As String
+        Public Shared Function SelectAssignedMarkupSymbolName(ds As TORTERIODataSource, typeId As Guid, representation As Integer) As String
             Return ds.Rows("DOX_SYMBOL", "TYPE_ID", typeId, "REPRESENTATION", representation).FirstOrDefault?("SYMBOL_NAME").ToString
         End Function
         ''' <summary>The element's positions on the plan of the given xml path.</summary>

@@ -11,12 +11,10 @@ Namespace TORTERIO.PlugInLib
         Public Shared ReadOnly Property PluginSwitch As New PlugInSwitcher
         Public ReadOnly Property SecurityProvider As New DRARALIOSecure.DRARALIOSecurityProvider
         Public ReadOnly Property ElementsDataProviders As New Dictionary(Of String, ElementsDataProvider)
-        ''' <summary>Information published to other plug-ins: topic and target.</summary>
-        Public ReadOnly Property Published As New List(Of Tuple(Of String, String))
-        Public Event ViewRefreshRequested As EventHandler
 
         Public Shared Property ReportsPath As String = IO.Path.Combine(AppDataPath, "Reports")
-        Public Shared Property BaudokuTemplatePath As String = IO.Path.Combine(AppDataPath, "Baudoku")
+        ''' <summary>The 360° tour template, where the plug-in's template update unpacks it.</summary>
+        Public Shared Property BaudokuTemplatePath As String = IO.Path.Combine(AppDataPath, "360_Rundgang")
         Public Shared Property LibCefPath As String = IO.Path.Combine(AppDataPath, "cef")
         ''' <summary>The loaded plug-ins by type name.</summary>
         Public ReadOnly Property PlugIns As New Dictionary(Of String, PlugInEntry)
@@ -30,8 +28,8 @@ Namespace TORTERIO.PlugInLib
             End Get
         End Property
 
+        ''' <summary>Redraws the plan; the stand-in draws it only on GetBitmap.</summary>
         Public Sub RefreshDWFView()
-            RaiseEvent ViewRefreshRequested(Me, EventArgs.Empty)
         End Sub
 
         Public Sub UpdateView()
@@ -71,8 +69,8 @@ Namespace TORTERIO.PlugInLib
             Return Nothing
         End Function
 
+        ''' <summary>Tells the other plug-ins; none listens in the stand-in.</summary>
         Public Sub PublishInformation(topic As String, target As String, data As Object, param As Object)
-            Published.Add(Tuple.Create(topic, target))
         End Sub
     End Class
 
@@ -82,12 +80,11 @@ Namespace TORTERIO.PlugInLib
 
     ''' <summary>Brings another plug-in to the front, showing the given item.</summary>
     Public Class PlugInSwitcher
-        Public Property CurrentMangelUid As String
-
         Public Property CurrentAuftragId As Integer
 
+        ''' <summary>Shows the defect in the construction documentation, which listens for the session value.</summary>
         Public Sub SwitchPluginBaudokumentationMangel(mangelUid As String)
-            CurrentMangelUid = mangelUid
+            SessionService.Set("FOTODOK_GoToMangel", mangelUid)
         End Sub
 
         Public Sub SwitchPluginAuftragsverwaltung(auftragId As Integer)
@@ -119,7 +116,7 @@ Namespace DRARALIOSecure
         Public Property Name As String
     End Class
 
-    ''' <summary>What a user may do with a security object; GroupLevel grades the user's group.</summary>
+    ''' <summary>What a user may do with a security object; GroupLevel grades the user's group: a lower level grants more.</summary>
     Public Class DRARALIOSecurityPolicy
         Public Property AllowRead As Boolean
         Public Property AllowWrite As Boolean
@@ -133,7 +130,7 @@ Namespace DRARALIOSecure
         Public Shared ReadOnly Property Policies As New Dictionary(Of String, DRARALIOSecurityPolicy)
 
         Public Shared Function GetInheritedSecPolicy(name As String) As DRARALIOSecurityPolicy
-            Return If(Policies.ContainsKey(name), Policies(name), New DRARALIOSecurityPolicy)
+            Return If(Policies.ContainsKey(name), Policies(name), New DRARALIOSecurityPolicy With {.GroupLevel = Integer.MaxValue})
         End Function
 
         Public Shared Function GetInheritedSecPolicyProjectDependend(name As String, rkvId As String) As DRARALIOSecurityPolicy

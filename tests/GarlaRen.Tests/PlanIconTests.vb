@@ -76,7 +76,7 @@ Public Class PlanIconTests
         Assert.False(h.AreaIntersects(New ISHRectangle(3, 3, 1, 1).ToPointArray, pin))
         h.SelectMe(pin)
         Assert.Same(pin, doc.GraphDoc.SelectedObjects(0))
-        Assert.Equal(open.ToString, PlugInManager.PluginSwitch.CurrentMangelUid)
+        Assert.Equal(open.ToString, CStr(TORTERIO.SessionService.Get("FOTODOK_GoToMangel")))
         Assert.Empty(TORTERIO.LogHandler.Entries)
         IO.Directory.Delete(PlugInManager.AppDataPath, True)
     End Sub

@@ -11,7 +11,9 @@ Namespace Xceed.Wpf.Toolkit
     Public Class ColorPicker
         Inherits ComboBox
 
-        Private m_SelectedColor As Color
+        ''' <summary>The chosen colour; a binding on it writes back by default.</summary>
+        Public Shared ReadOnly SelectedColorProperty As DependencyProperty = DependencyProperty.Register("SelectedColor", GetType(Color), GetType(ColorPicker),
+            New FrameworkPropertyMetadata(New Color, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, Sub(d, e) CType(d, ColorPicker).OnSelectedColorChanged(e)))
 
         Public Event SelectedColorChanged As RoutedPropertyChangedEventHandler(Of Color)
 
@@ -21,16 +23,17 @@ Namespace Xceed.Wpf.Toolkit
 
         Public Property SelectedColor As Color
             Get
-                Return m_SelectedColor
+                Return CType(GetValue(SelectedColorProperty), Color)
             End Get
             Set(value As Color)
-                If value = m_SelectedColor Then Return
-                Dim oldColor As Color = m_SelectedColor
-                m_SelectedColor = value
-                SelectedItem = value
-                RaiseEvent SelectedColorChanged(Me, New RoutedPropertyChangedEventArgs(Of Color)(oldColor, value))
+                SetValue(SelectedColorProperty, value)
             End Set
         End Property
+
+        Private Sub OnSelectedColorChanged(e As DependencyPropertyChangedEventArgs)
+            SelectedItem = e.NewValue
+            RaiseEvent SelectedColorChanged(Me, New RoutedPropertyChangedEventArgs(Of Color)(CType(e.OldValue, Color), CType(e.NewValue, Color)))
+        End Sub
 
         Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
             MyBase.OnSelectionChanged(e)
