@@ -230,6 +230,18 @@ Public MustInherit Class BauBase
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Selects the camera with the RKV id in the plan, so that ucBaudokMain opens its photos.
+    ''' </summary>
+    Protected Sub SelectKamera(rkvId As String)
+        Dim kamera = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().FirstOrDefault(Function(g) g.GewerkID = 1001 AndAlso g.RKVId = rkvId)
+        If kamera IsNot Nothing Then
+            XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
+            kamera.SelectMe(False)
+            RaiseOnSelectedGraphElementsChanged()
+        End If
+    End Sub
+
 
     Private Function RegisterDrawindCommandHandler() As Boolean
         If XMLDoc.CurrentXMLDoc?.GraphDoc IsNot Nothing Then

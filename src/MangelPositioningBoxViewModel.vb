@@ -349,8 +349,11 @@ Public Class MangelPositioningBoxViewModel
           End If
 
           XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
-          ' Clears m_CurrentPosRow and tells the box (X, Y, ZRel, IsZRelEnabled).
-          QueryCurrentElementPosition()
+          m_CurrentPosRow = Nothing
+          OnPropertyChanged("X")
+          OnPropertyChanged("Y")
+          OnPropertyChanged("ZRel")
+          OnPropertyChanged("IsZRelEnabled")
           If BaudokMain.MangelScriptIconHandler IsNot Nothing Then
             BaudokMain.MangelScriptIconHandler.OnXmlDocChanged(XMLDoc.CurrentXMLDoc, m_ds, Nothing, New Doku360Info)
           End If

@@ -23,7 +23,7 @@ Public Class uc360View
     ''' </summary>
     Private WithEvents m_PannellumViewer As PannellumViewer
     Private m_Kamera As ISHGBase
-    Private m_NeuMitFoto As Boolean = False
+    Private m_NewWithFoto As Boolean = False
 
     Public Event OnViewAnglesChanged(horizontal As Double, vertical As Double, viewType As ViewerType)
 
@@ -127,21 +127,21 @@ Public Class uc360View
     Public Overrides Function LoadImages(base As ISHGBase, Optional selectedDate As DateTime? = Nothing) As Boolean
         If m_PannellumViewer Is Nothing Then Return False
         m_Kamera = base
-        Dim cacheOrdner = Path.Combine(Path.GetTempPath(), "Baudoku360", Guid.NewGuid().ToString())
-        Dim fotos = ucFotoView.LadeFotos(base, cacheOrdner)
-        m_PannellumViewer.SetFiles(cacheOrdner, fotos)
+        Dim cacheFolder = Path.Combine(Path.GetTempPath(), "Baudoku360", Guid.NewGuid().ToString())
+        Dim fotos = ucFotoView.LoadFotos(base, cacheFolder)
+        m_PannellumViewer.SetFiles(cacheFolder, fotos)
         cbFotoDatum.ItemsSource = fotos
-        cbFotoDatum.SelectedItem = ucFotoView.FotoVomTag(fotos, selectedDate)
+        cbFotoDatum.SelectedItem = ucFotoView.FindFotoOfDay(fotos, selectedDate)
         If fotos.Count = 0 Then
             ' Clears the photo of the previous camera.
-            ZeigeFoto()
+            ShowFoto()
         End If
         Return fotos.Count > 0
     End Function
 
     Private Sub cbFotoDatum_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If cbFotoDatum.SelectedIndex >= 0 Then
-            ZeigeFoto()
+            ShowFoto()
         End If
     End Sub
 
@@ -149,9 +149,9 @@ Public Class uc360View
     ''' The viewer reloads its page; once loaded, ViewerPropertyChanged opens the photo with the
     ''' hotspots set here.
     ''' </summary>
-    Private Sub ZeigeFoto()
+    Private Sub ShowFoto()
         m_PannellumViewer.SetCurrentFile(System.Math.Max(cbFotoDatum.SelectedIndex, 0))
-        LadeHotspots()
+        LoadHotspots()
     End Sub
 
     ''' <summary>
@@ -159,25 +159,25 @@ Public Class uc360View
     ''' room; a click on one selects it. The defects placed in the photo follow. The viewer adds the
     ''' photo's angle correction to each.
     ''' </summary>
-    Private Sub LadeHotspots()
+    Private Sub LoadHotspots()
         m_PannellumViewer.ClearHotSpots()
         Dim foto = m_PannellumViewer.GetCurrentFoto()
         If foto Is Nothing Then Exit Sub
 
-        Dim raumId = Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, m_Kamera)
-        Dim nachbarn = From kamera In XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)()
+        Dim roomId = Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, m_Kamera)
+        Dim neighbours = From kamera In XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)()
                        Where kamera.GewerkID = 1001 AndAlso Baudoku.Base.Check360KameraBlockName(kamera.BlockName) AndAlso kamera.RKVId <> m_Kamera.RKVId AndAlso
                            TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(m_Kamera, CType(kamera, TORTERIOGeometrics.TORTERIOPoint)) < 15
-        For Each kamera In nachbarn
+        For Each kamera In neighbours
             ' The plan grip turns by Theta = -angle - 90 and the viewer's yaw is Theta - 180.
             Dim yaw = -TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(CType(m_Kamera, TORTERIOGeometrics.TORTERIOPoint), kamera)) - 270
-            Dim typ = If(Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, kamera) = raumId, HotSpotType.MangelInside, HotSpotType.MangelOutside)
-            m_PannellumViewer.AddHotSpot(Nothing, Right(kamera.RKVId, 3), yaw, 0, typ, kamera.RKVId, "KAMERA_" & kamera.RKVId, standpunktRkvId:=kamera.RKVId)
+            Dim spotType = If(Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, kamera) = roomId, HotSpotType.MangelInside, HotSpotType.MangelOutside)
+            m_PannellumViewer.AddHotSpot(Nothing, Right(kamera.RKVId, 3), yaw, 0, spotType, kamera.RKVId, "KAMERA_" & kamera.RKVId, standpunktRkvId:=kamera.RKVId)
         Next
 
-        Dim positionen = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto360, False)
-        If positionen IsNot Nothing Then
-            For Each row As DataRow In positionen.Rows
+        Dim positions = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto360, False)
+        If positions IsNot Nothing Then
+            For Each row As DataRow In positions.Rows
                 ' X is the yaw without the correction and Y the pitch (SaveMangelVerortung).
                 m_PannellumViewer.AddHotSpot(Nothing, row("MANGEL_TEXT").ToString(), CDbl(row("X")), CDbl(row("Y")), HotSpotType.MangelOpen, String.Empty, row("POS_UID").ToString(), row)
             Next
@@ -216,35 +216,30 @@ Public Class uc360View
                                    If spot.dataRow IsNot Nothing Then
                                        SessionService.Set("FOTODOK_GoToMangel", spot.dataRow("MANGEL_UID").ToString())
                                    Else
-                                       Dim kamera = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().FirstOrDefault(Function(g) g.GewerkID = 1001 AndAlso g.RKVId = spot.StandpunktRkvID)
-                                       If kamera IsNot Nothing Then
-                                           XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
-                                           kamera.SelectMe(False)
-                                           RaiseOnSelectedGraphElementsChanged()
-                                       End If
+                                       SelectKamera(spot.StandpunktRkvID)
                                    End If
                                End Sub)
     End Sub
 
 #Region "Kamera"
     Private Sub cmdNew_Click(sender As Object, e As RoutedEventArgs)
-        m_NeuMitFoto = sender Is cmdNewFoto
+        m_NewWithFoto = sender Is cmdNewFoto
         StartNewCam()
     End Sub
 
     Private Async Sub cmdSave_Click(sender As Object, e As RoutedEventArgs)
-        Dim neueKamera = AddedSymbol
-        Dim mitFoto = m_NeuMitFoto
-        m_NeuMitFoto = False
-        If SaveNewCam(FMBauDoku.DataSource) AndAlso mitFoto AndAlso neueKamera IsNot Nothing Then
+        Dim newKamera = AddedSymbol
+        Dim withFoto = m_NewWithFoto
+        m_NewWithFoto = False
+        If SaveNewCam(FMBauDoku.DataSource) AndAlso withFoto AndAlso newKamera IsNot Nothing Then
             ' TakePhoto360 takes the photo for the selected camera.
-            neueKamera.SelectMe(False)
+            newKamera.SelectMe(False)
             Await TakePhoto360(FMBauDoku.DataSource, lbStatus)
         End If
     End Sub
 
     Private Sub cmdCancel_Click(sender As Object, e As RoutedEventArgs)
-        m_NeuMitFoto = False
+        m_NewWithFoto = False
         CancelNewCam(FMBauDoku.DataSource)
     End Sub
 
@@ -303,12 +298,12 @@ Public Class uc360View
         Dim spot = m_PannellumViewer?.VerortungsHotSpot
         Dim foto = m_PannellumViewer?.GetCurrentFoto()
         If spot IsNot Nothing AndAlso foto IsNot Nothing AndAlso BaseSaveMangelVerortung() Then
-            Dim positionen = MangelPositionen(foto)
-            Dim posUid = If(positionen IsNot Nothing AndAlso positionen.Rows.Count > 0, CType(positionen.Rows(0)("POS_UID"), Guid), Guid.Empty)
+            Dim positions = SelectMangelPositions(foto)
+            Dim posUid = If(positions IsNot Nothing AndAlso positions.Rows.Count > 0, CType(positions.Rows(0)("POS_UID"), Guid), Guid.Empty)
             MaengelViewModel.SavePositionIn360Foto(posUid, CType(MaengelViewModel.SelectedMangel("MANGEL_UID"), Guid), m_Kamera.RKVId, spot.angle - m_PannellumViewer.GetCurrentWinkelKorrektur(), spot.pitch,
                                                    foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, docId:=If(foto.IsDoc, foto.DocId, -1))
             m_PannellumViewer.VerortungAktiv = False
-            LadeHotspots()
+            LoadHotspots()
             m_PannellumViewer.UpdateHotspots()
         End If
     End Sub
@@ -319,10 +314,10 @@ Public Class uc360View
     Private Sub btnVerortungDelete_Click(sender As Object, e As RoutedEventArgs)
         Dim foto = m_PannellumViewer?.GetCurrentFoto()
         If foto IsNot Nothing AndAlso MaengelViewModel?.SelectedMangel IsNot Nothing Then
-            For Each row As DataRow In MangelPositionen(foto).Rows
+            For Each row As DataRow In SelectMangelPositions(foto).Rows
                 MaengelViewModel.DeletePositionIn360Foto(CType(row("POS_UID"), Guid))
             Next
-            LadeHotspots()
+            LoadHotspots()
         End If
         StopMangelVerortung()
     End Sub
@@ -339,7 +334,7 @@ Public Class uc360View
     ''' The selected defect's positions in the photo, read as ucBaudokMain.ShowMangelPos360 reads
     ''' them.
     ''' </summary>
-    Private Function MangelPositionen(foto As BauFoto360) As DataTable
+    Private Function SelectMangelPositions(foto As BauFoto360) As DataTable
         Return FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, MaengelViewModel.SelectedMangel("MANGEL_UID").ToString(), foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto360, False)
     End Function
 #End Region

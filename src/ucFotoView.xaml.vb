@@ -20,7 +20,8 @@ Public Class ucFotoView
     ''' </summary>
     Private m_Kamera As ISHGBase
     Private m_Fotos As List(Of BauFoto360)
-    Private m_NeuMitFoto As Boolean = False
+    Private m_CurrentDate As DateTime?
+    Private m_NewWithFoto As Boolean = False
 
     Public Event OnUpdateGrippointPos(base As ISHGBase, doc As ISHGDocument)
 
@@ -103,11 +104,12 @@ Public Class ucFotoView
     Public Overrides Property Current360DokuInfo As Doku360Info = New Doku360Info
 
     ''' <summary>
-    ''' The date of the shown photo, so that the next camera opens at the same day.
+    ''' The date of the last shown photo, so that the next camera opens at the same day; it stays
+    ''' when ClearCache or NoCamSelected empty the list.
     ''' </summary>
     Public ReadOnly Property CurrentDate As DateTime?
         Get
-            Return CType(lbFotos.SelectedItem, BauFoto360)?.FotoDate
+            Return m_CurrentDate
         End Get
     End Property
 
@@ -116,25 +118,34 @@ Public Class ucFotoView
         lbFotos.ItemsSource = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Without a selected camera no camera's photos are listed or shown.
+    ''' </summary>
+    Public Overrides Sub NoCamSelected()
+        MyBase.NoCamSelected()
+        m_Kamera = Nothing
+        ClearCache()
+    End Sub
+
     Public Overrides Function LoadImages(base As ISHGBase, Optional selectedDate As DateTime? = Nothing) As Boolean
         m_Kamera = base
         If m_Fotos Is Nothing Then
-            m_Fotos = LadeFotos(base)
+            m_Fotos = LoadFotos(base)
         End If
         ' A missing or unreadable date leaves that side of the filter open.
-        Dim vonDatum = If(Datum(lbMinDate), Date.MinValue)
-        Dim bisDatum = If(Datum(lbMaxDate), Date.MaxValue)
-        Dim fotos = m_Fotos.Where(Function(f) f.FotoDate.Value.Date >= vonDatum AndAlso f.FotoDate.Value.Date <= bisDatum).ToList()
+        Dim minDate = If(ReadDate(lbMinDate), Date.MinValue)
+        Dim maxDate = If(ReadDate(lbMaxDate), Date.MaxValue)
+        Dim fotos = m_Fotos.Where(Function(f) f.FotoDate.Value.Date >= minDate AndAlso f.FotoDate.Value.Date <= maxDate).ToList()
         lbFotos.ItemsSource = fotos
-        lbFotos.SelectedItem = FotoVomTag(fotos, selectedDate)
+        lbFotos.SelectedItem = FindFotoOfDay(fotos, selectedDate)
         Return fotos.Count > 0
     End Function
 
     ''' <summary>
     ''' The photo taken on the given day, else the newest.
     ''' </summary>
-    Friend Shared Function FotoVomTag(fotos As List(Of BauFoto360), tag As DateTime?) As BauFoto360
-        Return If(fotos.FirstOrDefault(Function(f) tag.HasValue AndAlso f.FotoDate.Value.Date = tag.Value.Date), fotos.FirstOrDefault())
+    Friend Shared Function FindFotoOfDay(fotos As List(Of BauFoto360), day As DateTime?) As BauFoto360
+        Return If(fotos.FirstOrDefault(Function(f) day.HasValue AndAlso f.FotoDate.Value.Date = day.Value.Date), fotos.FirstOrDefault())
     End Function
 
     ''' <summary>
@@ -142,7 +153,7 @@ Public Class ucFotoView
     ''' "RKV_yyyyMMdd.ISHTHUMB_w_h.JPG" files that Webcam saves in the plan's folder. With a cache
     ''' folder the documents are also written there as files, for the 360° viewer to serve.
     ''' </summary>
-    Friend Shared Function LadeFotos(kamera As ISHGBase, Optional cacheOrdner As String = Nothing) As List(Of BauFoto360)
+    Friend Shared Function LoadFotos(kamera As ISHGBase, Optional cacheFolder As String = Nothing) As List(Of BauFoto360)
         Dim fotos As New List(Of BauFoto360)
         Dim ds = FMBauDoku.DataSource
         Dim docs = FMDocuments.SelectDocuments(ds, Documents.DocumentHelper.DocumentKeyType.RKVId, kamera.RKVId)
@@ -153,11 +164,11 @@ Public Class ucFotoView
                 Dim img = Drawing.Image.FromStream(New MemoryStream(doc.Data))
                 Dim foto = New BauFoto360 With {.IsDoc = True, .DocId = doc.Id, .Image = img, .FotoDate = If(ImgHelper.GetImageDate(img), doc.FileCreateDate),
                                                 .FotoNameWihtoutThumb = name, .FotoBaudokuDirName = String.Empty, .StandpunktRkvId = kamera.RKVId}
-                If cacheOrdner IsNot Nothing Then
-                    Directory.CreateDirectory(cacheOrdner)
-                    File.WriteAllBytes(Path.Combine(cacheOrdner, name), doc.Data)
-                    foto.FotoPath = Path.Combine(cacheOrdner, name)
-                    foto.FotoParentFolder = cacheOrdner
+                If cacheFolder IsNot Nothing Then
+                    Directory.CreateDirectory(cacheFolder)
+                    File.WriteAllBytes(Path.Combine(cacheFolder, name), doc.Data)
+                    foto.FotoPath = Path.Combine(cacheFolder, name)
+                    foto.FotoParentFolder = cacheFolder
                     foto.CanDelete = True
                 End If
                 fotos.Add(foto)
@@ -166,17 +177,17 @@ Public Class ucFotoView
             End Try
         Next
 
-        Dim dwgPfad = XMLDoc.CurrentXMLDoc?.DWGPath
-        If Not String.IsNullOrEmpty(dwgPfad) AndAlso Directory.Exists(Path.GetDirectoryName(dwgPfad)) Then
-            Dim planOrdner = Path.GetDirectoryName(dwgPfad)
-            For Each datei In Directory.GetFiles(planOrdner, kamera.RKVId.Replace("-", "_") & "_*.ISHTHUMB_*")
+        Dim dwgPath = XMLDoc.CurrentXMLDoc?.DWGPath
+        If Not String.IsNullOrEmpty(dwgPath) AndAlso Directory.Exists(Path.GetDirectoryName(dwgPath)) Then
+            Dim planFolder = Path.GetDirectoryName(dwgPath)
+            For Each filePath In Directory.GetFiles(planFolder, kamera.RKVId.Replace("-", "_") & "_*.ISHTHUMB_*")
                 ' Read through a copy, so that Webcam can overwrite the file later.
-                Dim img = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(datei)))
-                Dim name = Path.GetFileName(datei)
-                fotos.Add(New BauFoto360 With {.FotoPath = datei, .FotoParentFolder = planOrdner, .Image = img,
-                                               .FotoDate = If(ImgHelper.GetImageDate(img), File.GetLastWriteTime(datei)),
+                Dim img = Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(filePath)))
+                Dim name = Path.GetFileName(filePath)
+                fotos.Add(New BauFoto360 With {.FotoPath = filePath, .FotoParentFolder = planFolder, .Image = img,
+                                               .FotoDate = If(ImgHelper.GetImageDate(img), File.GetLastWriteTime(filePath)),
                                                .FotoNameWihtoutThumb = name.Substring(0, name.IndexOf(".ISHTHUMB")) & Path.GetExtension(name),
-                                               .FotoBaudokuDirName = planOrdner, .StandpunktRkvId = kamera.RKVId})
+                                               .FotoBaudokuDirName = planFolder, .StandpunktRkvId = kamera.RKVId})
             Next
         End If
         Return fotos.OrderByDescending(Function(f) f.FotoDate).ToList()
@@ -185,10 +196,10 @@ Public Class ucFotoView
     ''' <summary>
     ''' The filter dates are written as ucBaudokMain sets them, "dd.MM.yyyy".
     ''' </summary>
-    Private Shared Function Datum(feld As TextBox) As Date?
-        Dim wert As Date
-        If Date.TryParseExact(feld.Text, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, wert) Then
-            Return wert
+    Private Shared Function ReadDate(dateField As TextBox) As Date?
+        Dim result As Date
+        If Date.TryParseExact(dateField.Text, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, result) Then
+            Return result
         End If
         Return Nothing
     End Function
@@ -205,50 +216,64 @@ Public Class ucFotoView
     ''' </summary>
     Private Sub lbFotos_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Dim foto = CType(lbFotos.SelectedItem, BauFoto360)
+        If foto IsNot Nothing Then m_CurrentDate = foto.FotoDate
         fpFotoPos.Foto = foto?.Image
         ucBaudokMain.SelectedBauDokuImage = foto
     End Sub
 
     ''' <summary>
-    ''' Shows a photo of the selected camera stored as a document. thumbPath is not needed for it.
+    ''' Shows a photo stored as a document, first selecting the camera it is attached to (the
+    ''' document's key). thumbPath is not needed for it.
     ''' </summary>
     Public Sub SelectImage(thumbPath As String, docId As Integer)
-        ZeigeFoto(m_Fotos?.FirstOrDefault(Function(f) f.IsDoc AndAlso f.DocId = docId))
+        ShowKamera(Documents.DocumentHelper.GetDocumentWeb(docId, FMBauDoku.DataSource, False)?.Key)
+        ShowFoto(m_Fotos?.FirstOrDefault(Function(f) f.IsDoc AndAlso f.DocId = docId))
     End Sub
 
     ''' <summary>
-    ''' Shows a photo of the selected camera (rkvId) from the plan's folder. path is the position's
-    ''' folder and file name, as SaveMangelVerortung stores them.
+    ''' Shows a photo of the camera rkvId from the plan's folder, first selecting that camera. path
+    ''' is the position's folder and file name, as SaveMangelVerortung stores them.
     ''' </summary>
     Public Sub SelectImage(rkvId As String, path As String)
-        ZeigeFoto(m_Fotos?.FirstOrDefault(Function(f) Not f.IsDoc AndAlso IO.Path.Combine(f.FotoBaudokuDirName, f.FotoNameWihtoutThumb) = path))
+        ShowKamera(rkvId)
+        ShowFoto(m_Fotos?.FirstOrDefault(Function(f) Not f.IsDoc AndAlso IO.Path.Combine(f.FotoBaudokuDirName, f.FotoNameWihtoutThumb) = path))
     End Sub
 
-    Private Sub ZeigeFoto(foto As BauFoto360)
+    ''' <summary>
+    ''' Another camera than the shown one is selected in the plan, so that ucBaudokMain loads its
+    ''' photos (SelectedGraphElementsChanged) and reads their markers under it.
+    ''' </summary>
+    Private Sub ShowKamera(rkvId As String)
+        If m_Kamera Is Nothing OrElse m_Kamera.RKVId <> rkvId Then
+            SelectKamera(rkvId)
+        End If
+    End Sub
+
+    Private Sub ShowFoto(foto As BauFoto360)
         If foto IsNot Nothing Then
             ' A photo outside the date filter widens the filter to its day.
-            If Datum(lbMinDate) > foto.FotoDate.Value.Date Then lbMinDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
-            If Datum(lbMaxDate) < foto.FotoDate.Value.Date Then lbMaxDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
+            If ReadDate(lbMinDate) > foto.FotoDate.Value.Date Then lbMinDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
+            If ReadDate(lbMaxDate) < foto.FotoDate.Value.Date Then lbMaxDate.Text = foto.FotoDate.Value.ToString("dd.MM.yyyy")
             lbFotos.SelectedItem = foto
         End If
     End Sub
 
 #Region "Kamera"
     Private Sub cmdNew_Click(sender As Object, e As RoutedEventArgs)
-        m_NeuMitFoto = sender Is cmdNewFoto
+        m_NewWithFoto = sender Is cmdNewFoto
         StartNewCam()
     End Sub
 
     Private Sub cmdSave_Click(sender As Object, e As RoutedEventArgs)
-        Dim neueKamera = AddedSymbol
-        If SaveNewCam(FMBauDoku.DataSource) AndAlso m_NeuMitFoto Then
-            FotoAufnehmen(neueKamera)
+        Dim newKamera = AddedSymbol
+        If SaveNewCam(FMBauDoku.DataSource) AndAlso m_NewWithFoto Then
+            TakeFoto(newKamera)
         End If
-        m_NeuMitFoto = False
+        m_NewWithFoto = False
     End Sub
 
     Private Sub cmdCancel_Click(sender As Object, e As RoutedEventArgs)
-        m_NeuMitFoto = False
+        m_NewWithFoto = False
         CancelNewCam(FMBauDoku.DataSource)
     End Sub
 
@@ -261,7 +286,7 @@ Public Class ucFotoView
     End Sub
 
     Private Sub cmdFoto_Click(sender As Object, e As RoutedEventArgs)
-        FotoAufnehmen(m_Kamera)
+        TakeFoto(m_Kamera)
     End Sub
 
     Private Sub cmdDeleteFoto_Click(sender As Object, e As RoutedEventArgs)
@@ -275,7 +300,7 @@ Public Class ucFotoView
     ''' <summary>
     ''' Without a folder the webcam attaches its photo to the camera as a document.
     ''' </summary>
-    Private Sub FotoAufnehmen(kamera As ISHGBase)
+    Private Sub TakeFoto(kamera As ISHGBase)
         If kamera IsNot Nothing AndAlso kamera.RKVId <> String.Empty Then
             Using frm As New Webcam(kamera.RKVId, String.Empty, FMBauDoku.DataSource)
                 frm.ShowDialog()
@@ -326,7 +351,7 @@ Public Class ucFotoView
             Dim pos = fpFotoPos.CurrentMarker.Position
             FMBauDoku.MangelPosition.InsertPosition(FMBauDoku.DataSource, CType(MaengelViewModel.SelectedMangel("MANGEL_UID"), Guid), XMLDoc.CurrentXMLDoc.DWGPath, XMLDoc.CurrentXMLDoc.XMLPath, pos.X, pos.Y, 0.0, "GG", If(foto.IsDoc, foto.DocId, 0), foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, m_Kamera.RKVId, 0.0, False)
             MaengelViewModel.DrawingRefViewModel.UpdateRefs()
-            NeuLadenMarker(foto)
+            ReloadMarker(foto)
         End If
     End Sub
 
@@ -336,11 +361,11 @@ Public Class ucFotoView
     Private Sub btnVerortungDelete_Click(sender As Object, e As RoutedEventArgs)
         Dim foto = CType(lbFotos.SelectedItem, BauFoto360)
         If foto IsNot Nothing AndAlso MaengelViewModel?.SelectedMangel IsNot Nothing Then
-            Dim positionen = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, MaengelViewModel.SelectedMangel("MANGEL_UID").ToString(), foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto, False)
-            For Each row As DataRow In positionen.Rows
+            Dim positions = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, m_Kamera.RKVId, MaengelViewModel.SelectedMangel("MANGEL_UID").ToString(), foto.FotoNameWihtoutThumb, foto.FotoBaudokuDirName, FMBauDoku.MangelPosRefType.Foto, False)
+            For Each row As DataRow In positions.Rows
                 MaengelViewModel.DeletePositionIn360Foto(CType(row("POS_UID"), Guid))
             Next
-            NeuLadenMarker(foto)
+            ReloadMarker(foto)
         End If
         StopMangelVerortung()
     End Sub
@@ -351,7 +376,7 @@ Public Class ucFotoView
         BaseStopMangelVerortung()
     End Sub
 
-    Private Sub NeuLadenMarker(foto As BauFoto360)
+    Private Sub ReloadMarker(foto As BauFoto360)
         fpFotoPos.AllowPos = False
         ' A new selection makes ucBaudokMain read the photo's markers again.
         ucBaudokMain.SelectedBauDokuImage = Nothing
