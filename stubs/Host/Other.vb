@@ -308,7 +308,7 @@ Namespace Baudokumentation.Core
         End Function
 
         Public Shared Function GetRoomRkvIdByPoint(info As Doku360Info, point As TORTERIO.TORTERIOGeometrics.TORTERIOPoint, doc As XMLDocument.XMLDoc, ParamArray options As Boolean()) As String
-            Return GetPolyFromGewerk(point, If(doc, XMLDocument.XMLDoc.CurrentXMLDoc).GraphDoc, TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden)?.RKVId
+            Return GetRkvIdByPoint(info, point, doc).Item1
         End Function
 
         ''' <summary>The RKV id and type (its trade) of the room holding the point; both Nothing outside every room.</summary>
