@@ -76,7 +76,9 @@ Public Class CloudPoint
                                            colorArray = PointCloudMath.CorrectColorForLas(colorArray)
 
                                        Catch ex As Exception
-                                           m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & myVoPN.X & ", " & myVoPN.Y & ", " & myVoPN.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
+                                           SyncLock m_ErrorList
+                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & myVoPN.X & ", " & myVoPN.Y & ", " & myVoPN.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
+                                           End SyncLock
 
                                        End Try
 

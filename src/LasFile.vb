@@ -406,7 +406,8 @@ Public Class LasFile
 
         pos += 1
 
-        p.ScanAngleRank = CStr(ByteConverter.ReadByte(fs, pos))
+        ' A signed byte: 200 is read as -56.
+        p.ScanAngleRank = CStr((ByteConverter.ReadByte(fs, pos) Xor 128) - 128)
 
         pos += 1
 

@@ -84,9 +84,9 @@ Public Class PlyReader
 
     ''' <summary>
     ''' Cuts the bounding box into cubes of edge c. The longest axis gets boxCount cells and the
-    ''' others get Ceiling(extent / c). For example, extents 10, 4 and 1 with 20 cells give c = 0.5
-    ''' and 20 x 8 x 2 cells. Each cell gets a sphere holding every face within its radius, which
-    ''' costs cells x faces distance checks.
+    ''' others get Ceiling(extent / c), at least one, so a flat mesh keeps one layer. For example,
+    ''' extents 10, 4 and 1 with 20 cells give c = 0.5 and 20 x 8 x 2 cells. Each cell gets a
+    ''' sphere holding every face within its radius, which costs cells x faces distance checks.
     ''' </summary>
     Public Shared Function GetTree(file As String, Optional boxCount As Integer = 20) As PlyInfo
         Dim result As New PlyInfo
@@ -122,16 +122,16 @@ Public Class PlyReader
 
             If dx > 0 AndAlso dx >= dy AndAlso dx >= dz Then
                 c = dx / cx
-                cy = CInt(Math.Ceiling(dy / c))
-                cz = CInt(Math.Ceiling(dz / c))
+                cy = Math.Max(1, CInt(Math.Ceiling(dy / c)))
+                cz = Math.Max(1, CInt(Math.Ceiling(dz / c)))
             ElseIf dy > 0 AndAlso dy >= dx AndAlso dy >= dz Then
                 c = dy / cy
-                cx = CInt(Math.Ceiling(dx / c))
-                cz = CInt(Math.Ceiling(dz / c))
+                cx = Math.Max(1, CInt(Math.Ceiling(dx / c)))
+                cz = Math.Max(1, CInt(Math.Ceiling(dz / c)))
             ElseIf dz > 0 AndAlso dz >= dx AndAlso dz >= dy Then
                 c = dz / cz
-                cx = CInt(Math.Ceiling(dx / c))
-                cy = CInt(Math.Ceiling(dy / c))
+                cx = Math.Max(1, CInt(Math.Ceiling(dx / c)))
+                cy = Math.Max(1, CInt(Math.Ceiling(dy / c)))
             End If
 
             ' Half the cube diagonal, so the sphere encloses its whole cell; c = 0.5 gives about

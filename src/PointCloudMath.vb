@@ -267,7 +267,9 @@ Public Class PointCloudMath
         Catch ex As Exception
             ' The point and its byte offset are logged, and m_ErrorDist is returned instead of
             ' rethrowing.
-            CloudPoint.m_ErrorList.Add("Fehler beim ausrechnen der Distanz. P= " & point.X & ", " & point.Y & ", " & point.Z & " Byteoffset: " & byteoffset & vbCrLf & ex.ToString)
+            SyncLock CloudPoint.m_ErrorList
+                CloudPoint.m_ErrorList.Add("Fehler beim ausrechnen der Distanz. P= " & point.X & ", " & point.Y & ", " & point.Z & " Byteoffset: " & byteoffset & vbCrLf & ex.ToString)
+            End SyncLock
             Return m_ErrorDist
         End Try
 
@@ -348,9 +350,10 @@ Public Class PointCloudMath
                 Next
             Next
         Next
-        ' Widens by one ring until a collected cell holds faces. The result replaces the list and
-        ' keeps only the start cell and the new ring.
-        If spheres.Max(Function(s) s.Faces.Count) = 0 Then
+        ' Widens by one ring until a collected cell holds faces or the next ring lies beyond the
+        ' grid's longest side. The result replaces the list and keeps only the start cell and the
+        ' new ring.
+        If spheres.Max(Function(s) s.Faces.Count) = 0 AndAlso offset + 1 < Math.Max(plyInfo.Spheres.GetLength(0), Math.Max(plyInfo.Spheres.GetLength(1), plyInfo.Spheres.GetLength(2))) Then
             spheres = GetNeighborSphere(x, y, z, plyInfo, point, offset + 1)
         End If
         Return spheres

@@ -182,10 +182,10 @@ Partial Public Class ucPointCloudView
     End Sub
 
     Public Sub SetRoomsInPointCloud()
-        ' Rooms are graph objects with GewerkID 49. TryCast yields Nothing for any that are not
-        ' polylines.
+        ' Rooms are the polylines among the graph objects with GewerkID 49; other objects of that
+        ' Gewerk are skipped.
         Dim lineRooms = From room As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
-                        Select room Where room.GewerkID = 49 Select TryCast(room, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine)
+                        Select room Where room.GewerkID = 49 AndAlso TypeOf room Is TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine Select TryCast(room, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine)
         Dim zChange As Integer = 0
 
         m_PointCloudViewer.RemoveAllRooms()
@@ -198,7 +198,7 @@ Partial Public Class ucPointCloudView
                 ' polyline keeps 0.
                 h2dBuffer = Me.PointCloudViewer.GetZOffset(polyLine.Points(0))
             End If
-            For Each vp3 In polyLine.Points
+            For Each vp3 In If(polyLine.Points, Enumerable.Empty(Of TORTERIOPoint)())
                 Dim transPoint = m_PointCloudViewer.TransformToPointcloud(New TORTERIOPoint(vp3.X, vp3.Y, vp3.Z), , h2dBuffer)
                 ' List.Contains compares by value, so a repeated corner is shifted by 1e-8 toward
                 ' the previous point, first along X, then Y. With last (2,5) and a repeat (3,5),
@@ -361,6 +361,7 @@ Partial Public Class ucPointCloudView
                 e.Graphics.DrawLine(mypen, point2.X, point2.Y, point2.X + CSng(distancex), point2.Y)
             Next
         End If
+        mypen.Dispose()
 
     End Sub
 

@@ -265,7 +265,7 @@ Namespace PointCloudViewer
             End If
         End Sub
 
-        Private Sub OnResouceHandlerPropertyChanger(sender As Object, e As PropertyChangedEventArgs) Handles p_ResourceHandler.PropertyChanged
+        Private Sub OnResouceHandlerPropertyChanger(sender As Object, e As PropertyChangedEventArgs)
             If e.PropertyName = "MaxDist" Then
                 RaisePropertyChanged("MaxDistance")
             ElseIf e.PropertyName = "MinDist" Then
