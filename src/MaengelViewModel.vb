@@ -1274,8 +1274,8 @@ Public Class MaengelViewModel
     Public Shared Function GetProjektsForUser(secpolicy As DRARALIOSecurityPolicy, Optional liegId As String = Nothing) As DataTable
         ' Only Projektnr, Projektname and ProjektDisplay are returned. An empty or missing
         ' table comes back as loaded, with all its columns. From GroupLevel 600 a project
-        ' stays only when the user's PNR equals veranw_pnr or appears in Projektleiter or
-        ' Beteiligte followed by ";". Beteiligte "17;42;" matches PNR 42 through "*42;*".
+        ' stays only when the user's PNR equals veranw_pnr or is a whole entry of the ";"-ended
+        ' lists Projektleiter or Beteiligte. Beteiligte "17;42;" matches PNR 42, "17;142;" does not.
         Dim tProjekts As DataTable = FMBauDoku.GetProjectNrs(FMBauDoku.DataSource, liegId)
         If tProjekts IsNot Nothing AndAlso tProjekts.Rows.Count > 0 Then
             'Wenn die Gruppenstufe kleiner 5 ist, dann darf der/die BenutzerIn nur in seineN Projekten
@@ -1308,8 +1308,8 @@ Public Class MaengelViewModel
                     Dim tRows As EnumerableRowCollection(Of DataRow) = tProjekts.AsEnumerable.Select(Of DataRow)(Function(tProjekt As DataRow) tProjekt).Where(
                             Function(tProjekt As DataRow)
                                 Return (Not tProjekt("veranw_pnr").ToString = DRARALIOSecurityProvider.CurrentUser.PNR AndAlso
-                                        Not tProjekt("Projektleiter").ToString Like ("*" & DRARALIOSecurityProvider.CurrentUser.PNR & ";*") AndAlso
-                                        Not tProjekt("Beteiligte").ToString Like ("*" & DRARALIOSecurityProvider.CurrentUser.PNR & ";*"))
+                                        Not (";" & tProjekt("Projektleiter").ToString) Like ("*;" & DRARALIOSecurityProvider.CurrentUser.PNR & ";*") AndAlso
+                                        Not (";" & tProjekt("Beteiligte").ToString) Like ("*;" & DRARALIOSecurityProvider.CurrentUser.PNR & ";*"))
                             End Function)
                     If tRows IsNot Nothing AndAlso tRows.Count > 0 Then
                         foundRow.AddRange(tRows.ToArray)
@@ -1682,6 +1682,7 @@ Public Class MaengelViewModel
                     LogHandler.ShowError(GetType(Webcam), "Fehler beim Speichern des Fotos!", ex)
                 End Try
             End If
+            fc.Dispose()
         Else
             MsgBox("Es wurde kein Mangel angegeben!", MsgBoxStyle.Exclamation, "Dokumente...")
         End If
@@ -1755,8 +1756,8 @@ Public Class MaengelViewModel
                     If fileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
                         Dim bcfFile As String = fileDialog.FileName
                         ' A working folder named "document" beside the chosen file collects
-                        ' plan images and documents. It is deleted with its contents once the
-                        ' archive is written.
+                        ' plan images and documents. Once the archive is written, the folder is
+                        ' deleted if the export created it, otherwise only the files it wrote.
                         Dim docfolder As String = IO.Path.Combine(String.Concat(IO.Path.GetDirectoryName(bcfFile), "\"), "document")
                         Dim listMangels As List(Of Topic) = New List(Of Topic)
                         Dim list As List(Of BCFMangel) = New List(Of BCFMangel)
@@ -1780,7 +1781,8 @@ Public Class MaengelViewModel
                         ' plan reuse the cached image; GetPlanOverview gets True as its last
                         ' argument on the first call and False on reuse.
                         Dim lastplans As Dictionary(Of Guid, Tuple(Of Guid, BLL.ViewInfo, Byte())) = New Dictionary(Of Guid, Tuple(Of Guid, BLL.ViewInfo, Byte()))
-                        If Not IO.Directory.Exists(docfolder) Then
+                        Dim ownDocfolder As Boolean = Not IO.Directory.Exists(docfolder)
+                        If ownDocfolder Then
                             IO.Directory.CreateDirectory(docfolder)
                         End If
 
@@ -1898,7 +1900,11 @@ Public Class MaengelViewModel
                         Try
                             ' A failure to delete the working folder is ignored, since the
                             ' archive is already written.
-                            IO.Directory.Delete(docfolder, True)
+                            If ownDocfolder Then
+                                IO.Directory.Delete(docfolder, True)
+                            Else
+                                list.ForEach(Sub(tM As BCFMangel) tM.Dokumente.ForEach(AddressOf IO.File.Delete))
+                            End If
                         Catch ex As Exception
                         End Try
                     End If

@@ -289,8 +289,8 @@ Public Class MangelPositioningBoxViewModel
     RaiseCanExecuteChanged()
   End Sub
   Public Function OnCanNew(param As Object) As Boolean
-    ' A new marker is offered only when the selected defect has no position on the current plan.
-    Return Not m_AddingNew And (m_CurrentPosRow Is Nothing)
+    ' A new marker is offered only when a defect is selected and has no position on the current plan.
+    Return Not m_AddingNew And (m_SelectedElement IsNot Nothing) And (m_CurrentPosRow Is Nothing)
   End Function
   Public Sub OnEdit(param As Object)
     XMLDoc.CurrentXMLDoc.SuspendAE()
@@ -325,8 +325,8 @@ Public Class MangelPositioningBoxViewModel
     Return m_AddingNew OrElse (m_Editing AndAlso HandlerName <> String.Empty)
   End Function
   ''' <summary>
-  ''' While adding, this aborts the draw command. In every other state it asks before deleting the
-  ''' stored position, which requires m_CurrentPosRow.
+  ''' While adding or editing, this aborts the draw command. In every other state it asks before
+  ''' deleting the stored position; without m_CurrentPosRow there is none, and nothing is deleted.
   ''' </summary>
   Public Sub OnAbortDelete(param As Object)
     Dim DeleteMessage As String = "Wollen Sie diese Positionierung wirklich löschen?"
@@ -335,10 +335,10 @@ Public Class MangelPositioningBoxViewModel
     XMLDoc.CurrentXMLDoc.GraphDoc.SuspendAE()
     If Me.HandlerName <> String.Empty Then
       With XMLDoc.CurrentXMLDoc.GraphDoc
-        If m_AddingNew Then
+        If m_AddingNew OrElse m_Editing Then
           .ExcecuteCmd(TORTERIODocuments.ISHGDocument.DrawCommands.Abort)
           SessionService.Set("MangelPositioningBox", "DOX_ElementPositioning_IsPositioning", False)
-        ElseIf MsgBox(DeleteMessage, MsgBoxStyle.Question + MsgBoxStyle.YesNo, DeleteTitle) = MsgBoxResult.Yes Then
+        ElseIf m_CurrentPosRow IsNot Nothing AndAlso MsgBox(DeleteMessage, MsgBoxStyle.Question + MsgBoxStyle.YesNo, DeleteTitle) = MsgBoxResult.Yes Then
           MangelPosition.DeletePosition(m_ds, m_CurrentPosRow("POS_UID"))
           ' The defect UID is read before m_CurrentPosRow is cleared below.
           Dim MangelElement As ISHGBase = GetElementFromPIDXUID(m_CurrentPosRow("MANGEL_UID").ToString)
@@ -474,14 +474,16 @@ Public Class MangelPositioningBoxViewModel
 #End Region
   ''' <summary>
   ''' Adding inserts a row and then queries it again, so that m_CurrentPosRow points at the new
-  ''' row for later edits and deletes. Editing requires an existing row.
+  ''' row for later edits and deletes. Editing updates an existing row and queries it again; without
+  ''' a row it changes nothing.
   ''' </summary>
   Private Sub HandlePointCommand(point As TORTERIOPoint, doc As XMLDoc)
     If m_AddingNew Then
       MangelPosition.InsertPosition(m_ds, m_SelectedElement("MANGEL_UID"), doc.DWGPath, doc.XMLPath, point.X, point.Y, point.Z, "GG")
       QueryCurrentElementPosition()
-    ElseIf m_Editing Then
+    ElseIf m_Editing AndAlso m_CurrentPosRow IsNot Nothing Then
       MangelPosition.UpdatePosition(m_ds, m_CurrentPosRow("POS_UID"), point.X, point.Y, point.Z, "GG")
+      QueryCurrentElementPosition()
     End If
     ' The icons are rebuilt from the database so that the plan shows the stored position.
     If BaudokMain.MangelScriptIconHandler IsNot Nothing Then

@@ -8,7 +8,8 @@ Public Class ProjektNameConverter
     Implements IValueConverter
 
     ''' <summary>
-    ''' This cache is shared by all converter instances and guarded by SyncLock in Convert.
+    ''' This cache is shared by all converter instances and guarded by SyncLock in Convert and
+    ''' InvalidateCache.
     ''' </summary>
     Private Shared m_Names As New Dictionary(Of String, String)
 
@@ -64,7 +65,9 @@ Public Class ProjektNameConverter
 
     Public Overrides Sub InvalidateCache()
         ' The next Convert call reloads all projects.
-        m_Names.Clear()
+        SyncLock m_Names
+            m_Names.Clear()
+        End SyncLock
     End Sub
 
 

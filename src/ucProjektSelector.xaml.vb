@@ -56,7 +56,7 @@ Partial Public Class ucProjektSelector
     Public Sub CloseProjektSelector()
         If m_ProjektSelectorForm IsNot Nothing Then
             m_ProjektSelectorForm.DialogResult = False
-            m_ProjektSelectorForm.Close()
+            m_ProjektSelectorForm?.Close()
         End If
     End Sub
 
@@ -101,7 +101,7 @@ Partial Public Class ucProjektSelector
                         dcPath = m_Binding.Path.Path
                         ' Reads the source through a string-keyed default member of the
                         ' DataContext, so the DataContext must offer one for the binding's path.
-                        currentProjektnr = dcObj(dcPath).ToString
+                        currentProjektnr = dcObj(dcPath)?.ToString
                     End If
 
                     ' Offers only the projects the security policy allows for this user.
