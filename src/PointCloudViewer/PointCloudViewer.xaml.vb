@@ -245,8 +245,6 @@ Namespace PointCloudViewer
                 p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, 2)
                 p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, 0)
 
-                AddHandler p_ResourceHandler.PropertyChanged, AddressOf OnResouceHandlerPropertyChanger
-
                 Browser.ResourceRequestHandlerFactory = p_ResourceHandler
 
                 Browser.Address = ConstPointCloudUrl
@@ -265,7 +263,7 @@ Namespace PointCloudViewer
             End If
         End Sub
 
-        Private Sub OnResouceHandlerPropertyChanger(sender As Object, e As PropertyChangedEventArgs)
+        Private Sub OnResouceHandlerPropertyChanger(sender As Object, e As PropertyChangedEventArgs) Handles p_ResourceHandler.PropertyChanged
             If e.PropertyName = "MaxDist" Then
                 RaisePropertyChanged("MaxDistance")
             ElseIf e.PropertyName = "MinDist" Then
