@@ -260,11 +260,12 @@ Public Class W360RundgangSelection
 
         If Utilites.M_Utilities.CheckString(doName) Then
             Dim ok As Boolean = True
+            Dim doDelete As Boolean = False
             If System.IO.Directory.Exists(doFolder) Then
                 If MsgBox("Ein 360°-Dokumentation mit diesem Namen existiert bereits!" & vbCrLf & vbCrLf & "Möchten Sie die 360° Dokumentation Überschreiben?" & vbCrLf & "Es gehen eventuell Daten verloren!", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "360° Dokumentation...") = MsgBoxResult.Yes Then
-                    ' Deletes the whole existing folder, including its contents, and only
-                    ' after the user answers Yes.
-                    System.IO.Directory.Delete(doFolder, True)
+                    ' The whole existing folder, including its contents, is deleted only
+                    ' after the user answers Yes and the start camera question is not cancelled.
+                    doDelete = True
                 Else
                     ok = False
                 End If
@@ -302,6 +303,7 @@ Public Class W360RundgangSelection
 
                 End If
 
+                If doDelete Then System.IO.Directory.Delete(doFolder, True)
                 Me.DialogResult = True
                 ' Lets callers that do not wait on DialogResult read the outcome.
                 NonModualDialogResult = True
