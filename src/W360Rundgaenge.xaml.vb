@@ -207,12 +207,12 @@ Public Class W360Rundgaenge
 	End Sub
 
 	''' <summary>
-	''' Returns an empty string when no row is selected.
+	''' Returns an empty string when no row is selected or the tour is only in the database.
 	''' </summary>
 	Private Function GetSelected360DokumentationPath() As String
 		Dim oSelectedItem = dgCams.SelectedItem
 		If (oSelectedItem IsNot Nothing AndAlso TypeOf (oSelectedItem) Is DataRowView) Then
-			Return CStr(DirectCast(oSelectedItem, DataRowView)("Path"))
+			Return DirectCast(oSelectedItem, DataRowView)("Path").ToString
 		End If
 
 		Return String.Empty
@@ -342,7 +342,6 @@ Public Class W360Rundgaenge
 				If (doku360Info.Cams?.Count > 0) Then
 					Dim tpTemplate As String = TORTERIO.PlugInLib.PlugInManager.BaudokuTemplatePath
 					Dim tp = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "360_Rundgang_Export")
-					Dim tpExport As String = IO.Path.Combine(tp, doku360Info.Name)
 
 					tpProgress = TORTERIO.WProgress.ShowProgress("Die 360°-Dokumentation wird erstellt.")
 
@@ -352,6 +351,7 @@ Public Class W360Rundgaenge
 					If (String.IsNullOrWhiteSpace(doku360Info.Name)) Then
 						doku360Info.Name = "Doku_" & TORTERIO.BLL.FMCommon.ToX14Date(Date.Now)
 					End If
+					Dim tpExport As String = IO.Path.Combine(tp, doku360Info.Name)
 					If (liegIds IsNot Nothing AndAlso liegIds.Length > 0) Then
 						If (liegIds(0) <> String.Empty) Then
 							doku360Info.LiegId = liegIds(0)
@@ -464,7 +464,7 @@ Public Class W360Rundgaenge
 	Private Sub CopyExportToFolder(ByVal onlyCopyPackageNW As Boolean, ByVal renameToUID As Boolean, Optional destination As String = Nothing)
 
 		Dim pfDok360 As String = GetSelected360DokumentationPath()
-		If onlyCopyPackageNW Then
+		If onlyCopyPackageNW AndAlso Not String.IsNullOrWhiteSpace(pfDok360) Then
 			pfDok360 = IO.Path.Combine(pfDok360, "package.nw")
 		End If
 		If Not String.IsNullOrWhiteSpace(pfDok360) Then
@@ -516,7 +516,7 @@ Public Class W360Rundgaenge
 	Private Sub btnCloudExport_Click(sender As Object, e As RoutedEventArgs)
 		Try
 			If (dgCams.SelectedItem IsNot Nothing AndAlso TypeOf (dgCams.SelectedItem) Is DataRowView) Then
-				Dim dokuPath As String = CStr(DirectCast(dgCams.SelectedItem, DataRowView)("Path"))
+				Dim dokuPath As String = DirectCast(dgCams.SelectedItem, DataRowView)("Path").ToString
 				Dim dokuDisplayName As String = CStr(DirectCast(dgCams.SelectedItem, DataRowView)("Name"))
 				' Disk-only rows without a json carry Guid.Empty here.
 				Dim dokuUid As Guid = DirectCast(dgCams.SelectedItem, DataRowView)("UID")
