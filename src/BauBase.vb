@@ -66,8 +66,8 @@ Public MustInherit Class BauBase
 
     ''' <summary>
     ''' Latest graph object per name for 360° icons dragged while moving. A camera moved several
-    ''' times is written once, at its final spot, by SaveMoveCam. XMLDocChanged is the only place
-    ''' that empties it.
+    ''' times is written once, at its final spot, by SaveMoveCam. It is emptied where a move ends
+    ''' (SaveNewCam, CancelMoveCam) and by XMLDocChanged.
     ''' </summary>
     Private m_MovedCams As New Dictionary(Of String, ISHGBase)
 
@@ -148,7 +148,7 @@ Public MustInherit Class BauBase
 
     Public Overridable Sub OneCamSelected()
         ' Camera actions stay hidden while any markup is being edited.
-        If Markup.Core.Markup.Instance?.MarkupActive <> True Then
+        If Not If(Markup.Core.Markup.Instance?.MarkupActive, False) Then
             ButtonCamDoc.Visibility = Visibility.Visible
             ButtonDeleteCam.Visibility = Visibility.Visible
             ButtonTakePhoto360.Visibility = Visibility.Visible
@@ -393,11 +393,11 @@ Public MustInherit Class BauBase
                 End If
             End If
 
-            ' Read even when placing was refused above. The mode is forced to Normal while placing
-            ' and restored by SetCurrentViewMode.
+            ' Read even when placing was refused above. The mode is forced to Normal only when placing
+            ' started, and restored by SetCurrentViewMode.
             m_CurrentViewMode = SessionService.Get("RKVView_ViewerDoc_ViewMode")
 
-            If m_CurrentViewMode <> ViewModes.Normal Then
+            If m_AddingNew AndAlso m_CurrentViewMode <> ViewModes.Normal Then
                 SessionService.Set("RKVView_ViewerDoc_ViewMode", ViewModes.Normal)
             End If
 
@@ -434,7 +434,7 @@ Public MustInherit Class BauBase
 
             m_CurrentViewMode = SessionService.Get("RKVView_ViewerDoc_ViewMode")
 
-            If m_CurrentViewMode <> ViewModes.Normal Then
+            If m_AddingNew AndAlso m_CurrentViewMode <> ViewModes.Normal Then
                 SessionService.Set("RKVView_ViewerDoc_ViewMode", ViewModes.Normal)
             End If
 
@@ -451,7 +451,7 @@ Public MustInherit Class BauBase
             ' In database mode a new position is already stored on the first click, so only moves
             ' need writing here.
             If m_AddingNew AndAlso Not m_UseDBForCams Then
-                SaveNewCamMarkup(ds)
+                If Not SaveNewCamMarkup(ds) Then Return False
             ElseIf m_Moving Then
                 SaveMoveCam(ds)
             End If
@@ -470,10 +470,12 @@ Public MustInherit Class BauBase
             XMLDoc.CurrentXMLDoc.GraphDoc.ResumeAE()
             m_AddingNew = False
             m_Moving = False
+            m_MovedCams.Clear()
 
             GetKameraScriptIconHandler.AllowWrite = False
             m_FirstPoint = Nothing
             m_SecondPoint = Nothing
+            m_AddedSymbol = Nothing
             m_CurrentlyPlacingPosUID = Nothing
             BtnVisibilitySavePos()
             SetCurrentViewMode()
@@ -607,6 +609,7 @@ Public MustInherit Class BauBase
 
             m_FirstPoint = Nothing
             m_SecondPoint = Nothing
+            m_AddedSymbol = Nothing
 
             ' Pairs with the SuspendAE in StartNewCamDB when no point was committed yet.
             XMLDoc.CurrentXMLDoc.ResumeAE()
@@ -860,6 +863,7 @@ Public MustInherit Class BauBase
 
             SetCurrentViewMode()
             m_Moving = False
+            m_MovedCams.Clear()
             GetKameraScriptIconHandler.AllowWrite = False
         Catch ex As Exception
             LogHandler.ShowError(GetType(BauBase), "Fehler beim Abbrechen des Standpunktes!", ex)
