@@ -95,7 +95,7 @@ Public Class ucBaudokMain
     End Property
 
     ''' <summary>
-    ''' The security provider and the session service are skipped in the designer.
+    ''' The security provider is skipped in the designer.
     ''' </summary>
     Public Sub New()
 
@@ -107,12 +107,14 @@ Public Class ucBaudokMain
             m_SecPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("Baudokumentation")
             m_SecPolicyFoto = DRARALIOSecurityProvider.GetInheritedSecPolicy("BaudokumentationFotos")
             m_MarkupSecPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("Markup")
-            AddHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
         End If
     End Sub
 
     Private Sub ucBaudokMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If Not ComponentModel.DesignerProperties.GetIsInDesignMode(Me) Then
+            ' Unloaded removes the shared handlers, so they are added again on each load.
+            AddHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
+
             ' Kategorien anlegen bzw. mit default-Werten auffüllen
             FMDocuments.CreateCategory(FMBauDoku.DataSource, CStr(4000), "Baudokumentation", "BAUDOKUMENTATION", "Baudokumentation")
             FMDocuments.CreateWord(FMBauDoku.DataSource, 4000, 1, "Foto")
@@ -622,9 +624,11 @@ Public Class ucBaudokMain
     End Sub
 
     ''' <summary>
-    ''' Releases the CEF browsers of both viewers.
+    ''' Releases the CEF browsers of both viewers and the shared events, which Loaded adds again.
     ''' </summary>
     Private Sub ucBaudokMain_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
+        RemoveHandler SelectedBauDokuImageChanged, AddressOf SelectedBauDokuImageChangedMangel
         If View360.PannellumViewer IsNot Nothing Then
             View360.PannellumViewer.DisposeBrowser()
         End If
@@ -669,8 +673,8 @@ Public Class ucBaudokMain
     ''' <summary>
     ''' Two kinds of camera are handled here. Block cameras (the 360° ones) change through the
     ''' markup, so a markup header must exist and is reopened first. All other cameras are written
-    ''' straight to the database at the end. When the file dialog is cancelled or an exception
-    ''' occurs, the reopened markup is cancelled again.
+    ''' straight to the database at the end. When the file dialog is cancelled, no block camera is
+    ''' matched or an exception occurs, the reopened markup is cancelled again.
     ''' </summary>
     Public Shared Sub UpdateCamsPosFromExcel(markupName As String)
         Dim markupHeaderUID = DirectCast(Nothing, Guid?)
@@ -801,10 +805,12 @@ Public Class ucBaudokMain
                 Next
 
                 ' The markup is closed and its header set to FIXED only when at least one 360°
-                ' camera was matched.
+                ' camera was matched. Otherwise the reopened markup holds no change and is cancelled.
                 If isCloudMove AndAlso markupHeaderUID.HasValue Then
                     Markup.Core.Markup.Instance.CloseMarkup()
                     Markup.Core.DBLayer.UpdateHeaderState(FMBauDoku.DataSource, markupHeaderUID.Value, "FIXED", PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
+                ElseIf markupHeaderUID.HasValue AndAlso Markup.Core.Markup.Instance IsNot Nothing Then
+                    Markup.Core.Markup.Instance.CancelMarkup(markupHeaderUID.Value, Nothing)
                 End If
 
                 '4. Update auslösen
@@ -871,6 +877,12 @@ Public Class ucBaudokMain
             result.Columns.Add(colName)
             indexCompare = indexCompare + 1
         Next
+        ' Empty header cells after the last filled one get "Header_n" columns too, so the data
+        ' cells under them have a column.
+        While indexCompare <= workSheet.Dimension.End.Column
+            result.Columns.Add("Header_" & indexCompare)
+            indexCompare = indexCompare + 1
+        End While
 
         'DataTable Row Handling
         For sheetRowIterator As Integer = 2 To workSheet.Dimension.End.Row
