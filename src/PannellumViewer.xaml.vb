@@ -334,9 +334,11 @@ Partial Public Class PannellumViewer
 
         ' This must run before m_CurrentFotos is replaced below, because it reads the correction
         ' of the photo that is still current. Subtracting it turns m_Yaw back into an uncorrected
-        ' yaw before the new list is loaded.
-        Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
-        m_Yaw -= CorrectAlandYAW
+        ' yaw before the new list is loaded. It is only subtracted when SetCurrentFile added it.
+        If m_ScripWinkelKorrektur = False Then
+            Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
+            m_Yaw -= CorrectAlandYAW
+        End If
         '2022-01-25: Es muss zwischen den Fotos die Winkeränderung in % (Januar) im Vergleich zu absoluten Winkeländerungen im Vorzeichen(Nov.2021) berücksichtigt werden
         m_ScripWinkelKorrektur = True
 
