@@ -73,8 +73,9 @@ Public Class DrawingRefMangelViewModel
 		Set(value As DataRowView)
 			m_SelectedDrawingRef = value
 			OnPropertyChanged("SelectedDrawingRef")
-			' Delete availability depends on the selected row, so the command re-evaluates it
-			' whenever the selection changes.
+			' Open and delete availability depend on the selected row, so both commands re-evaluate
+			' it whenever the selection changes.
+			OpenDrawingRefCommand.RaiseCanExecuteChanged()
 			DeleteDrawingRefCommand.RaiseCanExecuteChanged()
 		End Set
 	End Property
@@ -231,7 +232,7 @@ Public Class DrawingRefMangelViewModel
             Dim tColl As New Dictionary(Of String, DataRowView)
             ' Only the first row per REF_TYPE gets the command in this column. The other rows
             ' leave it empty.
-            DrawingRefs.Table.Columns.Add("OpenDrawingRefCommand")
+            DrawingRefs.Table.Columns.Add("OpenDrawingRefCommand", GetType(DelegateCommand(Of Object)))
             For Each dvs As DataRowView In DrawingRefs
                 If Not tColl.ContainsKey(CStr(dvs("REF_TYPE"))) Then
                     tColl.Add(CStr(dvs("REF_TYPE")), dvs)

@@ -54,9 +54,19 @@ Public Class MaengelTests
         vm.ViewDistance = "20"
         Assert.Empty(vm.Item("ViewDistance"))
 
+        ' The quick-open row holds the open command; it becomes executable once a row is selected after binding.
+        Dim quickOpen = CType(vm.QuickOpenItems(0)("OpenDrawingRefCommand"), Windows.Input.ICommand)
+        Dim openChanged = False
+        AddHandler quickOpen.CanExecuteChanged, Sub() openChanged = True
+        Assert.False(quickOpen.CanExecute(Nothing))
+
         ' What the list's selection and a double click do.
         vm.SelectedDrawingRef = vm.DrawingRefs(0)
         vm.SelectedDrawingRefs = New List(Of DataRowView) From {vm.DrawingRefs(0)}
+        Assert.True(openChanged AndAlso quickOpen.CanExecute(Nothing))
+        quickOpen.Execute({vm.QuickOpenItems(0)})
+        Assert.Equal(uid.ToString, PlugInManager.Instance.ZoomedElement)
+        PlugInManager.Instance.ZoomedElement = Nothing
         vm.OpenDrawingRefCommand.Execute(Nothing)
         Assert.Equal(uid.ToString, PlugInManager.Instance.ZoomedElement)
         Assert.Equal(uid.ToString, CType(doc.GraphDoc.SelectedObjects(0), TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase).HID)
