@@ -326,7 +326,7 @@ Public Class MangelScriptIconHandler
         'Wenn TagData.PaletteItem nothing dann Symbol für Bk zeichnen sonst Symbol für KS zeichnen
         If TagData.PaletteItem Is Nothing Then
 
-          Dim _LocationPin As Bitmap = m_LocationPin
+          Dim _LocationPin As Bitmap = m_LocationPins(FMBauDoku.MangelStatus.Neu)
 
           Try
             Dim status As FMBauDoku.MangelStatus = CType(TagData.Row("STATUS"), FMBauDoku.MangelStatus)
@@ -353,10 +353,11 @@ Public Class MangelScriptIconHandler
               _LocationPin = m_LocationPins(FMBauDoku.MangelStatus.Neu)
             End If
           Catch ex As Exception
+            TORTERIO.LogHandler.LogError(GetType(MangelScriptIconHandler), "Error in choosing the defect pin.", ex)
           End Try
 
-          ' If the lookup above throws, _LocationPin keeps the pin from the previously drawn
-          ' icon.
+          ' If the lookup above throws, the error is logged and the icon is drawn with the Neu
+          ' pin.
           m_LocationPin = _LocationPin
 
           Dim targetWidth As Integer = CInt(icon.Document.TransformDist2d(m_LocationPinWidthModel))
@@ -368,10 +369,10 @@ Public Class MangelScriptIconHandler
           Dim targetLocation As Point
           targetLocation = New Point(basePoint.X - m_MangelNullPos.X * scale, basePoint.Y - m_MangelNullPos.Y * scale)
 
-          ' The original transform is cloned so it can be restored after drawing with the plan
+          ' The original transform is copied so it can be restored after drawing with the plan
           ' rotation.
-          Dim origTransform As System.Drawing.Drawing2D.Matrix = g.Transform.Clone()
-          Dim currentTransform As System.Drawing.Drawing2D.Matrix = g.Transform.Clone()
+          Dim origTransform As System.Drawing.Drawing2D.Matrix = g.Transform
+          Dim currentTransform As System.Drawing.Drawing2D.Matrix = g.Transform
 
           If XMLDoc.CurrentXMLDoc.GraphDoc.Rotation <> 0 Then
             ' The document rotation is in radians, while Matrix.RotateAt expects degrees.
@@ -396,6 +397,7 @@ Public Class MangelScriptIconHandler
           ' is offset by the summed heights of the lines above it plus 5 px.
           Dim textHeight = g.MeasureString("Zg", textFont)
 
+          textFont.Dispose()
           textFont = New System.Drawing.Font("Arial", CSng(XMLDoc.CurrentXMLDoc.GraphDoc.TransformDist2d(0.15)))
           g.DrawString(mangelArt, textFont, SystemBrushes.ControlText, targetLocation.X, targetLocation.Y + targetHeight + textHeight.Height + 5) 'mangelArt
           ' Adding SizeF values adds both width and height, but only Height is used for the
@@ -404,11 +406,14 @@ Public Class MangelScriptIconHandler
           g.DrawString(firma, textFont, SystemBrushes.ControlText, targetLocation.X, targetLocation.Y + targetHeight + textHeight.Height + 5) 'FirmaName
           textHeight += g.MeasureString("Zg", textFont)
           g.DrawString(firmaText, textFont, SystemBrushes.ControlText, targetLocation.X, targetLocation.Y + targetHeight + textHeight.Height + 5) 'FirmaName
+          textFont.Dispose()
 
           If icon.Selected Then
             DrawSelectionBorder(g, targetLocation, targetWidth, CSng(targetHeight))
           End If
           g.Transform = origTransform
+          origTransform.Dispose()
+          currentTransform.Dispose()
 
           ' Bounds are stored in screen coordinates only when the icon is drawn. PointInObject
           ' and GetBounds read them, so hit-testing matches the last drawn position.
@@ -457,8 +462,10 @@ Public Class MangelScriptIconHandler
 
   Private Sub DrawSelectionBorder(g As System.Drawing.Graphics, basePoint As PointF, width As Single, height As Single)
     ' The fill is half-transparent red, and the border sits 2 px outside the filled area.
-    g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
-    g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+    Using brush As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), pen As New Pen(Color.Red, 2)
+      g.FillRectangle(brush, basePoint.X, basePoint.Y, width, height)
+      g.DrawRectangle(pen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+    End Using
   End Sub
 
   Public Overrides Function AreaIntersects(area As TORTERIOPoint(), icon As ISHGScriptIcon) As Boolean
