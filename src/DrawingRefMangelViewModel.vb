@@ -370,14 +370,13 @@ Public Class DrawingRefMangelViewModel
                     End If
                     TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.EndSelectTransaction()
                 End If
-                ' The zoom prefers RKV_ID, then HID, then HANDLE. The target id comes from
-                ' tDrawRef, not from the reference that matched.
+                ' The zoom prefers RKV_ID, then HID, then HANDLE, each of the reference that matched.
                 If tRKVID <> String.Empty Then
-                    m_PluginManager.ZoomOnElement("", tDrawRef("RKV_ID").ToString(), "", "", tDistance, False)
+                    m_PluginManager.ZoomOnElement("", tRKVID, "", "", tDistance, False)
                 ElseIf tHID <> String.Empty Then
-                    m_PluginManager.ZoomOnElement("", "", tDrawRef("HID").ToString(), "", tDistance, False)
+                    m_PluginManager.ZoomOnElement("", "", tHID, "", tDistance, False)
                 ElseIf tHandle <> String.Empty Then
-                    m_PluginManager.ZoomOnElement("", "", "", tDrawRef("HANDLE").ToString(), tDistance, False)
+                    m_PluginManager.ZoomOnElement("", "", "", tHandle, tDistance, False)
                 End If
             End If
         Catch ex As Exception
