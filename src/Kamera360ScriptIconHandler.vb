@@ -75,11 +75,14 @@ Public Class Kamera360ScriptIconHandler
                 ' Suspended once for the whole batch instead of once per icon.
                 xmlDoc.GraphDoc.SuspendAE()
                 xmlDoc.SuspendAE()
-                For Each tRow As DataRow In tDataTable.Rows
-                    CreateScriptIconFromPositionRow(tRow, xmlDoc)
-                Next
-                xmlDoc.GraphDoc.ResumeAE()
-                xmlDoc.ResumeAE()
+                Try
+                    For Each tRow As DataRow In tDataTable.Rows
+                        CreateScriptIconFromPositionRow(tRow, xmlDoc)
+                    Next
+                Finally
+                    xmlDoc.GraphDoc.ResumeAE()
+                    xmlDoc.ResumeAE()
+                End Try
             End If
         Catch ex As Exception
             LogHandler.ShowError(GetType(Kamera360ScriptIconHandler), "Fehler beim Laden der Positionsdaten.", ex)
@@ -298,8 +301,10 @@ Public Class Kamera360ScriptIconHandler
                     Dim nFont = New Font("Arial", XMLDoc.CurrentXMLDoc.GraphDoc.TransformDist2d(0.3 * icon.ScaleY * tScale))
                     g.DrawString(text, nFont, Brushes.Black, nPos.X, nPos.Y + nHeight + 5)
                     Dim nDescSize = g.MeasureString("Zg", nFont)
+                    nFont.Dispose()
                     nFont = New Font("Arial", XMLDoc.CurrentXMLDoc.GraphDoc.TransformDist2d(0.15 * icon.ScaleY * tScale))
                     g.DrawString(desc, nFont, Brushes.Gray, nPos.X, nPos.Y + nHeight + nDescSize.Height + 5)
+                    nFont.Dispose()
                 End If
 
                 ' Selektionsanzeige
@@ -355,8 +360,10 @@ Public Class Kamera360ScriptIconHandler
         End Try
     End Sub
     Private Sub DrawSelectionBorder(g As Graphics, basePoint As PointF, width As Single, height As Single)
-        g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
-        g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        Using tBrush As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), tPen As New Pen(Color.Red, 2)
+            g.FillRectangle(tBrush, basePoint.X, basePoint.Y, width, height)
+            g.DrawRectangle(tPen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        End Using
     End Sub
     ''' <summary>
     ''' The hit box is centred on the icon in model units. With empty bounds it shrinks to the icon
@@ -501,10 +508,10 @@ Public Class Kamera360ScriptIconHandler
         If tData IsNot Nothing AndAlso tData.PaletteItemInstance IsNot Nothing Then
             tData.PaletteItemInstance.RotateEnd(abort)
             If Not abort Then
-                ' The stored rotation is the block's own rotation plus the drawing rotation in
-                ' degrees, so it does not depend on how the view is turned. For example 30 plus a
-                ' drawing rotation of π/2 gives 120. An aborted rotation is not written.
-                FMBelegungLayer.UpdateAPPositionRot(m_ds, tData.PosUid, tData.PaletteItemInstance.Rotation + TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(icon.Document.Rotation))
+                ' The stored rotation is the block's own rotation in degrees, the value that loading
+                ' gives the icon back. For example 30 turned by π/2 gives 120. An aborted rotation is
+                ' not written.
+                FMBelegungLayer.UpdateAPPositionRot(m_ds, tData.PosUid, tData.PaletteItemInstance.Rotation)
             End If
         End If
     End Sub

@@ -117,8 +117,16 @@ Public Class PlanIconTests
         End Using
         Assert.True(sym.PointInObject(New TORTERIOPoint(240, 80)))
 
+        doc.GraphDoc.Rotation = Math.PI / 2
         sym.RotateDelta(Math.PI / 2) : sym.RotateEnd(False)
         Assert.Equal(120.0, CDbl(ds.DataSet.Tables("BAUDOK_KAMERA_POS").Rows(1)("ROTATION")), 6)
+        h.OnXmlDocChanged(doc, ds)
+        Assert.Equal(120.0, Icon(doc, symCam).Rotation, 6)
         Assert.Empty(TORTERIO.LogHandler.Entries)
+
+        ' A position without X fails to load; the plan is not left suspended.
+        AddRow(ds, "BAUDOK_KAMERA_POS", "POS_UID", Guid.NewGuid, "DWF_NAME", "Plan1.dwf", "Y", 2.0)
+        h.OnXmlDocChanged(doc, ds)
+        Assert.False(doc.IsAESuspended OrElse doc.GraphDoc.IsAESuspended)
     End Sub
 End Class
