@@ -46,6 +46,7 @@ Public Class ImgHelper
         ' PropertyItem has no public constructor, so an instance is created without running one.
         Dim photoDateTime As PropertyItem = FormatterServices.GetUninitializedObject(GetType(PropertyItem))
         photoDateTime.Id = &H132 '132 = Aufnahmezeitpunkt, 36867 = Aufnahme Datum
+        photoDateTime.Type = 2 ' ASCII
         ' This gives 19 characters at exactly the offsets GetImageDate reads back.
         photoDateTime.Value = New ASCIIEncoding().GetBytes(dateVal.ToString("yyyy.MM.dd HH:mm:ss"))
         photoDateTime.Len = photoDateTime.Value.Length
@@ -74,6 +75,7 @@ Public Class ImgHelper
             ' capture date, are copied over before saving.
             CopyPropertyItem(Original, New_file)
             TrySaveImage(FileName, New_file, Original.RawFormat)
+            Original.Dispose()
             Original = New_file
         End If
         Return Original

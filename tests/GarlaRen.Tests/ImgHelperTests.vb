@@ -17,6 +17,7 @@ Public Class ImgHelperTests
         Dim taken As New DateTime(2021, 3, 4, 5, 6, 7)
         Using img As New Bitmap(thumb), other As New Bitmap(file)
             ImgHelper.SetImageDate(img, taken)
+            Assert.Equal(2S, img.GetPropertyItem(&H132).Type) ' ASCII
             ImgHelper.CopyPropertyItem(img, other)
             Assert.Equal(taken, ImgHelper.GetImageDate(other).Value)
         End Using
