@@ -77,9 +77,13 @@ Public Class Webcam
     End Sub
 
     Private Sub WebCam_ImageCaptured(sender As Object, e As WebCam_Capture.WebcamEventArgs)
-        ' m_Image keeps the full-size frame for saving; only the preview is scaled.
+        ' m_Image keeps the full-size frame for saving; only the preview is scaled. The previous
+        ' frame and preview are no longer used and are released.
+        m_Image?.Dispose()
         m_Image = e.WebCamImage
+        Dim oldPreview = PictureBox1.Image
         PictureBox1.Image = New Bitmap(m_Image, PictureBox1.Width, PictureBox1.Height)
+        oldPreview?.Dispose()
     End Sub
 
 End Class
