@@ -60,7 +60,7 @@ Partial Public Class ucProjektSelector
         End If
     End Sub
 
-    Private Sub ucStandortSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub ucProjektSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If Not DesignerProperties.GetIsInDesignMode(Me) Then
             ' Clearing requires write permission and a group level below 600.
             btnClear.IsEnabled = m_SecPolicy.AllowWrite AndAlso m_SecPolicy.GroupLevel < 600
