@@ -31,7 +31,7 @@ Partial Public Class ucProjektSelector
 
     Public Property NotAllowedMessage As String = String.Empty
 
-    Public ReadOnly Property StandortConverter As ProjektNameConverter
+    Public ReadOnly Property ProjektConverter As ProjektNameConverter
         Get
             Return m_ProjektConverter
 
