@@ -76,7 +76,7 @@ Partial Public Class ucProjektSelector
 
                 ' With a binding, the text follows the bound source; without one, it is set by
                 ' hand from ProjektNr.
-                txtText.SetBinding(TextBox.TextProperty, CType(Binding, BindingBase))
+                txtText.SetBinding(TextBox.TextProperty, Binding)
 
             Else
                 txtText.Text = m_ProjektConverter.Convert(ProjektNr, GetType(String), Nothing, CultureInfo.CurrentCulture)
