@@ -20,9 +20,9 @@ Public Class ProjektNameConverter
             ' skipped, a missing name falls back to "Projekt Nr.: " plus the number, and for
             ' duplicate numbers the first row wins.
             If m_Names Is Nothing OrElse m_Names.Count = 0 Then
-                Dim tmp = TORTERIO.BLL.FMBauDoku.GetProjekNrsConverter(TORTERIO.BLL.FMBauDoku.DataSource, Nothing)
-                If Not tmp Is Nothing AndAlso tmp.Rows.Count > 0 Then
-                    For Each row In tmp.Rows
+                Dim projekte = TORTERIO.BLL.FMBauDoku.GetProjekNrsConverter(TORTERIO.BLL.FMBauDoku.DataSource, Nothing)
+                If Not projekte Is Nothing AndAlso projekte.Rows.Count > 0 Then
+                    For Each row In projekte.Rows
                         If Not IsDBNull(row("Projektnr")) Then
                             Dim ProjName As String = "Projekt Nr.: " & row("Projektnr")
                             If Not IsDBNull(row("Projektname")) Then
@@ -42,14 +42,14 @@ Public Class ProjektNameConverter
                 Else
                     ' A miss queries only this number and caches the result. If no row comes back,
                     ' nothing is cached and the query repeats on the next call.
-                    Dim tmp = TORTERIO.BLL.FMBauDoku.GetProjekNrsConverter(TORTERIO.BLL.FMBauDoku.DataSource, value)
-                    If Not tmp Is Nothing AndAlso tmp.Rows.Count > 0 AndAlso Not IsDBNull(tmp(0)("Projektnr")) Then
-                        Dim ProjName As String = "Projekt Nr.: " & tmp(0)("Projektnr")
-                        If Not IsDBNull(tmp(0)("Projektname")) Then
-                            ProjName = tmp(0)("Projektname")
+                    Dim projekte = TORTERIO.BLL.FMBauDoku.GetProjekNrsConverter(TORTERIO.BLL.FMBauDoku.DataSource, value)
+                    If Not projekte Is Nothing AndAlso projekte.Rows.Count > 0 AndAlso Not IsDBNull(projekte(0)("Projektnr")) Then
+                        Dim ProjName As String = "Projekt Nr.: " & projekte(0)("Projektnr")
+                        If Not IsDBNull(projekte(0)("Projektname")) Then
+                            ProjName = projekte(0)("Projektname")
                         End If
 
-                        m_Names.Add(tmp(0)("Projektnr"), ProjName)
+                        m_Names.Add(projekte(0)("Projektnr"), ProjName)
                         result = ProjName
                     End If
                 End If
