@@ -165,11 +165,11 @@ Public Class DrawingRefMangelViewModel
 																				   ' for the plan lookup. Shorter ids skip the lookup
 																				   ' and keep the stored DWF_NAME.
 																				   If rkvID.Length >= 14 Then
-																					   Dim rez As Object = m_PluginManager.QueryInformation("rkvid:" & rkvID.Substring(0, 14), "FMS Baum", "DOXModue_Common")
+																					   Dim dwfName As Object = m_PluginManager.QueryInformation("rkvid:" & rkvID.Substring(0, 14), "FMS Baum", "DOXModue_Common")
 																					   ' DWF_NAME is replaced only when the lookup returns
 																					   ' a non-empty string.
-																					   If rez IsNot Nothing AndAlso TypeOf rez Is String AndAlso rez <> String.Empty Then
-																						   row("DWF_NAME") = rez
+																					   If dwfName IsNot Nothing AndAlso TypeOf dwfName Is String AndAlso dwfName <> String.Empty Then
+																						   row("DWF_NAME") = dwfName
 																					   End If
 																				   End If
 																			   End If
