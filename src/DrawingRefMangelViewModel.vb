@@ -116,7 +116,7 @@ Public Class DrawingRefMangelViewModel
         m_PluginManager = pm
         ' The policy is fetched once here. AllowWrite is read on every CanExecute check.
         m_SecPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("Baudokumentation")
-        OpenDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnOpenDrawingReg, AddressOf OnCanOpenDrawingReg)
+        OpenDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnOpenDrawingRef, AddressOf OnCanOpenDrawingRef)
         DeleteDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnDeleteDrawingRef, AddressOf OnCanDeleteDrawingRef)
     End Sub
 
@@ -246,7 +246,7 @@ Public Class DrawingRefMangelViewModel
         OnPropertyChanged("QuickOpenItems")
     End Sub
 
-    Private Sub OnOpenDrawingReg(param As Object)
+    Private Sub OnOpenDrawingRef(param As Object)
         Try
             Dim tDrawRef As DataRowView
             ' The command parameter may be an array whose element 0 is the row to open. A missing
@@ -384,7 +384,7 @@ Public Class DrawingRefMangelViewModel
         End Try
     End Sub
 
-    Private Function OnCanOpenDrawingReg(param As Object) As Boolean
+    Private Function OnCanOpenDrawingRef(param As Object) As Boolean
         Try
             Return m_SelectedDrawingRef IsNot Nothing
         Catch ex As Exception
