@@ -438,15 +438,15 @@ Public Class MangelPositioningBoxViewModel
     ' The database lookup is limited to IDs whose first 14 characters equal the floor key. The
     ' plan lookup above only filters by GewerkID.
     sql = "select isnull(max(rkv_id),'') from QRR_360CAMS where left(rkv_id,14)=@rkvid and gewerk_id = " & 1001
-    Dim mangelUID As Object
-    mangelUID = ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@rkvid", etageId)})
+    Dim highestDbRkvId As Object
+    highestDbRkvId = ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@rkvid", etageId)})
     ' DBNull and empty results are both turned into "" so that the text comparison below works.
-    If IsDBNull(mangelUID) OrElse mangelUID = String.Empty Then mangelUID = ""
+    If IsDBNull(highestDbRkvId) OrElse highestDbRkvId = String.Empty Then highestDbRkvId = ""
 
     ' The larger of the two IDs wins by string comparison. Checking both keeps the new ID unique
     ' against markers that are only on the plan and against markers that are only stored in the
     ' database.
-    Dim highestRkvId As String = If(highestEtageRkvId > mangelUID, highestEtageRkvId, mangelUID)
+    Dim highestRkvId As String = If(highestEtageRkvId > highestDbRkvId, highestEtageRkvId, highestDbRkvId)
     ' When neither source has an ID, the sequence starts at 000, so the first marker gets 001.
     If highestRkvId = String.Empty Then highestRkvId = $"{etageId}-MANGEL-000"
     Dim strParts As String() = highestRkvId.Split("-")
