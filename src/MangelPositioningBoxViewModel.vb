@@ -433,11 +433,9 @@ Public Class MangelPositioningBoxViewModel
     If etageSymbols.Count > 0 Then highestEtageRkvId = etageSymbols(0).RKVId
 
     'Auch höchste RKVID in Datenbank prüfen
-    Dim sql As String = ""
-
     ' The database lookup is limited to IDs whose first 14 characters equal the floor key. The
     ' plan lookup above only filters by GewerkID.
-    sql = "select isnull(max(rkv_id),'') from QRR_360CAMS where left(rkv_id,14)=@rkvid and gewerk_id = " & 1001
+    Dim sql As String = "select isnull(max(rkv_id),'') from QRR_360CAMS where left(rkv_id,14)=@rkvid and gewerk_id = " & 1001
     Dim highestDbRkvId As Object
     highestDbRkvId = ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@rkvid", etageId)})
     ' DBNull and empty results are both turned into "" so that the text comparison below works.
