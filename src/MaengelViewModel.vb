@@ -82,10 +82,10 @@ Public Class MaengelViewModel
 
             ' OnCanDelete, OnCanImages, OnCanDocument and OnCanTakeFoto read the selection.
             ' Without these calls their buttons keep the state of the previous selection.
-            CType(CommandDelete, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandImages, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandDocument, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandTakeFoto, DelegateCommandBase).RaiseCanExecuteChanged()
+            CommandDelete.RaiseCanExecuteChanged()
+            CommandImages.RaiseCanExecuteChanged()
+            CommandDocument.RaiseCanExecuteChanged()
+            CommandTakeFoto.RaiseCanExecuteChanged()
 
             ' MangelScriptIconHandler can be Nothing; the plan is then left as it is.
             Dim iconHandler As MangelScriptIconHandler = BaudokMain.MangelScriptIconHandler
