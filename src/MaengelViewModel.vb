@@ -1845,9 +1845,9 @@ Public Class MaengelViewModel
                                 End If
 
                                 If lastplans.ContainsKey(planId) Then
-                                    Dim curLayer As Guid = CType(lastplans(planId).Item1, Guid)
-                                    Dim curViewInfo As BLL.ViewInfo = CType(lastplans(planId).Item2, BLL.ViewInfo)
-                                    Dim overviewImage As Byte() = CType(lastplans(planId).Item3, Byte())
+                                    Dim curLayer As Guid = lastplans(planId).Item1
+                                    Dim curViewInfo As BLL.ViewInfo = lastplans(planId).Item2
+                                    Dim overviewImage As Byte() = lastplans(planId).Item3
                                     Dim byteArray As Byte() = BLL.FMWebPlan.GetPlanImageFromPoint(BLL.FMBauDoku.DataSource, planId, Nothing, deltaPoint, reportConfig.Settings.PlanSnipCadWidth, reportConfig.Settings.PlanSnipCadHeight, reportConfig.Settings.PlanSnipImgWidth, reportConfig.Settings.PlanSnipImgHeight, reportConfig.Settings.DrawIconMarker, curLayer, curViewInfo)
                                     Dim result = BLL.FMWebPlan.GetPlanOverview(BLL.FMBauDoku.DataSource, planId, Nothing, reportConfig.Settings.PlanOverviewDepth, deltaPoint, reportConfig.Settings.PlanOverviewCadWidth, reportConfig.Settings.PlanOverviewCadHeight, reportConfig.Settings.PlanOverviewImgWidth, reportConfig.Settings.PlanOverviewImgHeight, curLayer, curViewInfo, overviewImage, False)
 
