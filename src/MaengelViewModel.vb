@@ -2113,7 +2113,7 @@ Public Class MaengelViewModel
 
                         Using tPositions As DataTable = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, CType(row("MANGEL_UID"), Guid))
                             If tPositions?.Rows.Count > 0 Then
-                                Dim toString As List(Of String) = New List(Of String)
+                                Dim renderedIds As List(Of String) = New List(Of String)
                                 For Each pos As Object In tPositions.Rows
                                     'Eigene, neue Zeilen anlegen; Die SVG-Datei aufbereiten und hinzufügen. Pro SVF eine neue Zeile..
                                     'ACHTUNG: Mängel, die auf einem Plan bereits untergebracht sind, sind nicht mehr genauer lokalisierbar!
@@ -2145,10 +2145,10 @@ Public Class MaengelViewModel
                                     End If
 
                                     If rkvId <> String.Empty Then
-                                        ' toString holds the ids already rendered for this
+                                        ' renderedIds holds the ids already rendered for this
                                         ' defect, so several positions on the same id give one
                                         ' image.
-                                        If Not toString.Contains(rkvId) Then
+                                        If Not renderedIds.Contains(rkvId) Then
                                             Dim pictureName As String = IO.Path.Combine(tmpFolder, rkvId.Replace("-", "_") & "_" & Now.ToString("yyyyMMddhhss") & ".jpg")
 
 
@@ -2173,7 +2173,7 @@ Public Class MaengelViewModel
 
                                             newRows.Add(tRow)
 
-                                            toString.Add(rkvId)
+                                            renderedIds.Add(rkvId)
 
                                         End If
                                     End If
