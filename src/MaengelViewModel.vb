@@ -2223,7 +2223,7 @@ Public Class MaengelViewModel
                                                 newRows.Add(tRow)
 
                                                 Try
-                                                    Dim originalHeight As Double
+                                                    Dim scaleFactor As Double
 
                                                     ' Forced collections finalize images from earlier
                                                     ' rounds, releasing their GDI+ handles and file
@@ -2237,9 +2237,9 @@ Public Class MaengelViewModel
                                                             ' with the same aspect ratio. 1200×1800 gives factor
                                                             ' 0.5 and 600×900.
                                                             If img.Size.Height > 900 Then
-                                                                originalHeight = 900 / img.Size.Height
+                                                                scaleFactor = 900 / img.Size.Height
                                                                 Dim temp As Image = img
-                                                                Using newImg As Bitmap = New Bitmap(temp, New Size(CInt(img.Size.Width * originalHeight), 900))
+                                                                Using newImg As Bitmap = New Bitmap(temp, New Size(CInt(img.Size.Width * scaleFactor), 900))
                                                                     ' Image.FromFile keeps the file locked until the
                                                                     ' image is disposed. The new Bitmap already holds
                                                                     ' the pixels, so disposing the source first lets
