@@ -2238,8 +2238,7 @@ Public Class MaengelViewModel
                                                             ' 0.5 and 600×900.
                                                             If img.Size.Height > 900 Then
                                                                 scaleFactor = 900 / img.Size.Height
-                                                                Dim temp As Image = img
-                                                                Using newImg As Bitmap = New Bitmap(temp, New Size(CInt(img.Size.Width * scaleFactor), 900))
+                                                                Using newImg As Bitmap = New Bitmap(img, New Size(CInt(img.Size.Width * scaleFactor), 900))
                                                                     ' Image.FromFile keeps the file locked until the
                                                                     ' image is disposed. The new Bitmap already holds
                                                                     ' the pixels, so disposing the source first lets
