@@ -1817,16 +1817,15 @@ Public Class MaengelViewModel
                             custom_Points.ModifiedAuthor = CType(converterUID.Convert(row("CHUID").ToString, GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture), String)
                             custom_Points.MangelText = row("KOMMENTAR").ToString
 
-                            Dim tMangel As BCFMangel = custom_Points
                             ' A Z of 0 is read as unset and becomes 1.8, and HOEHE_UEBER_0 is
                             ' then added. Z_REL 0 with HOEHE_UEBER_0 "12.5" gives Z = 14.3;
                             ' Z_REL 2.0 with the same height gives 14.5.
-                            If tMangel.Z = 0.0 Then
-                                tMangel.Z = 1.8
+                            If custom_Points.Z = 0.0 Then
+                                custom_Points.Z = 1.8
                             End If
 
                             If IsNumeric(row("HOEHE_UEBER_0")) Then
-                                tMangel.Z += Double.Parse(CStr(row("HOEHE_UEBER_0")), nummerformat)
+                                custom_Points.Z += Double.Parse(CStr(row("HOEHE_UEBER_0")), nummerformat)
                             End If
 
                             If Not IsDBNull(row("PLAN_ID")) Then
@@ -1855,9 +1854,9 @@ Public Class MaengelViewModel
                                     Dim filenameImageOverview As String = IO.Path.Combine(docfolder, row("MANGEL_UID").ToString & "_PlanUebersicht.jpg")
                                     System.IO.File.WriteAllBytes(filenameImageSnip, byteArray)
                                     System.IO.File.WriteAllBytes(filenameImageOverview, result.Item1)
-                                    tMangel.Dokumente.Add(filenameImageSnip)
-                                    tMangel.Dokumente.Add(filenameImageOverview)
-                                    tMangel.Planauschnitt = filenameImageSnip
+                                    custom_Points.Dokumente.Add(filenameImageSnip)
+                                    custom_Points.Dokumente.Add(filenameImageOverview)
+                                    custom_Points.Planauschnitt = filenameImageSnip
                                 End If
                             End If
 
@@ -1885,12 +1884,12 @@ Public Class MaengelViewModel
                                     End If
                                     Dim filenamePath As String = IO.Path.Combine(docfolder, document.Id & document.Ext)
                                     IO.File.WriteAllBytes(filenamePath, document.Data)
-                                    tMangel.Dokumente.Add(filenamePath)
+                                    custom_Points.Dokumente.Add(filenamePath)
                                 Next
                             End If
 
 
-                            list.Add(tMangel)
+                            list.Add(custom_Points)
                         Next
 
                         'Der eigentliche BCF-Export start in V2 hier 
