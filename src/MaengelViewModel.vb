@@ -30,7 +30,7 @@ Public Class MaengelViewModel
     Private m_PluginManager As PlugInLib.PlugInManager
     Private m_SecPolicy As DRARALIOSecurityPolicy
     Private m_SecPolicyProjekt As DRARALIOSecurityPolicy
-    Private m_LookUpCpnverter As New BLL.LookupConverter
+    Private m_LookUpConverter As New BLL.LookupConverter
     Private m_FirmaConverter As New BLL.FirmaConverter
     Private m_RaumIDToStandortConverter As New BLL.RaumIDToStandortConverter
     ''' <summary>
@@ -641,11 +641,11 @@ Public Class MaengelViewModel
                         ' STATUS_TEXT holds the enum member name, not the description used in
                         ' Status and StatusFilter.
                         row("STATUS_TEXT") = [Enum].GetName(GetType(BLL.FMBauDoku.MangelStatus), row("STATUS"))
-                        row("ART_TEXT") = m_LookUpCpnverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("MASSNAHME_TEXT_TEXT") = m_LookUpCpnverter.Convert(row("MASSNAHME_TEXT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("DRINGLICHKEIT_TEXT") = m_LookUpCpnverter.Convert(row("DRINGLICHKEIT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("GEWERK_TEXT") = m_LookUpCpnverter.Convert(row("GEWERK"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("GEFAEHRDUNG_TEXT") = m_LookUpCpnverter.Convert(row("GEFAEHRDUNG"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("ART_TEXT") = m_LookUpConverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("MASSNAHME_TEXT_TEXT") = m_LookUpConverter.Convert(row("MASSNAHME_TEXT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("DRINGLICHKEIT_TEXT") = m_LookUpConverter.Convert(row("DRINGLICHKEIT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("GEWERK_TEXT") = m_LookUpConverter.Convert(row("GEWERK"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("GEFAEHRDUNG_TEXT") = m_LookUpConverter.Convert(row("GEFAEHRDUNG"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                         row("FIRMA_TEXT_TEXT") = m_FirmaConverter.Convert(row("FIRMA"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                         row("STANDORT_TEXT") = m_RaumIDToStandortConverter.Convert(row("RKV_ID"), GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture)
                     Next
@@ -867,7 +867,7 @@ Public Class MaengelViewModel
             If tArts IsNot Nothing AndAlso tArts.Rows.Count > 0 Then
                 tArts.Columns.Add("ART_TEXT")
                 For Each row In tArts.Rows
-                    row("ART_TEXT") = m_LookUpCpnverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                    row("ART_TEXT") = m_LookUpConverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                 Next
             End If
             tArts.AcceptChanges()
