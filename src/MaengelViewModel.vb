@@ -296,13 +296,13 @@ Public Class MaengelViewModel
         End Set
     End Property
 
-    Private m_FilerLiegenschaft As DataView
+    Private m_FilterLiegenschaft As DataView
     Public Property FilterLiegenschaft As DataView
         Get
-            Return m_FilerLiegenschaft
+            Return m_FilterLiegenschaft
         End Get
         Set(value As DataView)
-            m_FilerLiegenschaft = value
+            m_FilterLiegenschaft = value
             OnPropertyChanged("FilterLiegenschaft")
         End Set
     End Property
