@@ -1982,12 +1982,12 @@ Public Class MaengelViewModel
                 If data IsNot Nothing AndAlso data.Tables.Count > 0 AndAlso data.Tables.Contains("Mangel") Then
                     ' The Word file goes to the user's Documents folder as
                     ' "<report>_<timestamp>.docx".
-                    Dim tmpFile As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
-                    BLL.Report.Word.NewWordFromTemplate(BLL.FMBauDoku.DataSource, e.ReportPath, tmpFile, data.Tables("Mangel"))
+                    Dim wordFile As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
+                    BLL.Report.Word.NewWordFromTemplate(BLL.FMBauDoku.DataSource, e.ReportPath, wordFile, data.Tables("Mangel"))
 
-                    If IO.File.Exists(tmpFile) Then
+                    If IO.File.Exists(wordFile) Then
                         If MsgBox("Möchten Sie den Bericht öffnen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Bericht...") = MsgBoxResult.Yes Then
-                            Process.Start(tmpFile)
+                            Process.Start(wordFile)
                         End If
                     End If
                 End If
