@@ -151,9 +151,9 @@ Public Class MangelScriptIconHandler
 
           If paletteKey <> String.Empty Then
             If Not paletts.ContainsKey(paletteKey) Then
-              Dim pallete1 As IEnumerable(Of Markup.Core.PaletteItem) = Markup.Core.Markup.Instance.Paletts.PalettsItems.Values.SelectMany(Function(list) list, Function(list, item) item).Where(Function(item) item.Item.BlockName = paletteKey)
-              If pallete1.Count > 0 Then
-                paletts.Add(paletteKey, pallete1.ElementAtOrDefault(0))
+              Dim paletteItems As IEnumerable(Of Markup.Core.PaletteItem) = Markup.Core.Markup.Instance.Paletts.PalettsItems.Values.SelectMany(Function(list) list, Function(list, item) item).Where(Function(item) item.Item.BlockName = paletteKey)
+              If paletteItems.Count > 0 Then
+                paletts.Add(paletteKey, paletteItems.ElementAtOrDefault(0))
               End If
             End If
             contPal = paletts.ContainsKey(paletteKey)
@@ -202,12 +202,12 @@ Public Class MangelScriptIconHandler
           SetNodeThemeFieldValues(newNode, row)
 
           If contPal Then
-            Dim palette1 As Markup.Core.PaletteItem = paletts(paletteKey)
+            Dim paletteItem As Markup.Core.PaletteItem = paletts(paletteKey)
             If Not xmlDoc.GraphDoc.GeomGroupDefinitions.ContainsKey(paletteKey) Then
-              xmlDoc.GraphDoc.GeomGroupDefinitions.Add(palette1.XMLDoc.GraphDoc.GeomGroupDefinitions(paletteKey), paletteKey)
+              xmlDoc.GraphDoc.GeomGroupDefinitions.Add(paletteItem.XMLDoc.GraphDoc.GeomGroupDefinitions(paletteKey), paletteKey)
             End If
 
-            CType(newGSicon.Tag, TagDataMangelScript).PaletteItem = palette1
+            CType(newGSicon.Tag, TagDataMangelScript).PaletteItem = paletteItem
           End If
         Next
         ' This publishes once, after all icons have been added.
