@@ -424,7 +424,7 @@ Public Class MangelScriptIconHandler
           ' Later draws reuse it, including its rotation and scale.
           If TagData.PaletteItemInstance Is Nothing Then
             Dim itemTemplate As ISHGGroupInstance = CType(TagData.PaletteItem.Item, ISHGGroupInstance)
-            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, CType(icon, TORTERIOPoint))
+            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, icon)
             groupInstance = TagData.PaletteItemInstance
             groupInstance.ScaleX = itemTemplate.ScaleX
             groupInstance.ScaleY = itemTemplate.ScaleY
@@ -574,14 +574,14 @@ Public Class MangelScriptIconHandler
     If icon.Document.GripPoints.Item(icon.Name + "ICO_0") Is Nothing Then
 
       If icon.ShowGripPoints Then
-        If CType(icon, ISHGBase).FixedScreen Then
-          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), CType(icon, ISHGBase).Document,
-                                                         -1, icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
-          CType(icon.Document.GripPoints.Item(CType(icon, ISHGBase).Name + "ICO_" + CStr(0)), ISHGGripPoint).FixedScreen = CType(icon, ISHGBase).FixedScreen
+        If icon.FixedScreen Then
+          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), icon.Document,
+                                                         -1, icon, icon.IsReadonly), icon.Name + "ICO_" + CStr(0))
+          CType(icon.Document.GripPoints.Item(icon.Name + "ICO_" + CStr(0)), ISHGGripPoint).FixedScreen = icon.FixedScreen
         Else
           icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.X, icon.Y, 0),
-                                                         CType(icon, ISHGBase).Document, -1,
-                                                         icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
+                                                         icon.Document, -1,
+                                                         icon, icon.IsReadonly), icon.Name + "ICO_" + CStr(0))
         End If
       End If
 
