@@ -293,7 +293,7 @@ Public Class DrawingRefMangelViewModel
                     TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.BeginSelectTransaction()
                     If m_SelectedDrawingRefs IsNot Nothing AndAlso m_SelectedDrawingRefs.Count > 0 Then
                         Dim tCount As Integer = 0
-                        For Each go As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In CType(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects, ArrayList)
+                        For Each go As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                             For Each drawRef As DataRowView In m_SelectedDrawingRefs
                                 If drawRef("RKV_ID").ToString() <> String.Empty Then
                                     If go.RKVId = drawRef("RKV_ID").ToString() Then
