@@ -116,7 +116,7 @@ Public Class DrawingRefMangelViewModel
         m_PluginManager = pm
         ' The policy is fetched once here. AllowWrite is read on every CanExecute check.
         m_SecPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("Baudokumentation")
-        OpenDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnOpenDrawingReg, AddressOf OnCanOpenDrawingReg)
+        OpenDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnOpenDrawingRef, AddressOf OnCanOpenDrawingRef)
         DeleteDrawingRefCommand = New DelegateCommand(Of Object)(AddressOf OnDeleteDrawingRef, AddressOf OnCanDeleteDrawingRef)
     End Sub
 
@@ -165,11 +165,11 @@ Public Class DrawingRefMangelViewModel
 																				   ' for the plan lookup. Shorter ids skip the lookup
 																				   ' and keep the stored DWF_NAME.
 																				   If rkvID.Length >= 14 Then
-																					   Dim rez As Object = m_PluginManager.QueryInformation("rkvid:" & rkvID.Substring(0, 14), "FMS Baum", "DOXModue_Common")
+																					   Dim dwfName As Object = m_PluginManager.QueryInformation("rkvid:" & rkvID.Substring(0, 14), "FMS Baum", "DOXModue_Common")
 																					   ' DWF_NAME is replaced only when the lookup returns
 																					   ' a non-empty string.
-																					   If rez IsNot Nothing AndAlso TypeOf rez Is String AndAlso rez <> String.Empty Then
-																						   row("DWF_NAME") = rez
+																					   If dwfName IsNot Nothing AndAlso TypeOf dwfName Is String AndAlso dwfName <> String.Empty Then
+																						   row("DWF_NAME") = dwfName
 																					   End If
 																				   End If
 																			   End If
@@ -246,7 +246,7 @@ Public Class DrawingRefMangelViewModel
         OnPropertyChanged("QuickOpenItems")
     End Sub
 
-    Private Sub OnOpenDrawingReg(param As Object)
+    Private Sub OnOpenDrawingRef(param As Object)
         Try
             Dim tDrawRef As DataRowView
             ' The command parameter may be an array whose element 0 is the row to open. A missing
@@ -293,7 +293,7 @@ Public Class DrawingRefMangelViewModel
                     TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.BeginSelectTransaction()
                     If m_SelectedDrawingRefs IsNot Nothing AndAlso m_SelectedDrawingRefs.Count > 0 Then
                         Dim tCount As Integer = 0
-                        For Each go As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In CType(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects, ArrayList)
+                        For Each go As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                             For Each drawRef As DataRowView In m_SelectedDrawingRefs
                                 If drawRef("RKV_ID").ToString() <> String.Empty Then
                                     If go.RKVId = drawRef("RKV_ID").ToString() Then
@@ -384,7 +384,7 @@ Public Class DrawingRefMangelViewModel
         End Try
     End Sub
 
-    Private Function OnCanOpenDrawingReg(param As Object) As Boolean
+    Private Function OnCanOpenDrawingRef(param As Object) As Boolean
         Try
             Return m_SelectedDrawingRef IsNot Nothing
         Catch ex As Exception

@@ -30,7 +30,7 @@ Public Class MaengelViewModel
     Private m_PluginManager As PlugInLib.PlugInManager
     Private m_SecPolicy As DRARALIOSecurityPolicy
     Private m_SecPolicyProjekt As DRARALIOSecurityPolicy
-    Private m_LookUpCpnverter As New BLL.LookupConverter
+    Private m_LookUpConverter As New BLL.LookupConverter
     Private m_FirmaConverter As New BLL.FirmaConverter
     Private m_RaumIDToStandortConverter As New BLL.RaumIDToStandortConverter
     ''' <summary>
@@ -82,10 +82,10 @@ Public Class MaengelViewModel
 
             ' OnCanDelete, OnCanImages, OnCanDocument and OnCanTakeFoto read the selection.
             ' Without these calls their buttons keep the state of the previous selection.
-            CType(CommandDelete, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandImages, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandDocument, DelegateCommandBase).RaiseCanExecuteChanged()
-            CType(CommandTakeFoto, DelegateCommandBase).RaiseCanExecuteChanged()
+            CommandDelete.RaiseCanExecuteChanged()
+            CommandImages.RaiseCanExecuteChanged()
+            CommandDocument.RaiseCanExecuteChanged()
+            CommandTakeFoto.RaiseCanExecuteChanged()
 
             ' MangelScriptIconHandler can be Nothing; the plan is then left as it is.
             Dim iconHandler As MangelScriptIconHandler = BaudokMain.MangelScriptIconHandler
@@ -296,13 +296,13 @@ Public Class MaengelViewModel
         End Set
     End Property
 
-    Private m_FilerLiegenschaft As DataView
+    Private m_FilterLiegenschaft As DataView
     Public Property FilterLiegenschaft As DataView
         Get
-            Return m_FilerLiegenschaft
+            Return m_FilterLiegenschaft
         End Get
         Set(value As DataView)
-            m_FilerLiegenschaft = value
+            m_FilterLiegenschaft = value
             OnPropertyChanged("FilterLiegenschaft")
         End Set
     End Property
@@ -641,11 +641,11 @@ Public Class MaengelViewModel
                         ' STATUS_TEXT holds the enum member name, not the description used in
                         ' Status and StatusFilter.
                         row("STATUS_TEXT") = [Enum].GetName(GetType(BLL.FMBauDoku.MangelStatus), row("STATUS"))
-                        row("ART_TEXT") = m_LookUpCpnverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("MASSNAHME_TEXT_TEXT") = m_LookUpCpnverter.Convert(row("MASSNAHME_TEXT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("DRINGLICHKEIT_TEXT") = m_LookUpCpnverter.Convert(row("DRINGLICHKEIT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("GEWERK_TEXT") = m_LookUpCpnverter.Convert(row("GEWERK"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
-                        row("GEFAEHRDUNG_TEXT") = m_LookUpCpnverter.Convert(row("GEFAEHRDUNG"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("ART_TEXT") = m_LookUpConverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("MASSNAHME_TEXT_TEXT") = m_LookUpConverter.Convert(row("MASSNAHME_TEXT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("DRINGLICHKEIT_TEXT") = m_LookUpConverter.Convert(row("DRINGLICHKEIT"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("GEWERK_TEXT") = m_LookUpConverter.Convert(row("GEWERK"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                        row("GEFAEHRDUNG_TEXT") = m_LookUpConverter.Convert(row("GEFAEHRDUNG"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                         row("FIRMA_TEXT_TEXT") = m_FirmaConverter.Convert(row("FIRMA"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                         row("STANDORT_TEXT") = m_RaumIDToStandortConverter.Convert(row("RKV_ID"), GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture)
                     Next
@@ -867,7 +867,7 @@ Public Class MaengelViewModel
             If tArts IsNot Nothing AndAlso tArts.Rows.Count > 0 Then
                 tArts.Columns.Add("ART_TEXT")
                 For Each row In tArts.Rows
-                    row("ART_TEXT") = m_LookUpCpnverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
+                    row("ART_TEXT") = m_LookUpConverter.Convert(row("ART_UID"), GetType(String), 1, Globalization.CultureInfo.CurrentCulture)
                 Next
             End If
             tArts.AcceptChanges()
@@ -1817,16 +1817,15 @@ Public Class MaengelViewModel
                             custom_Points.ModifiedAuthor = CType(converterUID.Convert(row("CHUID").ToString, GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture), String)
                             custom_Points.MangelText = row("KOMMENTAR").ToString
 
-                            Dim tMangel As BCFMangel = custom_Points
                             ' A Z of 0 is read as unset and becomes 1.8, and HOEHE_UEBER_0 is
                             ' then added. Z_REL 0 with HOEHE_UEBER_0 "12.5" gives Z = 14.3;
                             ' Z_REL 2.0 with the same height gives 14.5.
-                            If tMangel.Z = 0.0 Then
-                                tMangel.Z = 1.8
+                            If custom_Points.Z = 0.0 Then
+                                custom_Points.Z = 1.8
                             End If
 
                             If IsNumeric(row("HOEHE_UEBER_0")) Then
-                                tMangel.Z += Double.Parse(CStr(row("HOEHE_UEBER_0")), nummerformat)
+                                custom_Points.Z += Double.Parse(CStr(row("HOEHE_UEBER_0")), nummerformat)
                             End If
 
                             If Not IsDBNull(row("PLAN_ID")) Then
@@ -1845,9 +1844,9 @@ Public Class MaengelViewModel
                                 End If
 
                                 If lastplans.ContainsKey(planId) Then
-                                    Dim curLayer As Guid = CType(lastplans(planId).Item1, Guid)
-                                    Dim curViewInfo As BLL.ViewInfo = CType(lastplans(planId).Item2, BLL.ViewInfo)
-                                    Dim overviewImage As Byte() = CType(lastplans(planId).Item3, Byte())
+                                    Dim curLayer As Guid = lastplans(planId).Item1
+                                    Dim curViewInfo As BLL.ViewInfo = lastplans(planId).Item2
+                                    Dim overviewImage As Byte() = lastplans(planId).Item3
                                     Dim byteArray As Byte() = BLL.FMWebPlan.GetPlanImageFromPoint(BLL.FMBauDoku.DataSource, planId, Nothing, deltaPoint, reportConfig.Settings.PlanSnipCadWidth, reportConfig.Settings.PlanSnipCadHeight, reportConfig.Settings.PlanSnipImgWidth, reportConfig.Settings.PlanSnipImgHeight, reportConfig.Settings.DrawIconMarker, curLayer, curViewInfo)
                                     Dim result = BLL.FMWebPlan.GetPlanOverview(BLL.FMBauDoku.DataSource, planId, Nothing, reportConfig.Settings.PlanOverviewDepth, deltaPoint, reportConfig.Settings.PlanOverviewCadWidth, reportConfig.Settings.PlanOverviewCadHeight, reportConfig.Settings.PlanOverviewImgWidth, reportConfig.Settings.PlanOverviewImgHeight, curLayer, curViewInfo, overviewImage, False)
 
@@ -1855,9 +1854,9 @@ Public Class MaengelViewModel
                                     Dim filenameImageOverview As String = IO.Path.Combine(docfolder, row("MANGEL_UID").ToString & "_PlanUebersicht.jpg")
                                     System.IO.File.WriteAllBytes(filenameImageSnip, byteArray)
                                     System.IO.File.WriteAllBytes(filenameImageOverview, result.Item1)
-                                    tMangel.Dokumente.Add(filenameImageSnip)
-                                    tMangel.Dokumente.Add(filenameImageOverview)
-                                    tMangel.Planauschnitt = filenameImageSnip
+                                    custom_Points.Dokumente.Add(filenameImageSnip)
+                                    custom_Points.Dokumente.Add(filenameImageOverview)
+                                    custom_Points.Planauschnitt = filenameImageSnip
                                 End If
                             End If
 
@@ -1885,12 +1884,12 @@ Public Class MaengelViewModel
                                     End If
                                     Dim filenamePath As String = IO.Path.Combine(docfolder, document.Id & document.Ext)
                                     IO.File.WriteAllBytes(filenamePath, document.Data)
-                                    tMangel.Dokumente.Add(filenamePath)
+                                    custom_Points.Dokumente.Add(filenamePath)
                                 Next
                             End If
 
 
-                            list.Add(tMangel)
+                            list.Add(custom_Points)
                         Next
 
                         'Der eigentliche BCF-Export start in V2 hier 
@@ -1983,12 +1982,12 @@ Public Class MaengelViewModel
                 If data IsNot Nothing AndAlso data.Tables.Count > 0 AndAlso data.Tables.Contains("Mangel") Then
                     ' The Word file goes to the user's Documents folder as
                     ' "<report>_<timestamp>.docx".
-                    Dim tmpFile As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
-                    BLL.Report.Word.NewWordFromTemplate(BLL.FMBauDoku.DataSource, e.ReportPath, tmpFile, data.Tables("Mangel"))
+                    Dim wordFile As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
+                    BLL.Report.Word.NewWordFromTemplate(BLL.FMBauDoku.DataSource, e.ReportPath, wordFile, data.Tables("Mangel"))
 
-                    If IO.File.Exists(tmpFile) Then
+                    If IO.File.Exists(wordFile) Then
                         If MsgBox("Möchten Sie den Bericht öffnen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Bericht...") = MsgBoxResult.Yes Then
-                            Process.Start(tmpFile)
+                            Process.Start(wordFile)
                         End If
                     End If
                 End If
@@ -2113,7 +2112,7 @@ Public Class MaengelViewModel
 
                         Using tPositions As DataTable = FMBauDoku.MangelPosition.SelectPosition(FMBauDoku.DataSource, CType(row("MANGEL_UID"), Guid))
                             If tPositions?.Rows.Count > 0 Then
-                                Dim toString As List(Of String) = New List(Of String)
+                                Dim renderedIds As List(Of String) = New List(Of String)
                                 For Each pos As Object In tPositions.Rows
                                     'Eigene, neue Zeilen anlegen; Die SVG-Datei aufbereiten und hinzufügen. Pro SVF eine neue Zeile..
                                     'ACHTUNG: Mängel, die auf einem Plan bereits untergebracht sind, sind nicht mehr genauer lokalisierbar!
@@ -2145,10 +2144,10 @@ Public Class MaengelViewModel
                                     End If
 
                                     If rkvId <> String.Empty Then
-                                        ' toString holds the ids already rendered for this
+                                        ' renderedIds holds the ids already rendered for this
                                         ' defect, so several positions on the same id give one
                                         ' image.
-                                        If Not toString.Contains(rkvId) Then
+                                        If Not renderedIds.Contains(rkvId) Then
                                             Dim pictureName As String = IO.Path.Combine(tmpFolder, rkvId.Replace("-", "_") & "_" & Now.ToString("yyyyMMddhhss") & ".jpg")
 
 
@@ -2173,7 +2172,7 @@ Public Class MaengelViewModel
 
                                             newRows.Add(tRow)
 
-                                            toString.Add(rkvId)
+                                            renderedIds.Add(rkvId)
 
                                         End If
                                     End If
@@ -2223,7 +2222,7 @@ Public Class MaengelViewModel
                                                 newRows.Add(tRow)
 
                                                 Try
-                                                    Dim originalHeight As Double
+                                                    Dim scaleFactor As Double
 
                                                     ' Forced collections finalize images from earlier
                                                     ' rounds, releasing their GDI+ handles and file
@@ -2237,9 +2236,8 @@ Public Class MaengelViewModel
                                                             ' with the same aspect ratio. 1200×1800 gives factor
                                                             ' 0.5 and 600×900.
                                                             If img.Size.Height > 900 Then
-                                                                originalHeight = 900 / img.Size.Height
-                                                                Dim temp As Image = img
-                                                                Using newImg As Bitmap = New Bitmap(temp, New Size(CInt(img.Size.Width * originalHeight), 900))
+                                                                scaleFactor = 900 / img.Size.Height
+                                                                Using newImg As Bitmap = New Bitmap(img, New Size(CInt(img.Size.Width * scaleFactor), 900))
                                                                     ' Image.FromFile keeps the file locked until the
                                                                     ' image is disposed. The new Bitmap already holds
                                                                     ' the pixels, so disposing the source first lets

@@ -151,9 +151,9 @@ Public Class MangelScriptIconHandler
 
           If paletteKey <> String.Empty Then
             If Not paletts.ContainsKey(paletteKey) Then
-              Dim pallete1 As IEnumerable(Of Markup.Core.PaletteItem) = Markup.Core.Markup.Instance.Paletts.PalettsItems.Values.SelectMany(Function(list) list, Function(list, item) item).Where(Function(item) item.Item.BlockName = paletteKey)
-              If pallete1.Count > 0 Then
-                paletts.Add(paletteKey, pallete1.ElementAtOrDefault(0))
+              Dim paletteItems As IEnumerable(Of Markup.Core.PaletteItem) = Markup.Core.Markup.Instance.Paletts.PalettsItems.Values.SelectMany(Function(list) list, Function(list, item) item).Where(Function(item) item.Item.BlockName = paletteKey)
+              If paletteItems.Count > 0 Then
+                paletts.Add(paletteKey, paletteItems.ElementAtOrDefault(0))
               End If
             End If
             contPal = paletts.ContainsKey(paletteKey)
@@ -202,12 +202,12 @@ Public Class MangelScriptIconHandler
           SetNodeThemeFieldValues(newNode, row)
 
           If contPal Then
-            Dim palette1 As Markup.Core.PaletteItem = paletts(paletteKey)
+            Dim paletteItem As Markup.Core.PaletteItem = paletts(paletteKey)
             If Not xmlDoc.GraphDoc.GeomGroupDefinitions.ContainsKey(paletteKey) Then
-              xmlDoc.GraphDoc.GeomGroupDefinitions.Add(palette1.XMLDoc.GraphDoc.GeomGroupDefinitions(paletteKey), paletteKey)
+              xmlDoc.GraphDoc.GeomGroupDefinitions.Add(paletteItem.XMLDoc.GraphDoc.GeomGroupDefinitions(paletteKey), paletteKey)
             End If
 
-            CType(newGSicon.Tag, TagDataMangelScript).PaletteItem = palette1
+            CType(newGSicon.Tag, TagDataMangelScript).PaletteItem = paletteItem
           End If
         Next
         ' This publishes once, after all icons have been added.
@@ -424,7 +424,7 @@ Public Class MangelScriptIconHandler
           ' Later draws reuse it, including its rotation and scale.
           If TagData.PaletteItemInstance Is Nothing Then
             Dim itemTemplate As ISHGGroupInstance = CType(TagData.PaletteItem.Item, ISHGGroupInstance)
-            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, CType(icon, TORTERIOPoint))
+            TagData.PaletteItemInstance = New ISHGGroupInstance(System.Guid.NewGuid.ToString, itemTemplate.BlockName, icon)
             groupInstance = TagData.PaletteItemInstance
             groupInstance.ScaleX = itemTemplate.ScaleX
             groupInstance.ScaleY = itemTemplate.ScaleY
@@ -574,14 +574,14 @@ Public Class MangelScriptIconHandler
     If icon.Document.GripPoints.Item(icon.Name + "ICO_0") Is Nothing Then
 
       If icon.ShowGripPoints Then
-        If CType(icon, ISHGBase).FixedScreen Then
-          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), CType(icon, ISHGBase).Document,
-                                                         -1, icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
-          CType(icon.Document.GripPoints.Item(CType(icon, ISHGBase).Name + "ICO_" + CStr(0)), ISHGGripPoint).FixedScreen = CType(icon, ISHGBase).FixedScreen
+        If icon.FixedScreen Then
+          icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y, 0), icon.Document,
+                                                         -1, icon, icon.IsReadonly), icon.Name + "ICO_" + CStr(0))
+          CType(icon.Document.GripPoints.Item(icon.Name + "ICO_" + CStr(0)), ISHGGripPoint).FixedScreen = icon.FixedScreen
         Else
           icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.X, icon.Y, 0),
-                                                         CType(icon, ISHGBase).Document, -1,
-                                                         icon, CType(icon, ISHGBase).IsReadonly), CType(icon, ISHGBase).Name + "ICO_" + CStr(0))
+                                                         icon.Document, -1,
+                                                         icon, icon.IsReadonly), icon.Name + "ICO_" + CStr(0))
         End If
       End If
 

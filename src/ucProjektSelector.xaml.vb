@@ -31,7 +31,7 @@ Partial Public Class ucProjektSelector
 
     Public Property NotAllowedMessage As String = String.Empty
 
-    Public ReadOnly Property StandortConverter As ProjektNameConverter
+    Public ReadOnly Property ProjektConverter As ProjektNameConverter
         Get
             Return m_ProjektConverter
 
@@ -60,7 +60,7 @@ Partial Public Class ucProjektSelector
         End If
     End Sub
 
-    Private Sub ucStandortSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub ucProjektSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If Not DesignerProperties.GetIsInDesignMode(Me) Then
             ' Clearing requires write permission and a group level below 600.
             btnClear.IsEnabled = m_SecPolicy.AllowWrite AndAlso m_SecPolicy.GroupLevel < 600
@@ -76,7 +76,7 @@ Partial Public Class ucProjektSelector
 
                 ' With a binding, the text follows the bound source; without one, it is set by
                 ' hand from ProjektNr.
-                txtText.SetBinding(TextBox.TextProperty, CType(Binding, BindingBase))
+                txtText.SetBinding(TextBox.TextProperty, Binding)
 
             Else
                 txtText.Text = m_ProjektConverter.Convert(ProjektNr, GetType(String), Nothing, CultureInfo.CurrentCulture)
