@@ -288,11 +288,11 @@ Partial Public Class ucPointCloudView
         ' throws if a resource key is missing.
         If spPointCloudSettings.Visibility = Visibility.Visible Then
             spPointCloudSettings.Visibility = Visibility.Collapsed
-            cmdShowMenuContent.Kind = CType(626, MahApps.Metro.IconPacks.PackIconMaterialKind)
+            cmdShowMenuContent.Kind = MahApps.Metro.IconPacks.PackIconMaterialKind.EyeBox
             cmdShowMenuContent.Foreground = FindResource("EyeBoxOpen")
         Else
             spPointCloudSettings.Visibility = Visibility.Visible
-            cmdShowMenuContent.Kind = CType(627, MahApps.Metro.IconPacks.PackIconMaterialKind)
+            cmdShowMenuContent.Kind = MahApps.Metro.IconPacks.PackIconMaterialKind.EyeBoxOutline
             cmdShowMenuContent.Foreground = FindResource("EyeBoxClose")
         End If
     End Sub
