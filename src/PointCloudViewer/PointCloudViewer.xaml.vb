@@ -242,8 +242,8 @@ Namespace PointCloudViewer
                 Browser.Name = "Browser"
 
                 p_ResourceHandler = New CEFResourceHandler()
-                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, 2)
-                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, 0)
+                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, CEFResourceHandler.HANDLER_POINTCLOUD)
+                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, CEFResourceHandler.HANDLER_DEFAULT)
 
                 Browser.ResourceRequestHandlerFactory = p_ResourceHandler
 
