@@ -19,11 +19,11 @@ Public Class CloudPoint
     ''' </summary>
     Public Shared Function CompareLasToPly(lasInput As String, lasOutput As String, plyGeometry As String, Optional useTree As Boolean = True, Optional pointCountToRead As Integer = 40000) As Boolean
         m_ErrorList = New List(Of String)
-        Dim facesEPPlus As Object
+        Dim plyFaces As Object
         If useTree Then
-            facesEPPlus = PlyReader.GetTree(plyGeometry, 20)
+            plyFaces = PlyReader.GetTree(plyGeometry, 20)
         Else
-            facesEPPlus = PlyReader.GetFaces(plyGeometry)
+            plyFaces = PlyReader.GetFaces(plyGeometry)
         End If
 
         Dim lasfile As New LasFile(lasInput)
@@ -66,7 +66,7 @@ Public Class CloudPoint
                                        Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, globalByteOffset), BitConverter.ToInt32(readBuffer, globalByteOffset + 4), BitConverter.ToInt32(readBuffer, globalByteOffset + 8)}
                                        Dim pnt() As Double = lasfile.LasInfo.Header.TransformPoint(XYZ)
                                        Dim myVoPN As New Vector3D(pnt(0), pnt(1), pnt(2))
-                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(myVoPN, facesEPPlus, globalByteOffset)
+                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(myVoPN, plyFaces, globalByteOffset)
                                        ' If GetColorFromDistance throws, this zero-filled array is
                                        ' still written, so the point becomes black and an error is
                                        ' logged.
