@@ -65,8 +65,8 @@ Public Class CloudPoint
                                        Dim globalByteOffset As Integer = pointIndex * blockSize
                                        Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, globalByteOffset), BitConverter.ToInt32(readBuffer, globalByteOffset + 4), BitConverter.ToInt32(readBuffer, globalByteOffset + 8)}
                                        Dim pnt() As Double = lasfile.LasInfo.Header.TransformPoint(XYZ)
-                                       Dim myVoPN As New Vector3D(pnt(0), pnt(1), pnt(2))
-                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(myVoPN, plyFaces, globalByteOffset)
+                                       Dim pointVector As New Vector3D(pnt(0), pnt(1), pnt(2))
+                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(pointVector, plyFaces, globalByteOffset)
                                        ' If GetColorFromDistance throws, this zero-filled array is
                                        ' still written, so the point becomes black and an error is
                                        ' logged.
@@ -77,7 +77,7 @@ Public Class CloudPoint
 
                                        Catch ex As Exception
                                            SyncLock m_ErrorList
-                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & myVoPN.X & ", " & myVoPN.Y & ", " & myVoPN.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
+                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & pointVector.X & ", " & pointVector.Y & ", " & pointVector.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
                                            End SyncLock
 
                                        End Try
