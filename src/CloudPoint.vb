@@ -304,13 +304,13 @@ Public Class CloudPoint
         For currentPoint = 0 To pointCount - 1
             ' Color is read from the last six bytes of each record, where CompareLasToPly writes it.
             Dim pointByte As Long = pointOffset + pointRecordLength * currentPoint + pointRecordLength - 6 'posOfColor
-            Dim alpha As UInt16 = ByteConverter.ReadUShort(ms, pointByte)
-            Dim beta As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 2)
-            Dim gamma As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 4)
+            Dim red As UInt16 = ByteConverter.ReadUShort(ms, pointByte)
+            Dim green As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 2)
+            Dim blue As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 4)
 
             ' Undoes CorrectColorForLas, then decodes using the same factor of 1000 that
             ' CompareLasToPly passes when encoding.
-            Dim dist = PointCloudMath.GetDistanceFromColor(alpha >> 8, beta >> 8, gamma >> 8, 1000)
+            Dim dist = PointCloudMath.GetDistanceFromColor(red >> 8, green >> 8, blue >> 8, 1000)
             Dim myColor = PointCloudMath.GetColorFromDistance(dist, minDist, maxDist, colors)
             Dim lasColor = PointCloudMath.CorrectColorForLas(myColor.R, myColor.G, myColor.B)
 
