@@ -460,27 +460,26 @@ Public Class PointCloudMath
     Private Const m_MinGreen As Single = 0
 
     ''' <summary>
-    ''' The local named green goes to the red channel and red goes to green. scaledVal 0 gives (0,
-    ''' 180, 0), 0.5 gives (255, 255, 0) and 1 gives (220, 0, 0). value must lie within the range,
-    ''' and minValue must differ from maxValue, or FromArgb or CInt throws.
+    ''' scaledVal 0 gives (0, 180, 0), 0.5 gives (255, 255, 0) and 1 gives (220, 0, 0). value must
+    ''' lie within the range, and minValue must differ from maxValue, or FromArgb or CInt throws.
     ''' </summary>
     Public Shared Function GetHeatColor(value As Double, minValue As Double, maxValue As Double) As System.Drawing.Color
         Dim scaledVal As Double
-        Dim red As Double = 0
         Dim green As Double = 0
+        Dim red As Double = 0
         Dim blue As Double
 
         scaledVal = (value - minValue) / (maxValue - minValue)
 
         If (scaledVal <= 0.5) Then
-            red = m_MaxGreen - (m_MaxGreen - m_MidGreen) * 2 * scaledVal
-            green = m_MidRed * (2 * scaledVal)
+            green = m_MaxGreen - (m_MaxGreen - m_MidGreen) * 2 * scaledVal
+            red = m_MidRed * (2 * scaledVal)
         Else
-            red = m_MidRed * (2 - (2 * scaledVal))
-            green = m_MaxRed - (m_MaxRed - m_MidRed) * (2 - (2 * scaledVal))
+            green = m_MidRed * (2 - (2 * scaledVal))
+            red = m_MaxRed - (m_MaxRed - m_MidRed) * (2 - (2 * scaledVal))
         End If
 
-        Return Drawing.Color.FromArgb(CInt(green), CInt(red), 0)
+        Return Drawing.Color.FromArgb(CInt(red), CInt(green), 0)
     End Function
 
     ''' <summary>
