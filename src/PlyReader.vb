@@ -42,13 +42,13 @@ Public Class PlyReader
                     If first Then
                         Dim count As Double = splitStringList(0)
                         Select Case count
-                            Case CDbl("0")
+                            Case 0
                                 Exit Select
-                            Case CDbl("1")
+                            Case 1
                                 Exit Select
-                            Case CDbl("2")
+                            Case 2
                                 Exit Select
-                            Case CDbl("3")
+                            Case 3
                                 Dim p1 As Integer = CInt(splitStringList(1))
                                 Dim p2 As Integer = CInt(splitStringList(2))
                                 Dim p3 As Integer = CInt(splitStringList(3))
@@ -61,7 +61,7 @@ Public Class PlyReader
 
                                 Dim face As New PlyFace(point1, point2, point3, p1, p2, p3)
                                 faces.Add(face)
-                            Case CDbl("4")
+                            Case 4
                                 Exit Select
                         End Select
                     Else
