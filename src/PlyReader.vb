@@ -145,10 +145,10 @@ Public Class PlyReader
                     For z = 1 To cz
                         ' Loop indices start at 1, so the centre of cell x is minX + (x - 0.5) * c
                         ' and its array index is x - 1.
-                        Dim cX2 As Double = (minX + (x * c - c / 2))
-                        Dim cY2 As Double = (minY + (y * c - c / 2))
-                        Dim cZ2 As Double = (minZ + (z * c - (c / 2)))
-                        Dim sphere As New PlySphere(cX2, cY2, cZ2, s, x, y, z)
+                        Dim centerX As Double = (minX + (x * c - c / 2))
+                        Dim centerY As Double = (minY + (y * c - c / 2))
+                        Dim centerZ As Double = (minZ + (z * c - (c / 2)))
+                        Dim sphere As New PlySphere(centerX, centerY, centerZ, s, x, y, z)
 
                         For Each face In faces
                             Dim minDist As Double = PointCloudMath.GetMinDistancePointToFaces(sphere.Center, {face}.ToList, 0)
