@@ -16,7 +16,7 @@ Public Class PlyReader
         Dim faces As New List(Of PlyFace)
 
         If IO.File.Exists(file) Then
-            Dim header As Boolean = False
+            Dim afterHeader As Boolean = False
             Dim first As Boolean = False
 
             Dim lines() As String = IO.File.ReadAllLines(file)
@@ -24,7 +24,7 @@ Public Class PlyReader
             For Each l In lines
                 Dim line As String = l.Trim
 
-                If header Then
+                If afterHeader Then
                     ' A fixed decimal point keeps parsing independent of the current culture.
                     Dim nfi As New NumberFormatInfo
                     nfi.NumberDecimalSeparator = "."
@@ -73,7 +73,7 @@ Public Class PlyReader
                 ' This is checked after parsing, so the end_header line itself is not read as
                 ' data.
                 If line.ToLower.Contains(End_Header.ToLower) Then
-                    header = True
+                    afterHeader = True
                 End If
             Next
 
