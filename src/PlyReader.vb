@@ -17,7 +17,7 @@ Public Class PlyReader
 
         If IO.File.Exists(file) Then
             Dim afterHeader As Boolean = False
-            Dim first As Boolean = False
+            Dim readingFaces As Boolean = False
 
             Dim lines() As String = IO.File.ReadAllLines(file)
 
@@ -36,10 +36,10 @@ Public Class PlyReader
                     ' without normals counts as a face, and a line with six or more values before
                     ' the first face counts as a vertex.
                     If splitStringList.Count < 6 Then
-                        first = True
+                        readingFaces = True
                     End If
 
-                    If first Then
+                    If readingFaces Then
                         Dim count As Double = splitStringList(0)
                         Select Case count
                             Case 0
