@@ -29,18 +29,18 @@ Public Class PlyReader
                     Dim nfi As New NumberFormatInfo
                     nfi.NumberDecimalSeparator = "."
 
-                    Dim splitStringList As List(Of Double) = (From entry In line.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim values As List(Of Double) = (From entry In line.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                                    Select Double.Parse(entry, nfi)).ToList
 
                     ' Vertices and faces are told apart only by column count. A vertex line
                     ' without normals counts as a face, and a line with six or more values before
                     ' the first face counts as a vertex.
-                    If splitStringList.Count < 6 Then
+                    If values.Count < 6 Then
                         readingFaces = True
                     End If
 
                     If readingFaces Then
-                        Dim count As Double = splitStringList(0)
+                        Dim count As Double = values(0)
                         Select Case count
                             Case 0
                                 Exit Select
@@ -49,9 +49,9 @@ Public Class PlyReader
                             Case 2
                                 Exit Select
                             Case 3
-                                Dim p1 As Integer = CInt(splitStringList(1))
-                                Dim p2 As Integer = CInt(splitStringList(2))
-                                Dim p3 As Integer = CInt(splitStringList(3))
+                                Dim p1 As Integer = CInt(values(1))
+                                Dim p2 As Integer = CInt(values(2))
+                                Dim p3 As Integer = CInt(values(3))
 
                                 ' A face can only refer to vertices read before it; an index
                                 ' beyond them throws ArgumentOutOfRangeException.
@@ -65,7 +65,7 @@ Public Class PlyReader
                                 Exit Select
                         End Select
                     Else
-                        Dim point As New PlyPoint(splitStringList(0), splitStringList(1), splitStringList(2), splitStringList(3), splitStringList(4), splitStringList(5))
+                        Dim point As New PlyPoint(values(0), values(1), values(2), values(3), values(4), values(5))
                         points.Add(point)
                     End If
                 End If
