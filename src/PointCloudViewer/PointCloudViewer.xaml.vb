@@ -450,8 +450,8 @@ Namespace PointCloudViewer
                 End If
                 ' Buffered scripts run after the defaults, so a queued camera or section call
                 ' overrides the default view.
-                For Each schnittScript In p_BufferedJavascript
-                    MainFrame.ExecuteJavaScriptAsync(schnittScript, "about:blank", 1)
+                For Each bufferedScript In p_BufferedJavascript
+                    MainFrame.ExecuteJavaScriptAsync(bufferedScript, "about:blank", 1)
                 Next
                 p_BufferedJavascript.Clear()
             End If
