@@ -608,8 +608,8 @@ Namespace PointCloudViewer
                 For Each schnittFile In System.IO.Directory.GetFiles(schnittPath)
                     If System.IO.Path.GetExtension(schnittFile).ToLower() = ".las" Then
                         Dim res = CloudPoint.GetPointsInBounds(schnittFile, p_Schnittbox)
-                        For Each tem In res
-                            tList.Add(New TORTERIOPoint(tem.X, tem.Y, tem.Z))
+                        For Each schnittPoint In res
+                            tList.Add(New TORTERIOPoint(schnittPoint.X, schnittPoint.Y, schnittPoint.Z))
                         Next
                     End If
                 Next
