@@ -106,7 +106,7 @@ Namespace PointCloudViewer
         End Property
 
         Public Function GetResourceRequestHandler(browserControl As IWebBrowser, browser As IBrowser, frame As IFrame, request As IRequest, isNavigation As Boolean, isDownload As Boolean, requestInitiator As String, ByRef disableDefaultHandling As Boolean) As IResourceRequestHandler Implements IResourceRequestHandlerFactory.GetResourceRequestHandler
-            Dim tmpUrl As String = ""
+            Dim matchedUrl As String = ""
             Dim folderName As String = ""
             Dim specialHandler As Integer = -1
             Dim fileName As String
@@ -117,7 +117,7 @@ Namespace PointCloudViewer
                 ' function is invoked.
                 For Each kvp In m_UrlDictionary
                     If request.Url.ToLower.StartsWith(kvp.Key) Then
-                        tmpUrl = kvp.Key
+                        matchedUrl = kvp.Key
                         folderName = kvp.Value.Invoke
                         If m_UrlHandlers.ContainsKey(kvp.Key) Then
                             specialHandler = m_UrlHandlers(kvp.Key)
@@ -125,13 +125,13 @@ Namespace PointCloudViewer
                     End If
                 Next
 
-                If Not String.IsNullOrWhiteSpace(tmpUrl) AndAlso Not String.IsNullOrWhiteSpace(folderName) AndAlso specialHandler > -1 Then
+                If Not String.IsNullOrWhiteSpace(matchedUrl) AndAlso Not String.IsNullOrWhiteSpace(folderName) AndAlso specialHandler > -1 Then
                     disableDefaultHandling = True
 
                     Select Case specialHandler
                         Case HANDLER_POINTCLOUD,
                             HANDLER_DEFAULT
-                            fileName = request.Url.Substring(tmpUrl.Length)
+                            fileName = request.Url.Substring(matchedUrl.Length)
                             fileName = System.Net.WebUtility.UrlDecode(fileName)
                             fileName = fileName.Replace("/", "\")
                             ' A leading backslash is removed because Path.Combine returns the
@@ -194,7 +194,7 @@ Namespace PointCloudViewer
 
                         Case HANDLER_RESOURCE
 
-                            fileName = request.Url.Substring(tmpUrl.Length)
+                            fileName = request.Url.Substring(matchedUrl.Length)
                             fileName = System.Net.WebUtility.UrlDecode(fileName)
                             fileName = fileName.Replace("/", "\")
                             If fileName.StartsWith("\") Then fileName = fileName.Substring(1)
@@ -219,11 +219,11 @@ Namespace PointCloudViewer
                         Case HANDLER_DYNAMIC
                             ' The decoded remainder after the prefix is passed to the content
                             ' function and also picks the MIME type.
-                            Dim s As String = request.Url.Substring(tmpUrl.Length)
+                            Dim s As String = request.Url.Substring(matchedUrl.Length)
                             s = System.Net.WebUtility.UrlDecode(s)
 
-                            If m_ContentDictionary.ContainsKey(tmpUrl) AndAlso m_ContentDictionary(tmpUrl) IsNot Nothing Then
-                                Dim buf() As Byte = m_ContentDictionary(tmpUrl).Invoke(s)
+                            If m_ContentDictionary.ContainsKey(matchedUrl) AndAlso m_ContentDictionary(matchedUrl) IsNot Nothing Then
+                                Dim buf() As Byte = m_ContentDictionary(matchedUrl).Invoke(s)
                                 If buf IsNot Nothing Then
                                     Return New CEFRequestHandler(New ResourceHandler With {
                                         .MimeType = TORTERIO.BLL.MimeTypeMappings.GetMimeForFile(s),
