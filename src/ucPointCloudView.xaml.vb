@@ -192,14 +192,14 @@ Partial Public Class ucPointCloudView
 
         For Each polyLine In lineRooms
             Dim newParts = New List(Of TORTERIOPoint)
-            Dim h2dBuffer As Double = 0
+            Dim zOffset As Double = 0
             If (Not polyLine.Points Is Nothing AndAlso polyLine.Points.Count > 0) Then
                 ' The Z offset of the first point applies to the whole room polygon; an empty
                 ' polyline keeps 0.
-                h2dBuffer = Me.PointCloudViewer.GetZOffset(polyLine.Points(0))
+                zOffset = Me.PointCloudViewer.GetZOffset(polyLine.Points(0))
             End If
             For Each vp3 In If(polyLine.Points, Enumerable.Empty(Of TORTERIOPoint)())
-                Dim transPoint = m_PointCloudViewer.TransformToPointcloud(New TORTERIOPoint(vp3.X, vp3.Y, vp3.Z), , h2dBuffer)
+                Dim transPoint = m_PointCloudViewer.TransformToPointcloud(New TORTERIOPoint(vp3.X, vp3.Y, vp3.Z), , zOffset)
                 ' List.Contains compares by value, so a repeated corner is shifted by 1e-8 toward
                 ' the previous point, first along X, then Y. With last (2,5) and a repeat (3,5),
                 ' the point becomes (2.99999999,5). If the repeat matches the last point in both X
@@ -221,7 +221,7 @@ Partial Public Class ucPointCloudView
 
             ' zChange is the index of the room and lineRooms.Count() is the total. The deferred
             ' query is enumerated again on each call.
-            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), zChange, 0.001 + h2dBuffer, polyLine.RKVId)
+            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), zChange, 0.001 + zOffset, polyLine.RKVId)
             zChange += 1
 
         Next
