@@ -186,7 +186,7 @@ Partial Public Class ucPointCloudView
         ' Gewerk are skipped.
         Dim lineRooms = From room As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                         Select room Where room.GewerkID = 49 AndAlso TypeOf room Is TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine Select TryCast(room, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine)
-        Dim zChange As Integer = 0
+        Dim roomIndex As Integer = 0
 
         m_PointCloudViewer.RemoveAllRooms()
 
@@ -219,10 +219,10 @@ Partial Public Class ucPointCloudView
                 newParts.Add(transPoint)
             Next
 
-            ' zChange is the index of the room and lineRooms.Count() is the total. The deferred
+            ' roomIndex is the index of the room and lineRooms.Count() is the total. The deferred
             ' query is enumerated again on each call.
-            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), zChange, 0.001 + zOffset, polyLine.RKVId)
-            zChange += 1
+            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), roomIndex, 0.001 + zOffset, polyLine.RKVId)
+            roomIndex += 1
 
         Next
         m_PointCloudViewer.SetRoomsForRoomSelect(lineRooms)
