@@ -432,7 +432,7 @@ Partial Public Class ucPointCloudView
         Dim zuRaumID = Baudokumentation.Core.Base.ZuRaumIdFromElement(dokuInfo, base)
         ' Panorama candidates are GewerkID 1001 objects with a 360-camera block name, excluding
         ' the base element itself by RKVId.
-        Dim baseDoxPoints = From basePanoPoint As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+        Dim basePanoPoints = From basePanoPoint As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                             Where basePanoPoint.GewerkID = 1001 And
                                     TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(basePanoPoint.BlockName) And
                                     basePanoPoint.RKVId <> myId
@@ -442,7 +442,7 @@ Partial Public Class ucPointCloudView
                                 raumid = Baudokumentation.Core.Base.ZuRaumIdFromElement(dokuInfo, basePanoPoint)
 
         ' Keeps neighbours less than 15 units away in 2D, ordered farthest first.
-        Dim neighbours = From point In baseDoxPoints Order By point.distance Descending Where point.distance < 15 Select point.basePanoPoint
+        Dim neighbours = From point In basePanoPoints Order By point.distance Descending Where point.distance < 15 Select point.basePanoPoint
 
         SetAnnotationsInPointCloud(neighbours)
     End Sub
