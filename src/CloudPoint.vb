@@ -39,11 +39,11 @@ Public Class CloudPoint
         Dim globalOffset = lasfile.LasInfo.Header.OffsetToPointData
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
 
         ' Example: offset 227, record length 34 and file length 3627 give (3627 - 227) / 34 = 100
         ' points.
-        Dim pointCount As Double = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim pointCount As Double = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         ' Each Parallel.For iteration handles this many consecutive points. With 40000 points per
         ' block, that is 100 iterations.
         Dim readPointCount As Integer = 400
@@ -157,9 +157,9 @@ Public Class CloudPoint
         lasfile.CopyHeader(lasInput, lasOutput)
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim pointCountOutputfile = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         ' Example: 1,000,000 points with pointCount 250,000 gives a step of 4.
         Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
 
@@ -231,9 +231,9 @@ Public Class CloudPoint
         lasfile.CopyHeader(lasInput, lasOutput)
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim pointCountOutputfile = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
 
         Dim pointsToReadPerEntry As Integer = 1
