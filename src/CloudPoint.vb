@@ -159,9 +159,9 @@ Public Class CloudPoint
         'build output
         Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim inputPointCount = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         ' Example: 1,000,000 points with pointCount 250,000 gives a step of 4.
-        Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
+        Dim desiredStepCount As Integer = Math.Ceiling(inputPointCount / pointCount)
 
         Dim recordLength = lasfile.LasInfo.Header.PointRecordLength
 
@@ -184,7 +184,7 @@ Public Class CloudPoint
                     ' The index runs up to the whole-file count, but only indexes inside the
                     ' bytes read are copied. Each block therefore contributes every step-th
                     ' record counted from its own start.
-                    For pointIncIndex = 0 To pointCountOutputfile Step desiredStepCount
+                    For pointIncIndex = 0 To inputPointCount Step desiredStepCount
 
                         If pointIncIndex * recordLength < readBytes Then
                             Dim newPointData(recordLength - 1) As Byte
@@ -233,8 +233,8 @@ Public Class CloudPoint
         'build output
         Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
-        Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
+        Dim inputPointCount = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim desiredStepCount As Integer = Math.Ceiling(inputPointCount / pointCount)
 
         Dim pointsToReadPerEntry As Integer = 1
 
@@ -248,7 +248,7 @@ Public Class CloudPoint
                 lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData
                 lasOutStream.Position = lasfile.LasInfo.Header.OffsetToPointData
 
-                For stepIndex = 0 To pointCountOutputfile - 1 Step desiredStepCount
+                For stepIndex = 0 To inputPointCount - 1 Step desiredStepCount
 
 
                     ' Absolute seek per kept record, so no stream state carries over between
