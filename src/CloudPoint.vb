@@ -48,7 +48,7 @@ Public Class CloudPoint
         ' block, that is 100 iterations.
         Dim readPointCount As Integer = 400
 
-        Dim blockSize As UShort = lasfile.LasInfo.Header.PointRecordLength
+        Dim recordLength As UShort = lasfile.LasInfo.Header.PointRecordLength
         ' Example: 34-byte records times 40000 points is a 1,360,000-byte block.
         Dim readBytes As Integer = lasfile.LasInfo.Header.PointRecordLength * pointCountToRead
         Dim readBuffer(readBytes - 1) As Byte
@@ -56,13 +56,13 @@ Public Class CloudPoint
         Dim CorrectByteRange = Sub(pointIndexSerial As Integer)
                                    Dim startIndex As Integer = pointIndexSerial * readPointCount
                                    ' The last range of a block ends at the last record read.
-                                   Dim endIndex As Integer = Math.Min(startIndex + readPointCount, readBytes \ blockSize) - 1
+                                   Dim endIndex As Integer = Math.Min(startIndex + readPointCount, readBytes \ recordLength) - 1
                                    For pointIndex = startIndex To endIndex
 
                                        ' This is an offset into the current block buffer, not into
                                        ' the file. X, Y and Z are the Int32 values at bytes 0, 4
                                        ' and 8 of each record.
-                                       Dim globalByteOffset As Integer = pointIndex * blockSize
+                                       Dim globalByteOffset As Integer = pointIndex * recordLength
                                        Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, globalByteOffset), BitConverter.ToInt32(readBuffer, globalByteOffset + 4), BitConverter.ToInt32(readBuffer, globalByteOffset + 8)}
                                        Dim pnt() As Double = lasfile.LasInfo.Header.TransformPoint(XYZ)
                                        Dim pointVector As New Vector3D(pnt(0), pnt(1), pnt(2))
@@ -85,7 +85,7 @@ Public Class CloudPoint
                                        ' The color occupies the last six bytes of the record as
                                        ' three little-endian 16-bit values. With 34-byte records,
                                        ' that is bytes 28 to 33.
-                                       Dim colorByteIndex As Integer = pointIndex * blockSize + blockSize - 6
+                                       Dim colorByteIndex As Integer = pointIndex * recordLength + recordLength - 6
 
                                        readBuffer(colorByteIndex) = colorArray(0) And 255
                                        readBuffer(colorByteIndex + 1) = (colorArray(0) And 65280) >> 8
@@ -118,7 +118,7 @@ Public Class CloudPoint
 
                     lasInStream.Read(readBuffer, 0, readBytes)
 
-                    Parallel.For(0, CInt(Math.Ceiling(readBytes / blockSize / readPointCount)), CorrectByteRange)
+                    Parallel.For(0, CInt(Math.Ceiling(readBytes / recordLength / readPointCount)), CorrectByteRange)
 
 
                     lasOutStream.Write(readBuffer, 0, readBytes)
@@ -238,7 +238,7 @@ Public Class CloudPoint
 
         Dim pointsToReadPerEntry As Integer = 1
 
-        Dim blockSize As UShort = lasfile.LasInfo.Header.PointRecordLength
+        Dim recordLength As UShort = lasfile.LasInfo.Header.PointRecordLength
 
         Dim readBytes As Integer = lasfile.LasInfo.Header.PointRecordLength * pointsToReadPerEntry
         Dim readBuffer(readBytes - 1) As Byte
@@ -253,7 +253,7 @@ Public Class CloudPoint
 
                     ' Absolute seek per kept record, so no stream state carries over between
                     ' iterations.
-                    lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData + (stepIndex * blockSize)
+                    lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData + (stepIndex * recordLength)
                     lasInStream.Read(readBuffer, 0, readBytes)
 
 
