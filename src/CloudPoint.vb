@@ -62,11 +62,11 @@ Public Class CloudPoint
                                        ' This is an offset into the current block buffer, not into
                                        ' the file. X, Y and Z are the Int32 values at bytes 0, 4
                                        ' and 8 of each record.
-                                       Dim globalByteOffset As Integer = pointIndex * recordLength
-                                       Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, globalByteOffset), BitConverter.ToInt32(readBuffer, globalByteOffset + 4), BitConverter.ToInt32(readBuffer, globalByteOffset + 8)}
+                                       Dim bufferByteOffset As Integer = pointIndex * recordLength
+                                       Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, bufferByteOffset), BitConverter.ToInt32(readBuffer, bufferByteOffset + 4), BitConverter.ToInt32(readBuffer, bufferByteOffset + 8)}
                                        Dim pnt() As Double = lasfile.LasInfo.Header.TransformPoint(XYZ)
                                        Dim pointVector As New Vector3D(pnt(0), pnt(1), pnt(2))
-                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(pointVector, plyFaces, globalByteOffset)
+                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(pointVector, plyFaces, bufferByteOffset)
                                        ' If GetColorFromDistance throws, this zero-filled array is
                                        ' still written, so the point becomes black and an error is
                                        ' logged.
@@ -77,7 +77,7 @@ Public Class CloudPoint
 
                                        Catch ex As Exception
                                            SyncLock m_ErrorList
-                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & pointVector.X & ", " & pointVector.Y & ", " & pointVector.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
+                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & pointVector.X & ", " & pointVector.Y & ", " & pointVector.Z & " Byteoffset: " & bufferByteOffset & vbCrLf & ex.ToString)
                                            End SyncLock
 
                                        End Try
