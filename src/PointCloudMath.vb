@@ -408,13 +408,13 @@ Public Class PointCloudMath
     ''' <returns></returns>
     Public Shared Function GetColorFromDistance(dist As Double, Optional scaleX As Double = 1000) As UInt16()
         Try
-            Dim tmpDist As Double = dist * scaleX
-            If tmpDist > m_MaxColourDist Then
-                tmpDist = m_MaxColourDist
+            Dim scaledDist As Double = dist * scaleX
+            If scaledDist > m_MaxColourDist Then
+                scaledDist = m_MaxColourDist
             End If
-            Dim iR As Long = (CLng(tmpDist) And &HFF0000) >> 16
-            Dim iG As Long = (CLng(tmpDist) And &HFF00) >> 8
-            Dim iB As Long = CLng(tmpDist) And &HFF
+            Dim iR As Long = (CLng(scaledDist) And &HFF0000) >> 16
+            Dim iG As Long = (CLng(scaledDist) And &HFF00) >> 8
+            Dim iB As Long = CLng(scaledDist) And &HFF
             Return {iR, iG, iB}
         Catch ex As Exception
             Return New UInt16(2) {}
