@@ -426,8 +426,7 @@ Public Class PointCloudMath
     ''' Inverse of the scaled encoder: R 0, G 5, B 220 gives 1500 / 1000 = 1.5.
     ''' </summary>
     Public Shared Function GetDistanceFromColor(r As Integer, g As Integer, b As Integer, Optional scaleX As Double = 1000) As Double
-        Dim dist As Double = ((r << 16) Or (g << 8) Or b) / scaleX
-        Return dist
+        Return ((r << 16) Or (g << 8) Or b) / scaleX
     End Function
 
     Public Shared Function GetDistanceFromColor(r As Integer, g As Integer, b As Integer, minDist As Double, maxDist As Double) As Double
