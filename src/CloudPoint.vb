@@ -19,11 +19,11 @@ Public Class CloudPoint
     ''' </summary>
     Public Shared Function CompareLasToPly(lasInput As String, lasOutput As String, plyGeometry As String, Optional useTree As Boolean = True, Optional pointCountToRead As Integer = 40000) As Boolean
         m_ErrorList = New List(Of String)
-        Dim facesEPPlus As Object
+        Dim plyFaces As Object
         If useTree Then
-            facesEPPlus = PlyReader.GetTree(plyGeometry, 20)
+            plyFaces = PlyReader.GetTree(plyGeometry, 20)
         Else
-            facesEPPlus = PlyReader.GetFaces(plyGeometry)
+            plyFaces = PlyReader.GetFaces(plyGeometry)
         End If
 
         Dim lasfile As New LasFile(lasInput)
@@ -39,16 +39,16 @@ Public Class CloudPoint
         Dim globalOffset = lasfile.LasInfo.Header.OffsetToPointData
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
 
         ' Example: offset 227, record length 34 and file length 3627 give (3627 - 227) / 34 = 100
         ' points.
-        Dim pointCount As Double = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim pointCount As Double = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         ' Each Parallel.For iteration handles this many consecutive points. With 40000 points per
         ' block, that is 100 iterations.
         Dim readPointCount As Integer = 400
 
-        Dim blockSize As UShort = lasfile.LasInfo.Header.PointRecordLength
+        Dim recordLength As UShort = lasfile.LasInfo.Header.PointRecordLength
         ' Example: 34-byte records times 40000 points is a 1,360,000-byte block.
         Dim readBytes As Integer = lasfile.LasInfo.Header.PointRecordLength * pointCountToRead
         Dim readBuffer(readBytes - 1) As Byte
@@ -56,17 +56,17 @@ Public Class CloudPoint
         Dim CorrectByteRange = Sub(pointIndexSerial As Integer)
                                    Dim startIndex As Integer = pointIndexSerial * readPointCount
                                    ' The last range of a block ends at the last record read.
-                                   Dim endIndex As Integer = Math.Min(startIndex + readPointCount, readBytes \ blockSize) - 1
+                                   Dim endIndex As Integer = Math.Min(startIndex + readPointCount, readBytes \ recordLength) - 1
                                    For pointIndex = startIndex To endIndex
 
                                        ' This is an offset into the current block buffer, not into
                                        ' the file. X, Y and Z are the Int32 values at bytes 0, 4
                                        ' and 8 of each record.
-                                       Dim globalByteOffset As Integer = pointIndex * blockSize
-                                       Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, globalByteOffset), BitConverter.ToInt32(readBuffer, globalByteOffset + 4), BitConverter.ToInt32(readBuffer, globalByteOffset + 8)}
+                                       Dim bufferByteOffset As Integer = pointIndex * recordLength
+                                       Dim XYZ() As Integer = {BitConverter.ToInt32(readBuffer, bufferByteOffset), BitConverter.ToInt32(readBuffer, bufferByteOffset + 4), BitConverter.ToInt32(readBuffer, bufferByteOffset + 8)}
                                        Dim pnt() As Double = lasfile.LasInfo.Header.TransformPoint(XYZ)
-                                       Dim myVoPN As New Vector3D(pnt(0), pnt(1), pnt(2))
-                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(myVoPN, facesEPPlus, globalByteOffset)
+                                       Dim pointVector As New Vector3D(pnt(0), pnt(1), pnt(2))
+                                       Dim distance = PointCloudMath.GetMinDistancePointToFaces(pointVector, plyFaces, bufferByteOffset)
                                        ' If GetColorFromDistance throws, this zero-filled array is
                                        ' still written, so the point becomes black and an error is
                                        ' logged.
@@ -77,7 +77,7 @@ Public Class CloudPoint
 
                                        Catch ex As Exception
                                            SyncLock m_ErrorList
-                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & myVoPN.X & ", " & myVoPN.Y & ", " & myVoPN.Z & " Byteoffset: " & globalByteOffset & vbCrLf & ex.ToString)
+                                               m_ErrorList.Add("Fehler beim ausrechnen der Farbe. P= " & pointVector.X & ", " & pointVector.Y & ", " & pointVector.Z & " Byteoffset: " & bufferByteOffset & vbCrLf & ex.ToString)
                                            End SyncLock
 
                                        End Try
@@ -85,7 +85,7 @@ Public Class CloudPoint
                                        ' The color occupies the last six bytes of the record as
                                        ' three little-endian 16-bit values. With 34-byte records,
                                        ' that is bytes 28 to 33.
-                                       Dim colorByteIndex As Integer = pointIndex * blockSize + blockSize - 6
+                                       Dim colorByteIndex As Integer = pointIndex * recordLength + recordLength - 6
 
                                        readBuffer(colorByteIndex) = colorArray(0) And 255
                                        readBuffer(colorByteIndex + 1) = (colorArray(0) And 65280) >> 8
@@ -118,7 +118,7 @@ Public Class CloudPoint
 
                     lasInStream.Read(readBuffer, 0, readBytes)
 
-                    Parallel.For(0, CInt(Math.Ceiling(readBytes / blockSize / readPointCount)), CorrectByteRange)
+                    Parallel.For(0, CInt(Math.Ceiling(readBytes / recordLength / readPointCount)), CorrectByteRange)
 
 
                     lasOutStream.Write(readBuffer, 0, readBytes)
@@ -157,11 +157,11 @@ Public Class CloudPoint
         lasfile.CopyHeader(lasInput, lasOutput)
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim inputPointCount = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
         ' Example: 1,000,000 points with pointCount 250,000 gives a step of 4.
-        Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
+        Dim desiredStepCount As Integer = Math.Ceiling(inputPointCount / pointCount)
 
         Dim recordLength = lasfile.LasInfo.Header.PointRecordLength
 
@@ -184,7 +184,7 @@ Public Class CloudPoint
                     ' The index runs up to the whole-file count, but only indexes inside the
                     ' bytes read are copied. Each block therefore contributes every step-th
                     ' record counted from its own start.
-                    For pointIncIndex = 0 To pointCountOutputfile Step desiredStepCount
+                    For pointIncIndex = 0 To inputPointCount Step desiredStepCount
 
                         If pointIncIndex * recordLength < readBytes Then
                             Dim newPointData(recordLength - 1) As Byte
@@ -231,14 +231,14 @@ Public Class CloudPoint
         lasfile.CopyHeader(lasInput, lasOutput)
 
         'build output
-        Dim lasOutputLength = New IO.FileInfo(lasInput).Length
+        Dim lasInputLength = New IO.FileInfo(lasInput).Length
         Dim newCount As Long = 0
-        Dim pointCountOutputfile = (lasOutputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
-        Dim desiredStepCount As Integer = Math.Ceiling(pointCountOutputfile / pointCount)
+        Dim inputPointCount = (lasInputLength - lasfile.LasInfo.Header.OffsetToPointData) / lasfile.LasInfo.Header.PointRecordLength
+        Dim desiredStepCount As Integer = Math.Ceiling(inputPointCount / pointCount)
 
         Dim pointsToReadPerEntry As Integer = 1
 
-        Dim blockSize As UShort = lasfile.LasInfo.Header.PointRecordLength
+        Dim recordLength As UShort = lasfile.LasInfo.Header.PointRecordLength
 
         Dim readBytes As Integer = lasfile.LasInfo.Header.PointRecordLength * pointsToReadPerEntry
         Dim readBuffer(readBytes - 1) As Byte
@@ -248,12 +248,12 @@ Public Class CloudPoint
                 lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData
                 lasOutStream.Position = lasfile.LasInfo.Header.OffsetToPointData
 
-                For stepIndex = 0 To pointCountOutputfile - 1 Step desiredStepCount
+                For stepIndex = 0 To inputPointCount - 1 Step desiredStepCount
 
 
                     ' Absolute seek per kept record, so no stream state carries over between
                     ' iterations.
-                    lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData + (stepIndex * blockSize)
+                    lasInStream.Position = lasfile.LasInfo.Header.OffsetToPointData + (stepIndex * recordLength)
                     lasInStream.Read(readBuffer, 0, readBytes)
 
 
@@ -304,13 +304,13 @@ Public Class CloudPoint
         For currentPoint = 0 To pointCount - 1
             ' Color is read from the last six bytes of each record, where CompareLasToPly writes it.
             Dim pointByte As Long = pointOffset + pointRecordLength * currentPoint + pointRecordLength - 6 'posOfColor
-            Dim alpha As UInt16 = ByteConverter.ReadUShort(ms, pointByte)
-            Dim beta As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 2)
-            Dim gamma As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 4)
+            Dim red As UInt16 = ByteConverter.ReadUShort(ms, pointByte)
+            Dim green As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 2)
+            Dim blue As UInt16 = ByteConverter.ReadUShort(ms, pointByte + 4)
 
             ' Undoes CorrectColorForLas, then decodes using the same factor of 1000 that
             ' CompareLasToPly passes when encoding.
-            Dim dist = PointCloudMath.GetDistanceFromColor(alpha >> 8, beta >> 8, gamma >> 8, 1000)
+            Dim dist = PointCloudMath.GetDistanceFromColor(red >> 8, green >> 8, blue >> 8, 1000)
             Dim myColor = PointCloudMath.GetColorFromDistance(dist, minDist, maxDist, colors)
             Dim lasColor = PointCloudMath.CorrectColorForLas(myColor.R, myColor.G, myColor.B)
 

@@ -16,42 +16,42 @@ Public Class PlyReader
         Dim faces As New List(Of PlyFace)
 
         If IO.File.Exists(file) Then
-            Dim header As Boolean = False
-            Dim first As Boolean = False
+            Dim afterHeader As Boolean = False
+            Dim readingFaces As Boolean = False
 
             Dim lines() As String = IO.File.ReadAllLines(file)
 
             For Each l In lines
                 Dim line As String = l.Trim
 
-                If header Then
+                If afterHeader Then
                     ' A fixed decimal point keeps parsing independent of the current culture.
                     Dim nfi As New NumberFormatInfo
                     nfi.NumberDecimalSeparator = "."
 
-                    Dim splitStringList As List(Of Double) = (From entry In line.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim values As List(Of Double) = (From entry In line.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                                    Select Double.Parse(entry, nfi)).ToList
 
                     ' Vertices and faces are told apart only by column count. A vertex line
                     ' without normals counts as a face, and a line with six or more values before
                     ' the first face counts as a vertex.
-                    If splitStringList.Count < 6 Then
-                        first = True
+                    If values.Count < 6 Then
+                        readingFaces = True
                     End If
 
-                    If first Then
-                        Dim count As Double = splitStringList(0)
+                    If readingFaces Then
+                        Dim count As Double = values(0)
                         Select Case count
-                            Case CDbl("0")
+                            Case 0
                                 Exit Select
-                            Case CDbl("1")
+                            Case 1
                                 Exit Select
-                            Case CDbl("2")
+                            Case 2
                                 Exit Select
-                            Case CDbl("3")
-                                Dim p1 As Integer = CInt(splitStringList(1))
-                                Dim p2 As Integer = CInt(splitStringList(2))
-                                Dim p3 As Integer = CInt(splitStringList(3))
+                            Case 3
+                                Dim p1 As Integer = CInt(values(1))
+                                Dim p2 As Integer = CInt(values(2))
+                                Dim p3 As Integer = CInt(values(3))
 
                                 ' A face can only refer to vertices read before it; an index
                                 ' beyond them throws ArgumentOutOfRangeException.
@@ -61,11 +61,11 @@ Public Class PlyReader
 
                                 Dim face As New PlyFace(point1, point2, point3, p1, p2, p3)
                                 faces.Add(face)
-                            Case CDbl("4")
+                            Case 4
                                 Exit Select
                         End Select
                     Else
-                        Dim point As New PlyPoint(splitStringList(0), splitStringList(1), splitStringList(2), splitStringList(3), splitStringList(4), splitStringList(5))
+                        Dim point As New PlyPoint(values(0), values(1), values(2), values(3), values(4), values(5))
                         points.Add(point)
                     End If
                 End If
@@ -73,7 +73,7 @@ Public Class PlyReader
                 ' This is checked after parsing, so the end_header line itself is not read as
                 ' data.
                 If line.ToLower.Contains(End_Header.ToLower) Then
-                    header = True
+                    afterHeader = True
                 End If
             Next
 
@@ -145,10 +145,10 @@ Public Class PlyReader
                     For z = 1 To cz
                         ' Loop indices start at 1, so the centre of cell x is minX + (x - 0.5) * c
                         ' and its array index is x - 1.
-                        Dim cX2 As Double = (minX + (x * c - c / 2))
-                        Dim cY2 As Double = (minY + (y * c - c / 2))
-                        Dim cZ2 As Double = (minZ + (z * c - (c / 2)))
-                        Dim sphere As New PlySphere(cX2, cY2, cZ2, s, x, y, z)
+                        Dim centerX As Double = (minX + (x * c - c / 2))
+                        Dim centerY As Double = (minY + (y * c - c / 2))
+                        Dim centerZ As Double = (minZ + (z * c - (c / 2)))
+                        Dim sphere As New PlySphere(centerX, centerY, centerZ, s, x, y, z)
 
                         For Each face In faces
                             Dim minDist As Double = PointCloudMath.GetMinDistancePointToFaces(sphere.Center, {face}.ToList, 0)

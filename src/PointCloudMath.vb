@@ -408,13 +408,13 @@ Public Class PointCloudMath
     ''' <returns></returns>
     Public Shared Function GetColorFromDistance(dist As Double, Optional scaleX As Double = 1000) As UInt16()
         Try
-            Dim tmpDist As Double = dist * scaleX
-            If tmpDist > m_MaxColourDist Then
-                tmpDist = m_MaxColourDist
+            Dim scaledDist As Double = dist * scaleX
+            If scaledDist > m_MaxColourDist Then
+                scaledDist = m_MaxColourDist
             End If
-            Dim iR As Long = (CLng(tmpDist) And &HFF0000) >> 16
-            Dim iG As Long = (CLng(tmpDist) And &HFF00) >> 8
-            Dim iB As Long = CLng(tmpDist) And &HFF
+            Dim iR As Long = (CLng(scaledDist) And &HFF0000) >> 16
+            Dim iG As Long = (CLng(scaledDist) And &HFF00) >> 8
+            Dim iB As Long = CLng(scaledDist) And &HFF
             Return {iR, iG, iB}
         Catch ex As Exception
             Return New UInt16(2) {}
@@ -426,8 +426,7 @@ Public Class PointCloudMath
     ''' Inverse of the scaled encoder: R 0, G 5, B 220 gives 1500 / 1000 = 1.5.
     ''' </summary>
     Public Shared Function GetDistanceFromColor(r As Integer, g As Integer, b As Integer, Optional scaleX As Double = 1000) As Double
-        Dim dist As Double = ((r << 16) Or (g << 8) Or b) / scaleX
-        Return dist
+        Return ((r << 16) Or (g << 8) Or b) / scaleX
     End Function
 
     Public Shared Function GetDistanceFromColor(r As Integer, g As Integer, b As Integer, minDist As Double, maxDist As Double) As Double
@@ -460,27 +459,26 @@ Public Class PointCloudMath
     Private Const m_MinGreen As Single = 0
 
     ''' <summary>
-    ''' The local named green goes to the red channel and red goes to green. scaledVal 0 gives (0,
-    ''' 180, 0), 0.5 gives (255, 255, 0) and 1 gives (220, 0, 0). value must lie within the range,
-    ''' and minValue must differ from maxValue, or FromArgb or CInt throws.
+    ''' scaledVal 0 gives (0, 180, 0), 0.5 gives (255, 255, 0) and 1 gives (220, 0, 0). value must
+    ''' lie within the range, and minValue must differ from maxValue, or FromArgb or CInt throws.
     ''' </summary>
     Public Shared Function GetHeatColor(value As Double, minValue As Double, maxValue As Double) As System.Drawing.Color
         Dim scaledVal As Double
-        Dim red As Double = 0
         Dim green As Double = 0
+        Dim red As Double = 0
         Dim blue As Double
 
         scaledVal = (value - minValue) / (maxValue - minValue)
 
         If (scaledVal <= 0.5) Then
-            red = m_MaxGreen - (m_MaxGreen - m_MidGreen) * 2 * scaledVal
-            green = m_MidRed * (2 * scaledVal)
+            green = m_MaxGreen - (m_MaxGreen - m_MidGreen) * 2 * scaledVal
+            red = m_MidRed * (2 * scaledVal)
         Else
-            red = m_MidRed * (2 - (2 * scaledVal))
-            green = m_MaxRed - (m_MaxRed - m_MidRed) * (2 - (2 * scaledVal))
+            green = m_MidRed * (2 - (2 * scaledVal))
+            red = m_MaxRed - (m_MaxRed - m_MidRed) * (2 - (2 * scaledVal))
         End If
 
-        Return Drawing.Color.FromArgb(CInt(green), CInt(red), 0)
+        Return Drawing.Color.FromArgb(CInt(red), CInt(green), 0)
     End Function
 
     ''' <summary>

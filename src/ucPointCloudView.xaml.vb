@@ -186,20 +186,20 @@ Partial Public Class ucPointCloudView
         ' Gewerk are skipped.
         Dim lineRooms = From room As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                         Select room Where room.GewerkID = 49 AndAlso TypeOf room Is TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine Select TryCast(room, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine)
-        Dim zChange As Integer = 0
+        Dim roomIndex As Integer = 0
 
         m_PointCloudViewer.RemoveAllRooms()
 
         For Each polyLine In lineRooms
             Dim newParts = New List(Of TORTERIOPoint)
-            Dim h2dBuffer As Double = 0
+            Dim zOffset As Double = 0
             If (Not polyLine.Points Is Nothing AndAlso polyLine.Points.Count > 0) Then
                 ' The Z offset of the first point applies to the whole room polygon; an empty
                 ' polyline keeps 0.
-                h2dBuffer = Me.PointCloudViewer.GetZOffset(polyLine.Points(0))
+                zOffset = Me.PointCloudViewer.GetZOffset(polyLine.Points(0))
             End If
             For Each vp3 In If(polyLine.Points, Enumerable.Empty(Of TORTERIOPoint)())
-                Dim transPoint = m_PointCloudViewer.TransformToPointcloud(New TORTERIOPoint(vp3.X, vp3.Y, vp3.Z), , h2dBuffer)
+                Dim transPoint = m_PointCloudViewer.TransformToPointcloud(New TORTERIOPoint(vp3.X, vp3.Y, vp3.Z), , zOffset)
                 ' List.Contains compares by value, so a repeated corner is shifted by 1e-8 toward
                 ' the previous point, first along X, then Y. With last (2,5) and a repeat (3,5),
                 ' the point becomes (2.99999999,5). If the repeat matches the last point in both X
@@ -219,10 +219,10 @@ Partial Public Class ucPointCloudView
                 newParts.Add(transPoint)
             Next
 
-            ' zChange is the index of the room and lineRooms.Count() is the total. The deferred
+            ' roomIndex is the index of the room and lineRooms.Count() is the total. The deferred
             ' query is enumerated again on each call.
-            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), zChange, 0.001 + h2dBuffer, polyLine.RKVId)
-            zChange += 1
+            m_PointCloudViewer.AddRoom(newParts, lineRooms.Count(), roomIndex, 0.001 + zOffset, polyLine.RKVId)
+            roomIndex += 1
 
         Next
         m_PointCloudViewer.SetRoomsForRoomSelect(lineRooms)
@@ -288,11 +288,11 @@ Partial Public Class ucPointCloudView
         ' throws if a resource key is missing.
         If spPointCloudSettings.Visibility = Visibility.Visible Then
             spPointCloudSettings.Visibility = Visibility.Collapsed
-            cmdShowMenuContent.Kind = CType(626, MahApps.Metro.IconPacks.PackIconMaterialKind)
+            cmdShowMenuContent.Kind = MahApps.Metro.IconPacks.PackIconMaterialKind.EyeBox
             cmdShowMenuContent.Foreground = FindResource("EyeBoxOpen")
         Else
             spPointCloudSettings.Visibility = Visibility.Visible
-            cmdShowMenuContent.Kind = CType(627, MahApps.Metro.IconPacks.PackIconMaterialKind)
+            cmdShowMenuContent.Kind = MahApps.Metro.IconPacks.PackIconMaterialKind.EyeBoxOutline
             cmdShowMenuContent.Foreground = FindResource("EyeBoxClose")
         End If
     End Sub
@@ -432,7 +432,7 @@ Partial Public Class ucPointCloudView
         Dim zuRaumID = Baudokumentation.Core.Base.ZuRaumIdFromElement(dokuInfo, base)
         ' Panorama candidates are GewerkID 1001 objects with a 360-camera block name, excluding
         ' the base element itself by RKVId.
-        Dim baseDoxPoints = From basePanoPoint As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+        Dim basePanoPoints = From basePanoPoint As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                             Where basePanoPoint.GewerkID = 1001 And
                                     TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(basePanoPoint.BlockName) And
                                     basePanoPoint.RKVId <> myId
@@ -442,7 +442,7 @@ Partial Public Class ucPointCloudView
                                 raumid = Baudokumentation.Core.Base.ZuRaumIdFromElement(dokuInfo, basePanoPoint)
 
         ' Keeps neighbours less than 15 units away in 2D, ordered farthest first.
-        Dim neighbours = From point In baseDoxPoints Order By point.distance Descending Where point.distance < 15 Select point.basePanoPoint
+        Dim neighbours = From point In basePanoPoints Order By point.distance Descending Where point.distance < 15 Select point.basePanoPoint
 
         SetAnnotationsInPointCloud(neighbours)
     End Sub

@@ -242,8 +242,8 @@ Namespace PointCloudViewer
                 Browser.Name = "Browser"
 
                 p_ResourceHandler = New CEFResourceHandler()
-                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, 2)
-                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, 0)
+                p_ResourceHandler.AddUrl(ConstPointCloudUrl, Function() TORTERIO.BLL.Baudoku.Base.PointcloudPath, CEFResourceHandler.HANDLER_POINTCLOUD)
+                p_ResourceHandler.AddUrl(ConstGeometryUrl, Function() TORTERIO.BLL.Baudoku.Base.GeometryPath, CEFResourceHandler.HANDLER_DEFAULT)
 
                 Browser.ResourceRequestHandlerFactory = p_ResourceHandler
 
@@ -450,8 +450,8 @@ Namespace PointCloudViewer
                 End If
                 ' Buffered scripts run after the defaults, so a queued camera or section call
                 ' overrides the default view.
-                For Each schnittScript In p_BufferedJavascript
-                    MainFrame.ExecuteJavaScriptAsync(schnittScript, "about:blank", 1)
+                For Each bufferedScript In p_BufferedJavascript
+                    MainFrame.ExecuteJavaScriptAsync(bufferedScript, "about:blank", 1)
                 Next
                 p_BufferedJavascript.Clear()
             End If
@@ -608,8 +608,8 @@ Namespace PointCloudViewer
                 For Each schnittFile In System.IO.Directory.GetFiles(schnittPath)
                     If System.IO.Path.GetExtension(schnittFile).ToLower() = ".las" Then
                         Dim res = CloudPoint.GetPointsInBounds(schnittFile, p_Schnittbox)
-                        For Each tem In res
-                            tList.Add(New TORTERIOPoint(tem.X, tem.Y, tem.Z))
+                        For Each schnittPoint In res
+                            tList.Add(New TORTERIOPoint(schnittPoint.X, schnittPoint.Y, schnittPoint.Z))
                         Next
                     End If
                 Next
