@@ -666,7 +666,7 @@ Public MustInherit Class BauBase
                     ' Markup elements and script icons can be deleted. Anything else comes from
                     ' the drawing itself.
                     If selectedCam.MarkupElementId <> String.Empty OrElse
-                        selectedCam.GraphObjectType = 12 Then
+                        selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon Then
 
                         Dim docTable As DataTable = Nothing
                         Dim message = "Wollen Sie den gewählten Standpunkt wirklich löschen?" & vbNewLine & vbNewLine
@@ -690,7 +690,7 @@ Public MustInherit Class BauBase
                                 Next
                             End If
 
-                            If selectedCam.GraphObjectType = 12 Then 'Script-Symbol
+                            If selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon Then 'Script-Symbol
                                 DeleteCamDB(ds, selectedCam)
                                 ReloadScriptIconHandler()
                             Else
@@ -713,7 +713,7 @@ Public MustInherit Class BauBase
     End Sub
 
     Sub DeleteCamDB(ds As TORTERIODataSource, selectedCam As ISHGBase)
-        If selectedCam.GraphObjectType = 12 AndAlso TypeOf selectedCam.Tag Is Kamera360ScriptIconHandler.TagDataGenericScript Then
+        If selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon AndAlso TypeOf selectedCam.Tag Is Kamera360ScriptIconHandler.TagDataGenericScript Then
             Dim info = CType(selectedCam.Tag, Kamera360ScriptIconHandler.TagDataGenericScript)
             FMBauDoku.DeletePosCam(ds, info.PosUid)
         End If
