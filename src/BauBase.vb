@@ -290,12 +290,11 @@ Public MustInherit Class BauBase
 
     Private Sub HandlePointCommand(point As TORTERIOPoint, doc As XMLDoc)
         If AddingNew Then
-            Dim currentPoint = CType(point, TORTERIOPoint)
             ' Only the first committed point inserts a position row. Later point commits just
             ' resume drawing and reselect.
             If m_FirstPoint Is Nothing Then
-                m_FirstPoint = currentPoint
-                SaveNewCamDBNew(currentPoint, m_Is360)
+                m_FirstPoint = point
+                SaveNewCamDBNew(point, m_Is360)
 
                 ' A 360° camera has no direction, so it can be saved right after placing. A normal
                 ' camera waits for the direction click in BaseMouseAction.
