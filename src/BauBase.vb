@@ -655,8 +655,8 @@ Public MustInherit Class BauBase
     Sub DeleteCam(ds As TORTERIODataSource)
         Try
             ' Exactly one selected object is required. With several selected, nothing happens.
-            Dim selectedObjects = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count = 1
-            If selectedObjects Then
+            Dim oneSelected = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count = 1
+            If oneSelected Then
                 Dim selectedCam = CType(XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
 
                 ' Only objects with GewerkID 1001, the value the camera markup is created with,
@@ -742,10 +742,10 @@ Public MustInherit Class BauBase
 
     Sub CamDocuments(ds As TORTERIODataSource)
         Try
-            Dim selectedObjects = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count > 0
+            Dim anySelected = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count > 0
 
 
-            If selectedObjects Then
+            If anySelected Then
                 ' Uses the first selected object even when several are selected, unlike DeleteCam.
                 Dim selectedCam = CType(XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
                 If selectedCam.GewerkID = 1001 Then
