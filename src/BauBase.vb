@@ -943,7 +943,7 @@ Public MustInherit Class BauBase
                 point = TORTERIO.TORTERIO2DEngine.Math.Math.RotateVector(New TORTERIOPoint(viewPort.RotationNullPoint.x, viewPort.RotationNullPoint.y), point, -XMLDoc.CurrentXMLDoc.GraphDoc.Rotation)
             End If
 
-            Dim domCamera = False
+            Dim placingComplete = False
             ' Database mode: the icon already exists from the first point, so each further click
             ' only turns a normal camera.
             If TypeOf m_AddedSymbol Is ISHGScriptIcon Then
@@ -961,14 +961,14 @@ Public MustInherit Class BauBase
                 If Not Me.m_UseDBForCams Then
                     If m_FirstPoint Is Nothing Then
                         m_FirstPoint = point
-                        domCamera = m_Is360
+                        placingComplete = m_Is360
                     Else
                         m_SecondPoint = point
-                        domCamera = Not m_Is360
+                        placingComplete = Not m_Is360
                     End If
 
                     If AddingNew Then
-                        If domCamera Then
+                        If placingComplete Then
                             ButtonSave.IsEnabled = True
                             If Not m_Is360 Then
                                 If Not m_AddedSymbol Is Nothing Then
