@@ -833,10 +833,10 @@ Public MustInherit Class BauBase
     End Sub
 
     Private Shared Function GetKameraScriptIconHandler() As Kamera360ScriptIconHandler
-        Dim tmpHandler = ISHGScriptIconManager.GetHandler("Kamera360ScriptIconHandler")
+        Dim handler = ISHGScriptIconManager.GetHandler("Kamera360ScriptIconHandler")
 
-        If tmpHandler IsNot Nothing AndAlso TypeOf tmpHandler Is Kamera360ScriptIconHandler Then
-            Return CType(tmpHandler, Kamera360ScriptIconHandler)
+        If handler IsNot Nothing AndAlso TypeOf handler Is Kamera360ScriptIconHandler Then
+            Return CType(handler, Kamera360ScriptIconHandler)
         Else
             ' Every caller depends on this handler being registered. Without it, the calling
             ' operation fails and is logged.
