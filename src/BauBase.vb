@@ -753,7 +753,7 @@ Public MustInherit Class BauBase
                     If cam360Rkv <> String.Empty Then
                         ' Write access in the document dialog follows SecPolicy, which must be set
                         ' before this runs.
-                        Dim frmRKVDoc = New DRARALIO.FDoc(ds, PlugInManager.Instance, 4000, 1, cam360Rkv, SecPolicy.AllowWrite)
+                        Dim frmRKVDoc = New DRARALIO.FDoc(ds, PlugInManager.Instance, MaengelViewModel.DocCatId, MaengelViewModel.DocWordId, cam360Rkv, SecPolicy.AllowWrite)
                         frmRKVDoc.ShowDialog()
                         RaiseOnSelectedGraphElementsChanged()
                     Else
@@ -1060,8 +1060,8 @@ Public MustInherit Class BauBase
                                 doc.Key = cam360Rkv
                                 ' Same category the document dialog in CamDocuments opens, so the
                                 ' new shot shows up there.
-                                doc.Category = 4000
-                                doc.Word = 1
+                                doc.Category = MaengelViewModel.DocCatId
+                                doc.Word = MaengelViewModel.DocWordId
                                 doc.Name = System.IO.Path.GetFileNameWithoutExtension(filename)
                                 doc.Label = doc.Name
                                 doc.Bezeichnung = doc.Name

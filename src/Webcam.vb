@@ -65,8 +65,8 @@ Public Class Webcam
                 doc.FileChangeDate = Now
                 doc.Key = m_RKVId
                 doc.KeyType = Documents.DocumentHelper.DocumentKeyType.RKVId
-                doc.Category = 4000
-                doc.Word = 1
+                doc.Category = MaengelViewModel.DocCatId
+                doc.Word = MaengelViewModel.DocWordId
                 Documents.DocumentHelper.AddDocument(doc, m_ds, TORTERIO.PlugInLib.PlugInManager.Instance, TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
             End If
         Catch ex As Exception

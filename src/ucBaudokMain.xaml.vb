@@ -116,8 +116,8 @@ Public Class ucBaudokMain
             AddHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
 
             ' Kategorien anlegen bzw. mit default-Werten auffüllen
-            FMDocuments.CreateCategory(FMBauDoku.DataSource, CStr(4000), "Baudokumentation", "BAUDOKUMENTATION", "Baudokumentation")
-            FMDocuments.CreateWord(FMBauDoku.DataSource, 4000, 1, "Foto")
+            FMDocuments.CreateCategory(FMBauDoku.DataSource, CStr(MaengelViewModel.DocCatId), "Baudokumentation", "BAUDOKUMENTATION", "Baudokumentation")
+            FMDocuments.CreateWord(FMBauDoku.DataSource, MaengelViewModel.DocCatId, MaengelViewModel.DocWordId, "Foto")
 
             FotoView.SecPolicy = m_SecPolicy
             PointCloudView.SecPolicy = m_SecPolicy
