@@ -223,7 +223,7 @@ Public Class ucBaudokMain
                     FotoView.NoCamSelected()
                     View360.NoCamSelected()
 
-                    If CDbl(element.GewerkID.ToString) = 1001 Then
+                    If element.GewerkID = 1001 Then
                         If TypeOf element Is ISHGGroupInstance Then
                             Dim editMode = False
                             If Markup.Core.Markup.Instance.MarkupActive AndAlso Not element.MarkupElementId = String.Empty Then
