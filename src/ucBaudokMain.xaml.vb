@@ -392,7 +392,7 @@ Public Class ucBaudokMain
             ' caught and shown with its exception text. The expander opens only when the selection
             ' succeeds.
             Case "FOTODOK_GoToMangel"
-                Dim posStr As String = Nothing
+                Dim errorText As String = Nothing
                 Try
                     Dim pos = e.NewValue.ToString().Split(";"c)
                     Dim mangelUid As String = pos(0)
@@ -407,10 +407,10 @@ Public Class ucBaudokMain
                         End If
                     End If
                 Catch ex As Exception
-                    posStr = ex.ToString()
+                    errorText = ex.ToString()
                 End Try
-                If posStr IsNot Nothing Then
-                    MsgBox("Es konnte nicht zu dem gewünschten Element navigiert werden!" & vbNewLine & posStr, vbExclamation)
+                If errorText IsNot Nothing Then
+                    MsgBox("Es konnte nicht zu dem gewünschten Element navigiert werden!" & vbNewLine & errorText, vbExclamation)
                 End If
 
         End Select
