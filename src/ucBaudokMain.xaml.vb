@@ -327,12 +327,12 @@ Public Class ucBaudokMain
                 End If
             Case "DOX_ElementPositioning_ElementUpdated"
                 If PointCloudView.PointCloudViewer IsNot Nothing Then
-                    Dim mu As Object = e.NewValue
+                    Dim hid As Object = e.NewValue
                     ' Matches graph objects by HID with a late-bound comparison and takes Z from
                     ' the first match only.
-                    Dim ele = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().Where(Function(element) CObj(element.HID) = mu).ToArray()
+                    Dim ele = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().Where(Function(element) CObj(element.HID) = hid).ToArray()
                     If ele.Length > 0 Then
-                        PointCloudView.PointCloudViewer.UpdateObjektZ(mu, ele(0).Z)
+                        PointCloudView.PointCloudViewer.UpdateObjektZ(hid, ele(0).Z)
                     End If
                     PointCloudView.LoadPCDoxElements()
                 End If
