@@ -458,9 +458,9 @@ Public Class ucBaudokMain
     ''' Ersten vorhandenen Markup Header für das Baudokumentationsmarkup
     ''' </summary>
     Public Shared Function SelectDefaultMarkupHeaderUID(Optional markupName As String = "Baudokumentation_Kameras") As Guid?
-        Dim ucDT As DataTable = Markup.Core.DBLayer.SelectHeader(FMBauDoku.DataSource, Markup.Core.Markup.DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), "%", markupName)
-        If ucDT IsNot Nothing AndAlso ucDT.Rows.Count > 0 Then
-            Return ucDT.Rows(0).Item("UID")
+        Dim headerDT As DataTable = Markup.Core.DBLayer.SelectHeader(FMBauDoku.DataSource, Markup.Core.Markup.DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), "%", markupName)
+        If headerDT IsNot Nothing AndAlso headerDT.Rows.Count > 0 Then
+            Return headerDT.Rows(0).Item("UID")
         End If
         Return Nothing
     End Function
