@@ -501,11 +501,6 @@ Public Class ucBaudokMain
         If Not viewType = ViewerType.Foto360 AndAlso View360.PannellumViewer IsNot Nothing Then
             View360.PannellumViewer.SetViewAngles(90 - Phi, Theta - 180)
         End If
-
-        If viewType = ViewerType.Foto360 Then
-            Dim lokHorizontalRad = Math.DegreeToRad(180 - horizontal)
-            Dim lokVerticalRad = Math.DegreeToRad(90 - vertical)
-        End If
     End Sub
 
     Public Sub PopulateSnapPoints([base] As ISHGBase)
