@@ -95,7 +95,7 @@ Public Class BaudokMain
 
         Try
 
-            Dim dic As Dictionary(Of String, String) = New Dictionary(Of String, String)
+            Dim dic As Dictionary(Of String, String)
 
             dic = FMCommon.GetIndividuelleModulText(Me.m_DataSource, ProvidedName)
 
