@@ -57,8 +57,8 @@ Public Class BaudokMain
     Public Overrides Function InitializePlugIn(ByVal GraphDoc As TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, ByVal CurrXMLDoc As XMLStructure.XMLDocument.XMLDoc) As Boolean
 
         ' Das soll ganz oben stehen, da dies für die MangelScriptIconHandler Verwendung im XMLViewerCreator.vb relevant ist.
-        TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.RegisterHandler((New MangelScriptIconHandler(m_DataSource)))
-        TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.RegisterHandler((New Kamera360ScriptIconHandler(m_DataSource)))
+        TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.RegisterHandler(New MangelScriptIconHandler(m_DataSource))
+        TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.RegisterHandler(New Kamera360ScriptIconHandler(m_DataSource))
 
     End Function
 
