@@ -195,14 +195,14 @@ Public Class Kamera360ScriptIconHandler
     End Sub
     Private Sub SetNodeThemeFieldValues(node As TORTERIOGraphNode, row As DataRow)
         'IMPORTANT
-        Dim IsAlreadySuspended As Boolean = False
+        Dim suspendedHere As Boolean = False
         ' Suspend only if the caller has not already done so. Inside the load loop the document is
         ' already suspended, so the resume below is skipped and the outer batch is not ended
         ' early.
         If (CurrentXMLDoc.IsAESuspended = False) Then
             CurrentXMLDoc.SuspendAE()
             CurrentXMLDoc.GraphDoc.SuspendAE()
-            IsAlreadySuspended = True
+            suspendedHere = True
         End If
 
         Dim ntfv = node.ThemeFieldValues
@@ -213,7 +213,7 @@ Public Class Kamera360ScriptIconHandler
         ntfv("INFO") = row("RKV_ID").ToString
         ntfv("ZU_RAUM_ID") = row("ZU_RKV_ID").ToString
 
-        If (IsAlreadySuspended) Then
+        If (suspendedHere) Then
             CurrentXMLDoc.ResumeAE()
             CurrentXMLDoc.GraphDoc.ResumeAE()
         End If
