@@ -279,7 +279,7 @@ Public Class Kamera360ScriptIconHandler
                 ' by the same ratio. For an 80 px bitmap drawn 40 px wide, nScaling is 0.5, the
                 ' height is halved, and the anchor (40,40) moves to (20,20).
                 Dim nWidth As Integer = icon.Document.TransformDist2d(m_LocationPinWidthModel * icon.ScaleX)
-                Dim nScaling = CDbl(nWidth) / m_LocationPin.Width
+                Dim nScaling = nWidth / m_LocationPin.Width
                 Dim nHeight = m_LocationPin.Height * nScaling
 
                 Dim tTrans2 = g.Transform.Clone
@@ -442,7 +442,7 @@ Public Class Kamera360ScriptIconHandler
             ' inclusive.
             If tData.PaletteItemInstance Is Nothing Then
                 ' Falls gar kein BlockInstance geladen -> Pruefung reicht
-                Dim tBounds = CType(icon.Tag, TagDataGenericScript).Bounds
+                Dim tBounds = tData.Bounds
                 Dim tTopLeftV2 = tBounds.Location
                 Dim tBoundsV2 = New SizeF(tBounds.Width, tBounds.Height)
                 If Point.X >= tTopLeftV2.X AndAlso
