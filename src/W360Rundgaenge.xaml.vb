@@ -843,8 +843,8 @@ Public Class W360Rundgaenge
 						' AndAlso short-circuits, so the question is only asked when an update is
 						' needed and no download is running.
 						If (bCheckUpdate AndAlso Not IsDownloadingTemplate AndAlso MsgBox("Es wurde eine neue Version der Vorlage für die 360°-Dokumentation gefunden!" & vbCrLf & vbCrLf & "Möchten Sie die neue Version herunterladen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo, "360° Dokumentation...") = MsgBoxResult.Yes) Then
-							Dim oTemplate As TORTERIO.WProgress = TORTERIO.WProgress.ShowProgress("Die Vorlage der 360°-Dokumentation wird aktualisiert.")
-							Await DownloadTemplate(oCurrentModified.Value.DateTime, oTemplate)
+							Dim oProgress As TORTERIO.WProgress = TORTERIO.WProgress.ShowProgress("Die Vorlage der 360°-Dokumentation wird aktualisiert.")
+							Await DownloadTemplate(oCurrentModified.Value.DateTime, oProgress)
 						End If
 					End If
 				End If
