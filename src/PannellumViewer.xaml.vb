@@ -661,8 +661,8 @@ Partial Public Class PannellumViewer
                 className = "custom-pnlm-gear"
                 If spot.doxElement IsNot Nothing Then
 
-                    Dim intSprache = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
-                    Dim targetSymbolName = DataElementPosition.SelectAssignedMarkupSymbolName(m_DataSource, spot.doxElement.TypeId, DataSettings.SpecialFunctions.GetSymbRepresentation(TORTERIO.BLL.FMBauDoku.DataSource, FixedGUIDs.BAUDOK_AppSpaceUid, intSprache))
+                    Dim userId = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+                    Dim targetSymbolName = DataElementPosition.SelectAssignedMarkupSymbolName(m_DataSource, spot.doxElement.TypeId, DataSettings.SpecialFunctions.GetSymbRepresentation(TORTERIO.BLL.FMBauDoku.DataSource, FixedGUIDs.BAUDOK_AppSpaceUid, userId))
 
                     If Not String.IsNullOrWhiteSpace(targetSymbolName) Then
                         If Markup.Core.Markup.Instance.Paletts.GetPaletItemBySymbolName(targetSymbolName) IsNot Nothing Then
