@@ -336,8 +336,8 @@ Partial Public Class PannellumViewer
         ' of the photo that is still current. Subtracting it turns m_Yaw back into an uncorrected
         ' yaw before the new list is loaded. It is only subtracted when SetCurrentFile added it.
         If m_ScripWinkelKorrektur = False Then
-            Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
-            m_Yaw -= CorrectAlandYAW
+            Dim previousCorrection = Me.GetCurrentWinkelKorrektur
+            m_Yaw -= previousCorrection
         End If
         '2022-01-25: Es muss zwischen den Fotos die Winkeränderung in % (Januar) im Vergleich zu absoluten Winkeländerungen im Vorzeichen(Nov.2021) berücksichtigt werden
         m_ScripWinkelKorrektur = True
@@ -379,8 +379,8 @@ Partial Public Class PannellumViewer
         If m_ScripWinkelKorrektur = False Then
             ' Wenn das Flag m_ScripWinkelKorrektur falsch ist, wurde schon ein Foto geladen und die Winkelkorrektur
             ' muss noch zurückgesetzt werden
-            Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
-            m_Yaw -= CorrectAlandYAW
+            Dim previousCorrection = Me.GetCurrentWinkelKorrektur
+            m_Yaw -= previousCorrection
             '2022-01-25: Es muss zwischen den Fotos die Winkeränderung in % (Januar) im Vergleich zu absoluten Winkeländerungen im Vorzeichen(Nov.2021) berücksichtigt werden
         End If
         ' From here on, m_Yaw contains this photo's correction, so the next switch has to undo it.
