@@ -629,8 +629,7 @@ Partial Public Class PannellumViewer
     Private Function GetMangelStatusFilter() As MangelStatus()
         ' Only unknown_ is returned. In AddHotSpotIntoViewer, open and closed defects therefore
         ' always pass the status check.
-        Dim list = {MangelStatus.unknown_}
-        Return list
+        Return {MangelStatus.unknown_}
     End Function
     ''' <summary>
     ''' Fügt einen Hotspot mit den angegebenen Eigenschaften hinzu
