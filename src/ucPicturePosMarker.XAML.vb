@@ -281,7 +281,7 @@ Partial Public Class ucPicturePosMarker
             If m_CurrentMarker IsNot Nothing Then
                 ' Detach before replacing, so position changes on the old marker no longer update
                 ' this control.
-                RemoveHandler CType(m_CurrentMarker, PictureMarker).PositionChanged, AddressOf CurrentMarkerChanged
+                RemoveHandler m_CurrentMarker.PositionChanged, AddressOf CurrentMarkerChanged
             End If
 
             m_CurrentMarker = value
@@ -289,7 +289,7 @@ Partial Public Class ucPicturePosMarker
             If m_CurrentMarker IsNot Nothing Then
                 AddHandler m_CurrentMarker.PositionChanged, AddressOf CurrentMarkerChanged
                 ' Refresh the label, drawing and PosChanged at once for the new marker.
-                CurrentMarkerChanged(CType(m_CurrentMarker, PictureMarker).Position)
+                CurrentMarkerChanged(m_CurrentMarker.Position)
             Else
                 CurrentMarkerChanged(Nothing)
             End If
@@ -367,10 +367,10 @@ Partial Public Class ucPicturePosMarker
         Dim position As New Point
 
         If m_CurrentMarker IsNot Nothing Then
-            posX = CType(m_CurrentMarker, PictureMarker).Position.X
-            posY = CType(m_CurrentMarker, PictureMarker).Position.Y
+            posX = m_CurrentMarker.Position.X
+            posY = m_CurrentMarker.Position.Y
 
-            position = CType(m_CurrentMarker, PictureMarker).Position
+            position = m_CurrentMarker.Position
         End If
 
         lPosition.Content = "X: " & posX & " Y: " & posY
