@@ -167,10 +167,10 @@ Public Class uc360View
         Dim roomId = Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, m_Kamera)
         Dim neighbours = From kamera In XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)()
                        Where kamera.GewerkID = 1001 AndAlso Baudoku.Base.Check360KameraBlockName(kamera.BlockName) AndAlso kamera.RKVId <> m_Kamera.RKVId AndAlso
-                           TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(m_Kamera, CType(kamera, TORTERIOGeometrics.TORTERIOPoint)) < 15
+                           TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(m_Kamera, kamera) < 15
         For Each kamera In neighbours
             ' The plan grip turns by Theta = -angle - 90 and the viewer's yaw is Theta - 180.
-            Dim yaw = -TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(CType(m_Kamera, TORTERIOGeometrics.TORTERIOPoint), kamera)) - 270
+            Dim yaw = -TORTERIO.TORTERIO2DEngine.Math.Math.RadToDegree(TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(m_Kamera, kamera)) - 270
             Dim spotType = If(Baudokumentation.Core.Base.ZuRaumIdFromElement(Current360DokuInfo, kamera) = roomId, HotSpotType.MangelInside, HotSpotType.MangelOutside)
             m_PannellumViewer.AddHotSpot(Nothing, Right(kamera.RKVId, 3), yaw, 0, spotType, kamera.RKVId, "KAMERA_" & kamera.RKVId, standpunktRkvId:=kamera.RKVId)
         Next
