@@ -261,7 +261,7 @@ Public Class ucBaudokMain
                                 ' The photo date is read before SelectedElement is replaced, so
                                 ' the newly selected camera opens at the same date. The date is
                                 ' Nothing when no photo is shown.
-                                Dim currDate = CType(View360.PannellumViewer.GetCurrentFoto(), BauFoto360)?.FotoDate
+                                Dim currDate = View360.PannellumViewer.GetCurrentFoto()?.FotoDate
                                 View360.PannellumViewer.SelectedElement = element
                                 View360.LoadImages(element, currDate)
                             End If
