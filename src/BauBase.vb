@@ -249,8 +249,8 @@ Public MustInherit Class BauBase
             ' The key is per instance, so repeated starts register the handler only once per
             ' document.
             If graphDoc.ExistEventHandler(m_CommandCommitHandlerKey) = False Then
-                Dim h = New ISHGDocument.CommandCommitAbort(AddressOf OnCommandCommitAbort)
-                graphDoc.AddEventHandler(m_CommandCommitHandlerKey, h)
+                Dim handler = New ISHGDocument.CommandCommitAbort(AddressOf OnCommandCommitAbort)
+                graphDoc.AddEventHandler(m_CommandCommitHandlerKey, handler)
             End If
             Return True
         End If
