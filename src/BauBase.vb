@@ -249,8 +249,8 @@ Public MustInherit Class BauBase
             ' The key is per instance, so repeated starts register the handler only once per
             ' document.
             If graphDoc.ExistEventHandler(m_CommandCommitHandlerKey) = False Then
-                Dim h = New ISHGDocument.CommandCommitAbort(AddressOf OnCommandCommitAbort)
-                graphDoc.AddEventHandler(m_CommandCommitHandlerKey, h)
+                Dim handler = New ISHGDocument.CommandCommitAbort(AddressOf OnCommandCommitAbort)
+                graphDoc.AddEventHandler(m_CommandCommitHandlerKey, handler)
             End If
             Return True
         End If
@@ -290,12 +290,11 @@ Public MustInherit Class BauBase
 
     Private Sub HandlePointCommand(point As TORTERIOPoint, doc As XMLDoc)
         If AddingNew Then
-            Dim currentPoint = CType(point, TORTERIOPoint)
             ' Only the first committed point inserts a position row. Later point commits just
             ' resume drawing and reselect.
             If m_FirstPoint Is Nothing Then
-                m_FirstPoint = currentPoint
-                SaveNewCamDBNew(currentPoint, m_Is360)
+                m_FirstPoint = point
+                SaveNewCamDBNew(point, m_Is360)
 
                 ' A 360° camera has no direction, so it can be saved right after placing. A normal
                 ' camera waits for the direction click in BaseMouseAction.
@@ -656,8 +655,8 @@ Public MustInherit Class BauBase
     Sub DeleteCam(ds As TORTERIODataSource)
         Try
             ' Exactly one selected object is required. With several selected, nothing happens.
-            Dim selectedObjects = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count = 1
-            If selectedObjects Then
+            Dim oneSelected = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count = 1
+            If oneSelected Then
                 Dim selectedCam = CType(XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
 
                 ' Only objects with GewerkID 1001, the value the camera markup is created with,
@@ -666,7 +665,7 @@ Public MustInherit Class BauBase
                     ' Markup elements and script icons can be deleted. Anything else comes from
                     ' the drawing itself.
                     If selectedCam.MarkupElementId <> String.Empty OrElse
-                        selectedCam.GraphObjectType = 12 Then
+                        selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon Then
 
                         Dim docTable As DataTable = Nothing
                         Dim message = "Wollen Sie den gewählten Standpunkt wirklich löschen?" & vbNewLine & vbNewLine
@@ -690,7 +689,7 @@ Public MustInherit Class BauBase
                                 Next
                             End If
 
-                            If selectedCam.GraphObjectType = 12 Then 'Script-Symbol
+                            If selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon Then 'Script-Symbol
                                 DeleteCamDB(ds, selectedCam)
                                 ReloadScriptIconHandler()
                             Else
@@ -713,7 +712,7 @@ Public MustInherit Class BauBase
     End Sub
 
     Sub DeleteCamDB(ds As TORTERIODataSource, selectedCam As ISHGBase)
-        If selectedCam.GraphObjectType = 12 AndAlso TypeOf selectedCam.Tag Is Kamera360ScriptIconHandler.TagDataGenericScript Then
+        If selectedCam.GraphObjectType = GraphObjectType.TORTERIOScriptIcon AndAlso TypeOf selectedCam.Tag Is Kamera360ScriptIconHandler.TagDataGenericScript Then
             Dim info = CType(selectedCam.Tag, Kamera360ScriptIconHandler.TagDataGenericScript)
             FMBauDoku.DeletePosCam(ds, info.PosUid)
         End If
@@ -743,10 +742,10 @@ Public MustInherit Class BauBase
 
     Sub CamDocuments(ds As TORTERIODataSource)
         Try
-            Dim selectedObjects = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count > 0
+            Dim anySelected = XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count > 0
 
 
-            If selectedObjects Then
+            If anySelected Then
                 ' Uses the first selected object even when several are selected, unlike DeleteCam.
                 Dim selectedCam = CType(XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
                 If selectedCam.GewerkID = 1001 Then
@@ -754,7 +753,7 @@ Public MustInherit Class BauBase
                     If cam360Rkv <> String.Empty Then
                         ' Write access in the document dialog follows SecPolicy, which must be set
                         ' before this runs.
-                        Dim frmRKVDoc = New DRARALIO.FDoc(ds, PlugInManager.Instance, 4000, 1, cam360Rkv, SecPolicy.AllowWrite)
+                        Dim frmRKVDoc = New DRARALIO.FDoc(ds, PlugInManager.Instance, MaengelViewModel.DocCatId, MaengelViewModel.DocWordId, cam360Rkv, SecPolicy.AllowWrite)
                         frmRKVDoc.ShowDialog()
                         RaiseOnSelectedGraphElementsChanged()
                     Else
@@ -834,10 +833,10 @@ Public MustInherit Class BauBase
     End Sub
 
     Private Shared Function GetKameraScriptIconHandler() As Kamera360ScriptIconHandler
-        Dim tmpHandler = ISHGScriptIconManager.GetHandler("Kamera360ScriptIconHandler")
+        Dim handler = ISHGScriptIconManager.GetHandler("Kamera360ScriptIconHandler")
 
-        If tmpHandler IsNot Nothing AndAlso TypeOf tmpHandler Is Kamera360ScriptIconHandler Then
-            Return CType(tmpHandler, Kamera360ScriptIconHandler)
+        If handler IsNot Nothing AndAlso TypeOf handler Is Kamera360ScriptIconHandler Then
+            Return CType(handler, Kamera360ScriptIconHandler)
         Else
             ' Every caller depends on this handler being registered. Without it, the calling
             ' operation fails and is logged.
@@ -944,7 +943,7 @@ Public MustInherit Class BauBase
                 point = TORTERIO.TORTERIO2DEngine.Math.Math.RotateVector(New TORTERIOPoint(viewPort.RotationNullPoint.x, viewPort.RotationNullPoint.y), point, -XMLDoc.CurrentXMLDoc.GraphDoc.Rotation)
             End If
 
-            Dim domCamera = False
+            Dim placingComplete = False
             ' Database mode: the icon already exists from the first point, so each further click
             ' only turns a normal camera.
             If TypeOf m_AddedSymbol Is ISHGScriptIcon Then
@@ -962,14 +961,14 @@ Public MustInherit Class BauBase
                 If Not Me.m_UseDBForCams Then
                     If m_FirstPoint Is Nothing Then
                         m_FirstPoint = point
-                        domCamera = m_Is360
+                        placingComplete = m_Is360
                     Else
                         m_SecondPoint = point
-                        domCamera = Not m_Is360
+                        placingComplete = Not m_Is360
                     End If
 
                     If AddingNew Then
-                        If domCamera Then
+                        If placingComplete Then
                             ButtonSave.IsEnabled = True
                             If Not m_Is360 Then
                                 If Not m_AddedSymbol Is Nothing Then
@@ -1061,8 +1060,8 @@ Public MustInherit Class BauBase
                                 doc.Key = cam360Rkv
                                 ' Same category the document dialog in CamDocuments opens, so the
                                 ' new shot shows up there.
-                                doc.Category = 4000
-                                doc.Word = 1
+                                doc.Category = MaengelViewModel.DocCatId
+                                doc.Word = MaengelViewModel.DocWordId
                                 doc.Name = System.IO.Path.GetFileNameWithoutExtension(filename)
                                 doc.Label = doc.Name
                                 doc.Bezeichnung = doc.Name

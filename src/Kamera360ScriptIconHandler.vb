@@ -195,14 +195,14 @@ Public Class Kamera360ScriptIconHandler
     End Sub
     Private Sub SetNodeThemeFieldValues(node As TORTERIOGraphNode, row As DataRow)
         'IMPORTANT
-        Dim IsAlreadySuspended As Boolean = False
+        Dim suspendedHere As Boolean = False
         ' Suspend only if the caller has not already done so. Inside the load loop the document is
         ' already suspended, so the resume below is skipped and the outer batch is not ended
         ' early.
         If (CurrentXMLDoc.IsAESuspended = False) Then
             CurrentXMLDoc.SuspendAE()
             CurrentXMLDoc.GraphDoc.SuspendAE()
-            IsAlreadySuspended = True
+            suspendedHere = True
         End If
 
         Dim ntfv = node.ThemeFieldValues
@@ -213,7 +213,7 @@ Public Class Kamera360ScriptIconHandler
         ntfv("INFO") = row("RKV_ID").ToString
         ntfv("ZU_RAUM_ID") = row("ZU_RKV_ID").ToString
 
-        If (IsAlreadySuspended) Then
+        If (suspendedHere) Then
             CurrentXMLDoc.ResumeAE()
             CurrentXMLDoc.GraphDoc.ResumeAE()
         End If
@@ -279,7 +279,7 @@ Public Class Kamera360ScriptIconHandler
                 ' by the same ratio. For an 80 px bitmap drawn 40 px wide, nScaling is 0.5, the
                 ' height is halved, and the anchor (40,40) moves to (20,20).
                 Dim nWidth As Integer = icon.Document.TransformDist2d(m_LocationPinWidthModel * icon.ScaleX)
-                Dim nScaling = CDbl(nWidth) / m_LocationPin.Width
+                Dim nScaling = nWidth / m_LocationPin.Width
                 Dim nHeight = m_LocationPin.Height * nScaling
 
                 Dim tTrans2 = g.Transform.Clone
@@ -442,7 +442,7 @@ Public Class Kamera360ScriptIconHandler
             ' inclusive.
             If tData.PaletteItemInstance Is Nothing Then
                 ' Falls gar kein BlockInstance geladen -> Pruefung reicht
-                Dim tBounds = CType(icon.Tag, TagDataGenericScript).Bounds
+                Dim tBounds = tData.Bounds
                 Dim tTopLeftV2 = tBounds.Location
                 Dim tBoundsV2 = New SizeF(tBounds.Width, tBounds.Height)
                 If Point.X >= tTopLeftV2.X AndAlso

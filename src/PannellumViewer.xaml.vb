@@ -336,8 +336,8 @@ Partial Public Class PannellumViewer
         ' of the photo that is still current. Subtracting it turns m_Yaw back into an uncorrected
         ' yaw before the new list is loaded. It is only subtracted when SetCurrentFile added it.
         If m_ScripWinkelKorrektur = False Then
-            Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
-            m_Yaw -= CorrectAlandYAW
+            Dim previousCorrection = Me.GetCurrentWinkelKorrektur
+            m_Yaw -= previousCorrection
         End If
         '2022-01-25: Es muss zwischen den Fotos die Winkeränderung in % (Januar) im Vergleich zu absoluten Winkeländerungen im Vorzeichen(Nov.2021) berücksichtigt werden
         m_ScripWinkelKorrektur = True
@@ -379,8 +379,8 @@ Partial Public Class PannellumViewer
         If m_ScripWinkelKorrektur = False Then
             ' Wenn das Flag m_ScripWinkelKorrektur falsch ist, wurde schon ein Foto geladen und die Winkelkorrektur
             ' muss noch zurückgesetzt werden
-            Dim CorrectAlandYAW = Me.GetCurrentWinkelKorrektur
-            m_Yaw -= CorrectAlandYAW
+            Dim previousCorrection = Me.GetCurrentWinkelKorrektur
+            m_Yaw -= previousCorrection
             '2022-01-25: Es muss zwischen den Fotos die Winkeränderung in % (Januar) im Vergleich zu absoluten Winkeländerungen im Vorzeichen(Nov.2021) berücksichtigt werden
         End If
         ' From here on, m_Yaw contains this photo's correction, so the next switch has to undo it.
@@ -629,8 +629,7 @@ Partial Public Class PannellumViewer
     Private Function GetMangelStatusFilter() As MangelStatus()
         ' Only unknown_ is returned. In AddHotSpotIntoViewer, open and closed defects therefore
         ' always pass the status check.
-        Dim list = {MangelStatus.unknown_}
-        Return list
+        Return {MangelStatus.unknown_}
     End Function
     ''' <summary>
     ''' Fügt einen Hotspot mit den angegebenen Eigenschaften hinzu
@@ -661,8 +660,8 @@ Partial Public Class PannellumViewer
                 className = "custom-pnlm-gear"
                 If spot.doxElement IsNot Nothing Then
 
-                    Dim intSprache = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
-                    Dim targetSymbolName = DataElementPosition.SelectAssignedMarkupSymbolName(m_DataSource, spot.doxElement.TypeId, DataSettings.SpecialFunctions.GetSymbRepresentation(TORTERIO.BLL.FMBauDoku.DataSource, FixedGUIDs.BAUDOK_AppSpaceUid, intSprache))
+                    Dim userId = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+                    Dim targetSymbolName = DataElementPosition.SelectAssignedMarkupSymbolName(m_DataSource, spot.doxElement.TypeId, DataSettings.SpecialFunctions.GetSymbRepresentation(TORTERIO.BLL.FMBauDoku.DataSource, FixedGUIDs.BAUDOK_AppSpaceUid, userId))
 
                     If Not String.IsNullOrWhiteSpace(targetSymbolName) Then
                         If Markup.Core.Markup.Instance.Paletts.GetPaletItemBySymbolName(targetSymbolName) IsNot Nothing Then

@@ -116,8 +116,8 @@ Public Class ucBaudokMain
             AddHandler SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
 
             ' Kategorien anlegen bzw. mit default-Werten auffüllen
-            FMDocuments.CreateCategory(FMBauDoku.DataSource, CStr(4000), "Baudokumentation", "BAUDOKUMENTATION", "Baudokumentation")
-            FMDocuments.CreateWord(FMBauDoku.DataSource, 4000, 1, "Foto")
+            FMDocuments.CreateCategory(FMBauDoku.DataSource, CStr(MaengelViewModel.DocCatId), "Baudokumentation", "BAUDOKUMENTATION", "Baudokumentation")
+            FMDocuments.CreateWord(FMBauDoku.DataSource, MaengelViewModel.DocCatId, MaengelViewModel.DocWordId, "Foto")
 
             FotoView.SecPolicy = m_SecPolicy
             PointCloudView.SecPolicy = m_SecPolicy
@@ -223,7 +223,7 @@ Public Class ucBaudokMain
                     FotoView.NoCamSelected()
                     View360.NoCamSelected()
 
-                    If CDbl(element.GewerkID.ToString) = 1001 Then
+                    If element.GewerkID = 1001 Then
                         If TypeOf element Is ISHGGroupInstance Then
                             Dim editMode = False
                             If Markup.Core.Markup.Instance.MarkupActive AndAlso Not element.MarkupElementId = String.Empty Then
@@ -261,7 +261,7 @@ Public Class ucBaudokMain
                                 ' The photo date is read before SelectedElement is replaced, so
                                 ' the newly selected camera opens at the same date. The date is
                                 ' Nothing when no photo is shown.
-                                Dim currDate = CType(View360.PannellumViewer.GetCurrentFoto(), BauFoto360)?.FotoDate
+                                Dim currDate = View360.PannellumViewer.GetCurrentFoto()?.FotoDate
                                 View360.PannellumViewer.SelectedElement = element
                                 View360.LoadImages(element, currDate)
                             End If
@@ -327,12 +327,12 @@ Public Class ucBaudokMain
                 End If
             Case "DOX_ElementPositioning_ElementUpdated"
                 If PointCloudView.PointCloudViewer IsNot Nothing Then
-                    Dim mu As Object = e.NewValue
+                    Dim hid As Object = e.NewValue
                     ' Matches graph objects by HID with a late-bound comparison and takes Z from
                     ' the first match only.
-                    Dim ele = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().Where(Function(element) CObj(element.HID) = mu).ToArray()
+                    Dim ele = XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().Where(Function(element) CObj(element.HID) = hid).ToArray()
                     If ele.Length > 0 Then
-                        PointCloudView.PointCloudViewer.UpdateObjektZ(mu, ele(0).Z)
+                        PointCloudView.PointCloudViewer.UpdateObjektZ(hid, ele(0).Z)
                     End If
                     PointCloudView.LoadPCDoxElements()
                 End If
@@ -392,7 +392,7 @@ Public Class ucBaudokMain
             ' caught and shown with its exception text. The expander opens only when the selection
             ' succeeds.
             Case "FOTODOK_GoToMangel"
-                Dim posStr As String = Nothing
+                Dim errorText As String = Nothing
                 Try
                     Dim pos = e.NewValue.ToString().Split(";"c)
                     Dim mangelUid As String = pos(0)
@@ -407,10 +407,10 @@ Public Class ucBaudokMain
                         End If
                     End If
                 Catch ex As Exception
-                    posStr = ex.ToString()
+                    errorText = ex.ToString()
                 End Try
-                If posStr IsNot Nothing Then
-                    MsgBox("Es konnte nicht zu dem gewünschten Element navigiert werden!" & vbNewLine & posStr, vbExclamation)
+                If errorText IsNot Nothing Then
+                    MsgBox("Es konnte nicht zu dem gewünschten Element navigiert werden!" & vbNewLine & errorText, vbExclamation)
                 End If
 
         End Select
@@ -458,9 +458,9 @@ Public Class ucBaudokMain
     ''' Ersten vorhandenen Markup Header für das Baudokumentationsmarkup
     ''' </summary>
     Public Shared Function SelectDefaultMarkupHeaderUID(Optional markupName As String = "Baudokumentation_Kameras") As Guid?
-        Dim ucDT As DataTable = Markup.Core.DBLayer.SelectHeader(FMBauDoku.DataSource, Markup.Core.Markup.DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), "%", markupName)
-        If ucDT IsNot Nothing AndAlso ucDT.Rows.Count > 0 Then
-            Return ucDT.Rows(0).Item("UID")
+        Dim headerDT As DataTable = Markup.Core.DBLayer.SelectHeader(FMBauDoku.DataSource, Markup.Core.Markup.DwfFileNameFromPath(XMLDoc.CurrentXMLDoc.XMLPath), "%", markupName)
+        If headerDT IsNot Nothing AndAlso headerDT.Rows.Count > 0 Then
+            Return headerDT.Rows(0).Item("UID")
         End If
         Return Nothing
     End Function
@@ -500,11 +500,6 @@ Public Class ucBaudokMain
 
         If Not viewType = ViewerType.Foto360 AndAlso View360.PannellumViewer IsNot Nothing Then
             View360.PannellumViewer.SetViewAngles(90 - Phi, Theta - 180)
-        End If
-
-        If viewType = ViewerType.Foto360 Then
-            Dim lokHorizontalRad = Math.DegreeToRad(180 - horizontal)
-            Dim lokVerticalRad = Math.DegreeToRad(90 - vertical)
         End If
     End Sub
 
@@ -745,7 +740,7 @@ Public Class ucBaudokMain
                                 If mupHasRaumId Then
                                     lokAttObj("ZU_RAUM_ID") = row("ZU_RAUM_ID").ToString()
                                     posUidScriptByRKVId.Item2 = row("ZU_RAUM_ID").ToString()
-                                    posUidScriptByRKVId.Item3 = 49
+                                    posUidScriptByRKVId.Item3 = TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden
                                 End If
 
                                 If is360cam Then
@@ -787,7 +782,7 @@ Public Class ucBaudokMain
                             ' Fallback: keep the room already stored on the camera.
                             If String.IsNullOrEmpty(posUidScriptByRKVId.Item2) Then
                                 posUidScriptByRKVId.Item2 = CStr(lokAttObj("ZU_RAUM_ID"))
-                                posUidScriptByRKVId.Item3 = 49
+                                posUidScriptByRKVId.Item3 = TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden
                             End If
 
                             ' 360° cameras are saved through the markup, so only the other cameras
