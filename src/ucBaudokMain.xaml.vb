@@ -740,7 +740,7 @@ Public Class ucBaudokMain
                                 If mupHasRaumId Then
                                     lokAttObj("ZU_RAUM_ID") = row("ZU_RAUM_ID").ToString()
                                     posUidScriptByRKVId.Item2 = row("ZU_RAUM_ID").ToString()
-                                    posUidScriptByRKVId.Item3 = TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden
+                                    posUidScriptByRKVId.Item3 = 49
                                 End If
 
                                 If is360cam Then
@@ -782,7 +782,7 @@ Public Class ucBaudokMain
                             ' Fallback: keep the room already stored on the camera.
                             If String.IsNullOrEmpty(posUidScriptByRKVId.Item2) Then
                                 posUidScriptByRKVId.Item2 = CStr(lokAttObj("ZU_RAUM_ID"))
-                                posUidScriptByRKVId.Item3 = TORTERIO.BLL.Common.ObjectKeyProvider.GewerkIds.Raumboden
+                                posUidScriptByRKVId.Item3 = 49
                             End If
 
                             ' 360° cameras are saved through the markup, so only the other cameras
