@@ -243,7 +243,7 @@ Public MustInherit Class BauBase
     End Sub
 
 
-    Private Function RegisterDrawindCommandHandler() As Boolean
+    Private Function RegisterDrawingCommandHandler() As Boolean
         If XMLDoc.CurrentXMLDoc?.GraphDoc IsNot Nothing Then
             Dim graphDoc = XMLDoc.CurrentXMLDoc.GraphDoc
             ' The key is per instance, so repeated starts register the handler only once per
@@ -415,7 +415,7 @@ Public MustInherit Class BauBase
             End If
 
             ' Returns False without a loaded document, and then placing does not start.
-            If RegisterDrawindCommandHandler() Then
+            If RegisterDrawingCommandHandler() Then
 
                 BtnVisibilityNewPos()
 
@@ -824,7 +824,7 @@ Public MustInherit Class BauBase
                 ' CancelMoveCam close it again.
                 GetKameraScriptIconHandler.AllowWrite = True
                 BtnVisibilityMovePos()
-                RegisterDrawindCommandHandler()
+                RegisterDrawingCommandHandler()
             End If
 
         Catch ex As Exception

@@ -260,7 +260,7 @@ Public Class MangelPositioningBoxViewModel
       Return "BAUDOKU_MANGEL"
     End Get
   End Property
-  Private Function RegisterDrawindCommandHandler() As Boolean
+  Private Function RegisterDrawingCommandHandler() As Boolean
     If XMLDoc.CurrentXMLDoc?.GraphDoc IsNot Nothing Then
       Dim GraphDoc As ISHGDocument = XMLDoc.CurrentXMLDoc.GraphDoc
       ' The handler is added only once. Later calls just report whether a graph document exists.
@@ -278,7 +278,7 @@ Public Class MangelPositioningBoxViewModel
     XMLDoc.CurrentXMLDoc.SuspendAE()
     XMLDoc.CurrentXMLDoc.GraphDoc.SuspendAE()
     If Me.HandlerName <> String.Empty Then
-      If RegisterDrawindCommandHandler() Then
+      If RegisterDrawingCommandHandler() Then
         m_AddingNew = True
         XMLDoc.CurrentXMLDoc.GraphDoc.ExcecuteCmd(TORTERIODocuments.ISHGDocument.DrawCommands.PointId)
         SessionService.Set("MangelPositioningBox", "DOX_ElementPositioning_IsPositioning", True)
@@ -296,7 +296,7 @@ Public Class MangelPositioningBoxViewModel
     XMLDoc.CurrentXMLDoc.SuspendAE()
     XMLDoc.CurrentXMLDoc.GraphDoc.SuspendAE()
     If Me.HandlerName <> String.Empty Then
-      If RegisterDrawindCommandHandler() Then
+      If RegisterDrawingCommandHandler() Then
         m_Editing = True
         XMLDoc.CurrentXMLDoc.GraphDoc.ExcecuteCmd(TORTERIODocuments.ISHGDocument.DrawCommands.PointId)
       End If
