@@ -1036,7 +1036,7 @@ Public MustInherit Class BauBase
     ''' Takes a shot on the networked camera, downloads it, and stores it as a document under the
     ''' selected position's RKV ID.
     ''' </summary>
-    Async Function TakePhoto360(ds As TORTERIODataSource, statusLable As Label) As Task(Of Boolean)
+    Async Function TakePhoto360(ds As TORTERIODataSource, statusLabel As Label) As Task(Of Boolean)
         Try
             If XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects?.Count > 0 Then
                 Dim selectedCam = CType(XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
@@ -1044,14 +1044,14 @@ Public MustInherit Class BauBase
                     Dim cam360Rkv = selectedCam.RKVId
                     If cam360Rkv <> String.Empty Then
                         Dim password = Crypto.AESCrypto.DecryptByPassword(My.Settings.Cam360Password, BaudokMain.CryptoPwd, BaudokMain.CryptoSalt)
-                        statusLable.Content = "Foto wird aufgenommen..."
+                        statusLabel.Content = "Foto wird aufgenommen..."
                         Dim filename = Await TORTERIO_ThetaConnector.Camera360.TakePhoto(My.Settings.Cam360IP, My.Settings.Cam360User, password)
                         ' An empty file name or a missing stream throws into the catch below,
                         ' which shows the message. The status label keeps its last text.
                         If filename <> String.Empty Then
-                            statusLable.Content = "Foto wird heruntergeladen..."
+                            statusLabel.Content = "Foto wird heruntergeladen..."
                             Dim fotoStream = Await TORTERIO_ThetaConnector.Camera360.DownloadPhoto(My.Settings.Cam360IP, My.Settings.Cam360User, password, filename)
-                            statusLable.Content = "Foto wird gespeichert..."
+                            statusLabel.Content = "Foto wird gespeichert..."
                             If fotoStream IsNot Nothing Then
                                 Dim doc = New TORTERIO.BLL.Documents.Document
                                 doc.KeyType = TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.RKVId
@@ -1077,7 +1077,7 @@ Public MustInherit Class BauBase
                                     doc.DataType = TORTERIO.BLL.Documents.DocumentHelper.DocumentDataType.DOCDATA_TABLE
                                 End If
                                 TORTERIO.BLL.Documents.DocumentHelper.AddDocument(doc, ds, PlugInManager.Instance, PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
-                                statusLable.Content = "Foto erfolgreich aufgenommen..."
+                                statusLabel.Content = "Foto erfolgreich aufgenommen..."
                                 RaiseOnSelectedGraphElementsChanged()
                                 Return True
                             Else
