@@ -772,9 +772,9 @@ Public Class ucBaudokMain
                                     ' zu_raum_id was given for this row.
                                     If String.IsNullOrEmpty(posUidScriptByRKVId.Item2) Then
                                         Dim tRootDoc = New Doku360Info()
-                                        Dim roomIdShoort = Baudokumentation.Core.Base.GetRkvIdByPoint(tRootDoc, newPos, Nothing, True, False, True, True)
-                                        posUidScriptByRKVId.Item2 = roomIdShoort.Item1
-                                        posUidScriptByRKVId.Item3 = roomIdShoort.Item2
+                                        Dim roomIdShort = Baudokumentation.Core.Base.GetRkvIdByPoint(tRootDoc, newPos, Nothing, True, False, True, True)
+                                        posUidScriptByRKVId.Item2 = roomIdShort.Item1
+                                        posUidScriptByRKVId.Item3 = roomIdShort.Item2
                                     End If
                                 End If
                             End If
