@@ -19,7 +19,7 @@ Public Class PlyInfo
 
     Public SegmentLength As Double
 
-    Public InvertSegmentLenght As Double
+    Public InvertSegmentLength As Double
 
     Public Sub New()
 

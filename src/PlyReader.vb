@@ -171,7 +171,7 @@ Public Class PlyReader
             result.MinY = minY
             result.MinZ = minZ
             result.SegmentLength = c
-            result.InvertSegmentLenght = 1 / c
+            result.InvertSegmentLength = 1 / c
 
         End If
 

@@ -360,16 +360,16 @@ Public Class PointCloudMath
     End Function
 
     ''' <summary>
-    ''' Cell index = floor((coordinate - Min) * InvertSegmentLenght), clamped to the grid. Example:
+    ''' Cell index = floor((coordinate - Min) * InvertSegmentLength), clamped to the grid. Example:
     ''' MinX 10, inverse 0.5, X 15.3 gives floor(2.65) = 2. An empty start cell returns
     ''' Double.MaxValue. Errors are logged with offset 0.
     ''' </summary>
     Public Shared Function GetMinDistancePointToFaces(point As Vector3D, plyInfo As PlyInfo, byteoffset As Integer) As Double
         Dim Distance As Double = Double.MaxValue
 
-        Dim XI As Double = Math.Min(Math.Max(Math.Floor((point.X - plyInfo.MinX) * plyInfo.InvertSegmentLenght), 0), plyInfo.Spheres.GetLength(0) - 1)
-        Dim YI As Double = Math.Min(Math.Max(Math.Floor((point.Y - plyInfo.MinY) * plyInfo.InvertSegmentLenght), 0), plyInfo.Spheres.GetLength(1) - 1)
-        Dim ZI As Double = Math.Min(Math.Max(Math.Floor((point.Z - plyInfo.MinZ) * plyInfo.InvertSegmentLenght), 0), plyInfo.Spheres.GetLength(2) - 1)
+        Dim XI As Double = Math.Min(Math.Max(Math.Floor((point.X - plyInfo.MinX) * plyInfo.InvertSegmentLength), 0), plyInfo.Spheres.GetLength(0) - 1)
+        Dim YI As Double = Math.Min(Math.Max(Math.Floor((point.Y - plyInfo.MinY) * plyInfo.InvertSegmentLength), 0), plyInfo.Spheres.GetLength(1) - 1)
+        Dim ZI As Double = Math.Min(Math.Max(Math.Floor((point.Z - plyInfo.MinZ) * plyInfo.InvertSegmentLength), 0), plyInfo.Spheres.GetLength(2) - 1)
 
 
         If plyInfo.Spheres(CInt(XI), CInt(YI), CInt(ZI)) IsNot Nothing Then
